@@ -1,0 +1,131 @@
+Imports Microsoft.Xna.Framework
+
+''' <summary>
+''' Ship that links into a follow-the-leader chain; each member holds only its leader and follower,
+''' so chain queries walk the links.
+''' </summary>
+Friend NotInheritable Class SquadMember : Inherits LinkedEntity
+    Private intel_above As SquadMember
+    Private intel_below As SquadMember
+
+    Private Sub New(ByVal world As World, ByVal position As Vector3, ByVal info As SpawnInfo)
+        Initialize(world, position, SpawnData.SpawnKind04, info)
+    End Sub
+
+    Friend Shared Function Create(ByVal world As World, ByVal position As Vector3, ByVal info As SpawnInfo) As SquadMember
+        ' Returns Nothing instead of spawning when this world check holds; callers must handle a
+        ' null result.
+        If world.fhs.eut() Then Return Nothing
+
+        Return New SquadMember(world, position, info)
+    End Function
+
+    Protected Overrides Sub UpdateIdleMotion()
+        ' A lone root outside any sector looks for one first; a member with a leader keeps
+        ' following even without a sector.
+        If GetSector() Is Nothing AndAlso GetRoot() Is Me Then
+            SeekNearestSector()
+            Return
+        ElseIf Leader() IsNot Nothing Then
+            ' Squared distances avoid a square root. The follower turns and thrusts at twice the
+            ' base speed only while farther from its leader than the model value.
+            If Vector3.DistanceSquared(Leader().GetPosition(), GetPosition()) > GetModelInstance().ckp().uf() * GetModelInstance().ckp().uf() Then
+                Orientation = RotationHelper.RotationBetween(GetPosition(), Leader().GetPosition())
+                ForwardSpeed = Definition.arc * 2.0F
+
+                SetThrustForward(1.0F)
+            Else
+                SetThrustForward(0.0F)
+            End If
+        Else
+            ' Only an unlinked ship joins a chain, and only at a tail with fewer than five
+            ' members, so chains never exceed five.
+            If GetChainLength() <= 1 Then
+                Dim candidates As IList(Of SpaceObject) = GetSector().asz.euz(GetCurrentRegion())
+                For i As Integer = 0 To candidates.Count - 1
+                    If TypeOf candidates(i) Is SquadMember AndAlso candidates(i) IsNot Me Then
+                        Dim other As SquadMember = CType(candidates(i), SquadMember)
+                        If other.Follower() Is Nothing AndAlso other.GetChainLength() < 5 Then
+                            ' Both links are set so Leader and Follower agree; with only one set,
+                            ' GetRoot and GetChainLength see different chains.
+                            SetLeader(other)
+                            other.SetFollower(Me)
+                            Return
+                        End If
+                    End If
+                Next
+            End If
+
+            ' Caps speed back to the base value, undoing the doubled catch-up speed a former
+            ' follower may still carry.
+            If ForwardSpeed > Definition.arc Then ForwardSpeed = Definition.arc
+
+            apb(False, _linkedEntity)
+            If _linkedEntity IsNot Nothing Then
+                If GetChainLength() < 4 Then
+                    ArriveAt(_linkedEntity.GetPosition(), 3000.0F)
+                Else
+                    MoveToward(_linkedEntity.GetPosition())
+                End If
+            Else
+                If IsCurrentWorldIndex() Then TryFindTarget(False, _linkedEntity)
+                Patrol()
+            End If
+        End If
+
+        MyBase.UpdateIdleMotion()
+    End Sub
+
+    ''' <summary>
+    ''' A dead leader is dropped on read, so dead ships leave the chain lazily.
+    ''' </summary>
+    Public Function Leader() As SquadMember
+        If intel_above Is Nothing Then Return Nothing
+        If Not intel_above.IsAlive() Then intel_above = Nothing
+        Return intel_above
+    End Function
+
+    Public Sub SetLeader(ByVal member As SquadMember)
+        intel_above = member
+    End Sub
+
+    Public Function Follower() As SquadMember
+        If intel_below Is Nothing Then Return Nothing
+        If Not intel_below.IsAlive() Then intel_below = Nothing
+        Return intel_below
+    End Function
+
+    Public Sub SetFollower(ByVal member As SquadMember)
+        intel_below = member
+    End Sub
+
+    ''' <summary>
+    ''' Walks leader links to the top; a cycle in the links would never end, so callers of SetLeader
+    ''' must keep chains acyclic.
+    ''' </summary>
+    Public Function GetRoot() As SquadMember
+        Dim current As SquadMember = Me
+        Do
+            If current.Leader() Is Nothing Then Exit Do
+            current = current.Leader()
+        Loop
+
+        Return current
+    End Function
+
+    ''' <summary>
+    ''' Counts from the root down, so every member gets the whole chain's length, never less than
+    ''' one.
+    ''' </summary>
+    Public Function GetChainLength() As Integer
+        Dim current As SquadMember = GetRoot()
+        Dim length As Integer = 0
+        Do
+            length += 1
+            If current.Follower() Is Nothing Then Exit Do
+            current = current.Follower()
+        Loop
+
+        Return length
+    End Function
+End Class
