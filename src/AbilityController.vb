@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class AbilityController
     '==========================================================================================
 
     Friend Sub LoadAbilities()
-        ' Each constructor call also appends the ability to its EmitterConfig's arr list, unless
+        ' Each constructor call also appends the ability to its EmitterConfig's Abilities list, unless
         ' that config is Nothing. Running this twice would register every ability twice. Entries
         ' with tier -1 pass the tier check in CanUse at any progress.
         _abilities(45) = New Ability(AbilityType.Manual, -1,
@@ -395,8 +395,8 @@ Partial Friend NotInheritable Class AbilityController
 
             If Not IsOnScreen(bdy, camera, _target) Then HideAbility()
         End If
-        ' An empty arr means no Ability was constructed with this config as its owner.
-        If target.GetDefinitionData().arr.Count = 0 Then Return False
+        ' An empty Abilities list means no Ability was constructed with this config as its owner.
+        If target.GetDefinitionData().Abilities.Count = 0 Then Return False
 
         If _queuedAbilities.Count > 0 Then
             ' Queued abilities come before the target's own list. One owned by this target's
@@ -425,19 +425,19 @@ Partial Friend NotInheritable Class AbilityController
         ' Picks the first usable ability in registration order. It must not be exhausted or
         ' Manual, and its tier must be reached. Either nothing is showing, or a non-Timed ability
         ' replaces a Timed one.
-        While id2 < target.GetDefinitionData().arr.Count
-            If Not target.GetDefinitionData().arr(id2).IsExhausted() AndAlso
-               target.GetDefinitionData().arr(id2).Kind <> AbilityType.Manual AndAlso
-               target.GetDefinitionData().arr(id2).GetTier() <= _progress AndAlso
+        While id2 < target.GetDefinitionData().Abilities.Count
+            If Not target.GetDefinitionData().Abilities(id2).IsExhausted() AndAlso
+               target.GetDefinitionData().Abilities(id2).Kind <> AbilityType.Manual AndAlso
+               target.GetDefinitionData().Abilities(id2).GetTier() <= _progress AndAlso
                (_activeAbility Is Nothing OrElse
                 (_activeAbility.Kind = AbilityType.Timed AndAlso
-                 target.GetDefinitionData().arr(id2).Kind <> AbilityType.Timed)) Then Exit While
+                 target.GetDefinitionData().Abilities(id2).Kind <> AbilityType.Timed)) Then Exit While
             id2 += 1
         End While
-        If id2 >= target.GetDefinitionData().arr.Count Then Return False
+        If id2 >= target.GetDefinitionData().Abilities.Count Then Return False
         If Not IsOnScreen(rect, camera, target) Then Return False
         loc = camera.Project(target.GetPosition())
-        ShowAbility(tick, target.GetDefinitionData().arr(id2), New Vector2(loc.X, loc.Y), target)
+        ShowAbility(tick, target.GetDefinitionData().Abilities(id2), New Vector2(loc.X, loc.Y), target)
         ' True only when an ability from the target's own list was shown; queued ones report
         ' False.
         Return True
@@ -513,6 +513,37 @@ Partial Friend NotInheritable Class AbilityController
         shootAtCloseRange = 2
         stealEnergy = 3
     End Enum
+    ''' <summary>
+    ''' Only Manual abilities are never offered from a target's own list; they show when queued.
+    ''' Timed ones run for 2400 ticks.
+    ''' </summary>
+    Friend Enum AbilityType
+        Manual
+        Automatic
+        Timed
+    End Enum
+    ''' <summary>
+    ''' The slot of each tutorial hint in _abilities. Orbiters, AnchoredParts and DestroyNest take
+    ''' the only slots owned by the kinds the tutorial suggests with them (SpawnKind15, 07 and 13).
+    ''' SpendEnergy and CaptureSystem are queued together on every update, and tiers 2 and 3 show
+    ''' them in that order. The other slots are a choice among the Manual tier -1 slots, because the
+    ''' slot texts are hidden: owned by SpawnKind05 for the unit hints, ownerless for the wave 10
+    ''' hints and owned by SpawnKind02 otherwise.
+    ''' </summary>
+    Friend Enum HintId
+        HealAcrossTethers = 1
+        NestLost = 4
+        UnitsReady = 6
+        BuyFirstUnit = 7
+        SpendEnergy = 8
+        NestLimit = 20
+        RivalWarning = 21
+        LastRival = 22
+        DestroyNest = 24
+        AnchoredParts = 27
+        CaptureSystem = 31
+        Orbiters = 32
+    End Enum
 #End Region
 #Region "FieldData"
     Friend NotInheritable Class Ability
@@ -535,7 +566,7 @@ Partial Friend NotInheritable Class AbilityController
             _owner = _config
             ' Registration happens here, so every construction adds one more entry to the owner's
             ' list.
-            If _owner IsNot Nothing Then _owner.arr.Add(Me)
+            If _owner IsNot Nothing Then _owner.Abilities.Add(Me)
         End Sub
 
         Friend Function IsFullyCharged() As Boolean

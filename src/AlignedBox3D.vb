@@ -329,7 +329,7 @@ Public NotInheritable Class OrientedBox
         ' Create a matrix that transforms between the two transforms
         Dim xform As Matrix = other.GetTransform() * Matrix.Invert(Transform)
         ' Transform the center of the other box into this one's space
-        Dim otherCenter As Vector3 = GeometryHelper.ewj(other.GetCenter(), xform)
+        Dim otherCenter As Vector3 = Vector3.Transform(other.GetCenter(), xform)
 
         Dim otherExtent As Vector3 = other.GetHalfExtents()
 
@@ -339,7 +339,7 @@ Public NotInheritable Class OrientedBox
         ' Compute the rotational terms and their absolute values.
         Dim r As Matrix3x3 = New Matrix3x3(xform)
 
-        Dim absR As Matrix3x3 = GeometryHelper.ewk(r)
+        Dim absR As Matrix3x3 = GeometryHelper.AbsoluteElements(r)
 
         ' Test the three major axes of this box.
         Dim ra, rb As Single

@@ -6,6 +6,18 @@ Partial Friend NotInheritable Class AnchoredPart
     Private _system As StarSystem
     Private _face As AnchorFace? = Nothing
     Private _targetScale As Vector3 = Vector3.One
+    ''' <summary>
+    ''' The numbers are the slot indices: ToByte returns them and StarSystem._freeSlots is indexed
+    ''' by them.
+    ''' </summary>
+    Friend Enum AnchorFace
+        Top = 0
+        Bottom = 1
+        Left = 2
+        Right = 3
+        Front = 4
+        Back = 5
+    End Enum
     Private Sub New(ByVal Host As StarSystem, ByVal Location As Vector3, ByVal Spawn As SpawnInfo)
         Initialize(Host.GetOwner(), Location, SpawnData.SpawnKind07, Spawn)
         _system = Host
@@ -39,8 +51,8 @@ Partial Friend NotInheritable Class AnchoredPart
     Protected Overrides Sub UpdateIdleMotion()
         ' Adopts a system from World.fib when it has none, and drops one that has been destroyed.
         If _system Is Nothing Then
-            If World.fib.td() > 0 Then
-                _system = World.fib.tj()
+            If World.fib.Count() > 0 Then
+                _system = World.fib.GetFirst()
             End If
         ElseIf _system.IsDestroyed() Then
             _system = Nothing
@@ -60,7 +72,7 @@ Partial Friend NotInheritable Class AnchoredPart
                     If GetCarrier() Is Nothing Then CanWarpTo(Target)
                     MoveToward(Target)
                 Else
-                    Dim Rotation As Quaternion = RotationHelper.RotationToward(VectorMath.ccu(GetPosition(), _system.GetPosition()))
+                    Dim Rotation As Quaternion = RotationHelper.RotationToward(VectorMath.Direction(GetPosition(), _system.GetPosition()))
                     If Rotation <> GetOrientation() Then
                         SetOrientation(Rotation)
                     End If
@@ -100,8 +112,8 @@ Partial Friend NotInheritable Class AnchoredPart
     ''' </summary>
     Friend Sub SetAnchorFace(ByVal Face As AnchorFace?)
         _face = Face
-        Dim Min As Vector3 = Definition.aqz(0).fmc().Min
-        Dim Max As Vector3 = Definition.aqz(0).fmc().Max
+        Dim Min As Vector3 = Definition._models(0).GetBoundingBox().Min
+        Dim Max As Vector3 = Definition._models(0).GetBoundingBox().Max
         ' Inverse of the model's bounding extent. Example: extent 2 on X with system size X 100
         ' gives scale 50.
         Dim Inverse As New Vector3(1.0F / (Max.X - Min.X), 1.0F / (Max.Y - Min.Y), 1.0F / (Max.Z - Min.Z))
@@ -145,14 +157,14 @@ Partial Friend NotInheritable Class AnchoredPart
     Friend Function GetAnchor() As StarSystem
         Return _system
     End Function
-    Protected Overrides Function __ndba4b5563ff399e3c41b412e() As Color
+    Protected Overrides Function GetBaseColor() As Color
         ' An aligned part takes the region's tint when bdb() is true, and the system's tint
         ' otherwise.
         If IsAligned() Then
             If GetCurrentRegion().bdb() Then Return GetCurrentRegion().bda()
             Return GetAnchor().GetTint()
         End If
-        Return MyBase.__ndba4b5563ff399e3c41b412e()
+        Return MyBase.GetBaseColor()
     End Function
     ''' <summary>
     ''' Codes 0 to 5. Any other value maps to 0, the same as Top.
@@ -168,8 +180,8 @@ Partial Friend NotInheritable Class AnchoredPart
             Case Else : Return 0
         End Select
     End Function
-    Friend Overrides Sub __nab7997dd33a9bcec07333429(ByVal Culler As FrustumCuller)
-        Culler.QueueSphere(ModelInstance.ckp().un(), GetDefinitionData().aqz(0).evg().fkn, GetWorldTransform(), GetTintColor(), False, HasPath())
-        Culler.QueueSphere(ModelInstance.ckp().un(), GetDefinitionData().aqz(1).evg().fkn, GetWorldTransform(), GetTintColor(), True, HasPath())
+    Friend Overrides Sub Draw(ByVal Culler As FrustumCuller)
+        Culler.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), GetDefinitionData()._models(0).GetModel().InstancingEffect, GetWorldTransform(), GetTintColor(), False, HasPath())
+        Culler.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), GetDefinitionData()._models(1).GetModel().InstancingEffect, GetWorldTransform(), GetTintColor(), True, HasPath())
     End Sub
 End Class

@@ -40,8 +40,8 @@ Friend NotInheritable Class BinaryStreamSerializer
         Return Nothing
     End Function 'ReadMethod
 
-    Protected Overrides Sub __na5a88ee30c69631ecaea0936()
-        MyBase.__na5a88ee30c69631ecaea0936()
+    Protected Overrides Sub OnBeginWrite()
+        MyBase.OnBeginWrite()
         If GetMode() = Direction.Write Then
             If m_bw Is Nothing Then
                 m_bw = New BinaryWriter(_currentValue)

@@ -141,7 +141,7 @@ Friend NotInheritable Class BossController
 
                         ' The spawn point is cct(fij) scaled by 7500, added to the player's
                         ' position.
-                        Dim pos As Vector3 = VectorMath.cct(World.fij) * 7500.0F + World.fjr().GetPosition()
+                        Dim pos As Vector3 = VectorMath.RandomDirection(World.fij) * 7500.0F + World.fjr().GetPosition()
 
                         If World.fij.NextDouble() < 0.5 Then
 
@@ -165,7 +165,7 @@ Friend NotInheritable Class BossController
 
                 '' :::: THE ATTACK PHASE ::::
 
-                Me.apb(True, Me._linkedEntity)
+                Me.TryFindPriorityTarget(True, Me._linkedEntity)
 
                 If Me._linkedEntity Is Nothing Then
 
@@ -215,7 +215,7 @@ Friend NotInheritable Class BossController
                                 ' At 0.001 a check, a beam spawns about once per 1000 updates
                                 ' while support holds.
                                 If World.fij.NextDouble() < 0.001F Then
-                                    Me.TransferHealth(Beam.exd(World, Me.RandomSpawnPosition(), Me.GetCurrentRegion(), Me))
+                                    Me.TransferHealth(Beam.Create(World, Me.RandomSpawnPosition(), Me.GetCurrentRegion(), Me))
                                 End If
 
                             End If
@@ -338,7 +338,7 @@ Friend NotInheritable Class BossController
         ' Random.Next excludes its upper bound, so the distance runs from 1 to half of uf() minus
         ' one. If half of uf() truncates to 1 the result is always 1; if it truncates to 0, Next
         ' throws ArgumentOutOfRangeException.
-        Return Me.GetPosition() + VectorMath.cct(World.fij) * CSng(World.fij.Next(1, CInt(Fix(Me.GetModelInstance().ckp().uf() * 0.5F))))
+        Return Me.GetPosition() + VectorMath.RandomDirection(World.fij) * CSng(World.fij.Next(1, CInt(Fix(Me.GetModelInstance().GetBounds().GetWorldRadius() * 0.5F))))
 
     End Function
 

@@ -58,7 +58,7 @@ Friend Module BoundingBoxHelper
         For i As Integer = 0 To corners.Length - 1
             For j As Integer = i + 1 To corners.Length - 1
                 edge.Position = corners(i)
-                edge.Direction = VectorMath.ccu(corners(i), corners(j))
+                edge.Direction = VectorMath.Direction(corners(i), corners(j))
                 Dim distance As Nullable(Of Single) = Nothing
                 Tri.IntersectRay(edge, distance)
                 ' The hit counts only when its distance along the ray is within the

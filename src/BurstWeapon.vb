@@ -29,22 +29,22 @@ Friend NotInheritable Class BurstWeapon
 
     Protected Overrides Sub UpdateIdleMotion()
         If _fireCooldown > 0 Then _fireCooldown -= 1
-        aoz(_linkedEntity)
+        ValidateTarget(_linkedEntity)
         If _linkedEntity Is Nothing Then
             ' Targets are only searched for when IsCurrentWorldIndex holds; without a target the
             ' weapon patrols.
             If IsCurrentWorldIndex() Then
                 Dim potentialTargets As IList(Of SpaceObject) = World.fhs.eva(GetCurrentRegion())
-                apa(potentialTargets, _linkedEntity)
+                TryFindClosest(potentialTargets, _linkedEntity)
             End If
             Patrol()
             Return
         End If
         SetThrustForward(0.0F)
         Turn(_linkedEntity.GetPosition())
-        ' Each shot fired costs SpawnKind11.ark health, but only more than one shot's cost is
+        ' Each shot fired costs SpawnKind11._maxHealth health, but only more than one shot's cost is
         ' required to start a burst.
-        If _fireCooldown <= 0 AndAlso GetHealth() > SpawnData.SpawnKind11.ark Then
+        If _fireCooldown <= 0 AndAlso GetHealth() > SpawnData.SpawnKind11._maxHealth Then
             FireBurst()
         End If
     End Sub
@@ -56,10 +56,10 @@ Friend NotInheritable Class BurstWeapon
         For shot As Integer = 0 To 2
             ' Forward is scaled by 300 before the added vector, so that vector only deflects the
             ' aim slightly before normalising.
-            Dim fired As Projectile = Projectile.Create(World, Me, GetPosition(), Vector3.Normalize(GetForwardVector() * 300.0F + VectorMath.cct(World.fij)), slackDistance, False, acceleration)
+            Dim fired As Projectile = Projectile.Create(World, Me, GetPosition(), Vector3.Normalize(GetForwardVector() * 300.0F + VectorMath.RandomDirection(World.fij)), slackDistance, False, acceleration)
             ' Health is only charged for projectiles that were actually created.
             If fired IsNot Nothing Then
-                AdjustHealth(-SpawnData.SpawnKind11.ark, StringResolver.Lookup(1016150838))
+                AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016150838))
             End If
         Next
         _fireCooldown = 200

@@ -153,7 +153,7 @@ Friend NotInheritable Class Button
         ' Every mouse event clears the pressed look, so the border stays inverted only until the
         ' next event. A click needs the release to happen inside the bounds.
         _pressed = False
-        If ContainsPoint(input.GetMouse().GetPosition()) AndAlso input.GetMouse().WasReleased() Then
+        If ContainsPoint(input.GetMouseState().GetPosition()) AndAlso input.GetMouseState().WasReleased() Then
             Click()
         End If
     End Sub

@@ -117,7 +117,7 @@ Partial Public NotInheritable Class Callout
         ' true.
         If Not flag Then
             Dim size As Microsoft.Xna.Framework.Vector2 = m_Font.MeasureString(GetDisplayText())
-            SetBounds(New Microsoft.Xna.Framework.Rectangle(GetBounds().Left, GetBounds().Top, CInt(Math.Ceiling(CDouble(size.X))), CInt(Math.Ceiling(CDouble(size.Y)))))
+            SetBounds(New Microsoft.Xna.Framework.Rectangle(GetBounds().Left, GetBounds().Top, CInt(Math.Ceiling(CDbl(size.X))), CInt(Math.Ceiling(CDbl(size.Y)))))
         Else
             Dim lineHeight As Integer = CInt(Fix(m_Font.MeasureString(StringResolver.Lookup(1016160985)).Y))
             Dim maxFit As Integer = lineHeight
@@ -131,6 +131,35 @@ Partial Public NotInheritable Class Callout
         ' Size or text may have changed, so the nearest corner is recomputed.
         ComputeClosestPosition()
     End Sub
+
+    ''' <summary>
+    ''' Word-wraps text to the width of size and tells whether the wrapped lines also fit its
+    ''' height. Line breaks in the text are kept; a word wider than the box never fits. The wrapped
+    ''' text comes back in wrapped, its lines joined by line feeds.
+    ''' </summary>
+    Private Function IsMaxFit(size As Microsoft.Xna.Framework.Vector2, text As String, ByRef wrapped As String) As Boolean
+        Dim fits As Boolean = True
+        Dim lines As New List(Of String)
+        For Each paragraph As String In text.Replace(ControlChars.Cr, String.Empty).Split(ControlChars.Lf)
+            Dim line As String = String.Empty
+            For Each word As String In paragraph.Split(" "c)
+                If word.Length = 0 Then Continue For
+                If m_Font.MeasureString(word).X > size.X Then fits = False
+                If line.Length = 0 Then
+                    line = word
+                ElseIf m_Font.MeasureString(line & " " & word).X > size.X Then
+                    lines.Add(line)
+                    line = word
+                Else
+                    line = line & " " & word
+                End If
+            Next
+            lines.Add(line)
+        Next
+        wrapped = String.Join(ControlChars.Lf, lines)
+        If m_Font.MeasureString(wrapped).Y > size.Y Then fits = False
+        Return fits
+    End Function
 
     Public Function ContainsTarget() As Boolean
         ' Only the client area is tested; the trim is excluded.
@@ -181,7 +210,7 @@ Partial Public NotInheritable Class Callout
     End Function
 
     ''' <summary>
-    ''' Picks the client corner with the smallest PointMath.dqr value against the target. On a tie
+    ''' Picks the client corner with the smallest PointMath.Distance against the target. On a tie
     ''' the earlier corner wins, in the order top-left, top-right, bottom-right, bottom-left.
     ''' </summary>
     Private Sub ComputeClosestPosition()
@@ -191,23 +220,23 @@ Partial Public NotInheritable Class Callout
 
         m_CachedClosestPosition = New Microsoft.Xna.Framework.Point(m_TextArea.X, m_TextArea.Y)
 
-        Dim shortest As Single = CSng(PointMath.dqr(m_CachedClosestPosition, GetTarget()))
+        Dim shortest As Single = CSng(PointMath.Distance(m_CachedClosestPosition, GetTarget()))
         Dim secondLast As New Microsoft.Xna.Framework.Point(m_TextArea.X + m_TextArea.Width, m_TextArea.Y)
-        Dim secondDist As Single = CSng(PointMath.dqr(secondLast, GetTarget()))
+        Dim secondDist As Single = CSng(PointMath.Distance(secondLast, GetTarget()))
         If secondDist < shortest Then
             m_CachedClosestPosition = secondLast
             shortest = secondDist
         End If
 
         secondLast = New Microsoft.Xna.Framework.Point(m_TextArea.X + m_TextArea.Width, m_TextArea.Y + m_TextArea.Height)
-        secondDist = CSng(PointMath.dqr(secondLast, GetTarget()))
+        secondDist = CSng(PointMath.Distance(secondLast, GetTarget()))
         If secondDist < shortest Then
             m_CachedClosestPosition = secondLast
             shortest = secondDist
         End If
 
         secondLast = New Microsoft.Xna.Framework.Point(m_TextArea.X, m_TextArea.Y + m_TextArea.Height)
-        secondDist = CSng(PointMath.dqr(secondLast, GetTarget()))
+        secondDist = CSng(PointMath.Distance(secondLast, GetTarget()))
         If secondDist < shortest Then
             m_CachedClosestPosition = secondLast
             shortest = secondDist

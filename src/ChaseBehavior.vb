@@ -47,7 +47,7 @@ Friend NotInheritable Class ChaseBehavior
       If GetSector() Is Nothing Then
         actorsChk = World.fht.eva(GetCurrentRegion())
       Else
-        actorsChk = GetSector().asz.eva(GetCurrentRegion())
+        actorsChk = GetSector()._occupants.eva(GetCurrentRegion())
       End If
 
       Dim sphere As Single = Vortex.ComputeRadius(GetHealth(), _radius) * 0.25F
@@ -61,8 +61,8 @@ Friend NotInheritable Class ChaseBehavior
 
     Call MyBase.UpdateIdleMotion()
   End Sub
-  Protected Overrides Function __ndba4b5563ff399e3c41b412e() As Color
-    Return Definition.arh
+  Protected Overrides Function GetBaseColor() As Color
+    Return Definition._tint
   End Function
   Private Sub Persuade()
     ' The vortex receives the current health, so it must be spawned before health is set to zero.

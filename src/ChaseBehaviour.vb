@@ -27,7 +27,7 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
 
     Protected Overrides Sub UpdateIdleMotion()
         If _turret Is Nothing Then
-            apb(False, _linkedEntity)
+            TryFindPriorityTarget(False, _linkedEntity)
             If _linkedEntity Is Nothing AndAlso GetSector() Is Nothing Then
                 SeekNearestSector()
                 Exit Sub
@@ -37,18 +37,18 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
                 Chase()
                 Exit Sub
             End If
-            Select Case apg(_linkedEntity, False)
-                Case SpaceObject.MoveResult.enemy
-                    ' Inside a sphere of 1.25 times cje() around cjb(), the bot just thrusts
+            Select Case TrackTarget(_linkedEntity, False)
+                Case SpaceObject.MoveResult.TargetValid
+                    ' Inside a sphere of 1.25 times the gate's radius around it, the bot just thrusts
                     ' forward. Outside it, the bot chases.
-                    Dim ball As New BoundingSphere(GetSector().asx.cjb(), GetSector().asx.cje() * 1.25F)
+                    Dim ball As New BoundingSphere(GetSector()._mapField.GetPosition(), GetSector()._mapField.GetRadius() * 1.25F)
                     If ball.Contains(GetPosition()) = ContainmentType.Contains Then ThrustForward = 1.0F Else Chase()
                 Case Else : Patrol()
             End Select
 
 
         ElseIf _turret.IsAlive() Then
-            apb(True, _linkedEntity)
+            TryFindPriorityTarget(True, _linkedEntity)
             If _linkedEntity IsNot Nothing Then TryAttack()
         End If
         MyBase.UpdateIdleMotion()
@@ -76,7 +76,7 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
         Dim bulletSpeed As Single = GetForwardSpeed() + 512.0F
         Dim lifeTime As Single = 12
 
-        Projectile.Create(World, Me, GetPosition() + GetForwardVector() * (bulletSpeed + GetModelInstance().ckp().uf() * 2.0F),
+        Projectile.Create(World, Me, GetPosition() + GetForwardVector() * (bulletSpeed + GetModelInstance().GetBounds().GetWorldRadius() * 2.0F),
                GetForwardVector(), bulletSpeed, False, lifeTime)
         AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016150838))
         ' At least 40 post-updates pass between shots.

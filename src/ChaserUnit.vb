@@ -24,7 +24,7 @@ Friend NotInheritable Class ChaserUnit
     Private Sub New(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo, ByVal shooter As SpinningShooter)
         Initialize(gameWorld, location, SpawnData.SpawnKind26, spawn)
         ' Chosen once at creation and scaled by 2500.
-        _leadOffset = VectorMath.RandomUnitVector(World.Randomizer) * 2500.0F
+        _leadOffset = VectorMath.RandomDirection(World.Randomizer) * 2500.0F
         _shooter = shooter
     End Sub
 
@@ -56,7 +56,7 @@ Friend NotInheritable Class ChaserUnit
         If GetTarget() Is Nothing Then
             ' Without a shooter the linked entity is refreshed. A new one is searched for only
             ' when IsCurrentWorldIndex is true.
-            RefreshTarget(True, _linkedEntity)
+            TryFindPriorityTarget(True, _linkedEntity)
             If _linkedEntity Is Nothing Then
                 If IsCurrentWorldIndex() Then
                     TryFindTarget(True, _linkedEntity)

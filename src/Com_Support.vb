@@ -126,6 +126,35 @@ Partial Friend NotInheritable Class BillboardRenderer
 
         DrawPrimitive(world, view, pass)
     End Sub
+
+    ''' <summary>
+    ''' Selects the named technique, or the first one when the name is Nothing or the effect has no
+    ''' technique of that name, and gives back its first pass.
+    ''' </summary>
+    Private Sub SafeTechnique(ByVal technique As String, ByRef pass As Graphics.EffectPass)
+        Dim selected As Graphics.EffectTechnique = Nothing
+        If technique IsNot Nothing Then selected = effect.Techniques(technique)
+        If selected Is Nothing Then selected = effect.Techniques(0)
+        effect.CurrentTechnique = selected
+        pass = selected.Passes(0)
+    End Sub
+
+    ''' <summary>
+    ''' Draws the unit quad once with the camera's view and projection.
+    ''' </summary>
+    Private Sub DrawPrimitive(ByVal world As Matrix, ByVal camera As Camera2, ByVal pass As Graphics.EffectPass)
+        effect.World = world
+        effect.View = camera.View()
+        effect.Projection = camera.Projection()
+        device.VertexDeclaration = vd
+        device.Vertices(0).SetSource(vb, 0, Graphics.VertexPositionNormalTexture.SizeInBytes)
+        device.Indices = ib
+        effect.Begin()
+        pass.Begin()
+        device.DrawIndexedPrimitives(Graphics.PrimitiveType.TriangleList, 0, 0, 4, 0, 2)
+        pass.[End]()
+        effect.[End]()
+    End Sub
 End Class
 
 
@@ -328,7 +357,7 @@ Friend NotInheritable Class ParticleEmitter
         Else
             Dim item = pool.Acquire()
 
-            item.Value.Emit(_world, location, VectorMath.cct(_world.fij), speed, color, [loop], kind)
+            item.Value.Emit(_world, location, VectorMath.RandomDirection(_world.fij), speed, color, [loop], kind)
 
             Return item.Value
 
@@ -619,11 +648,11 @@ Friend NotInheritable Class AxisLabelScene
         MyBase.New(gwManager)
     End Sub
 
-    Friend Overrides Sub __n6f4e2381818d56eabd0522c3()
+    Friend Overrides Sub Initialize()
         SetState(New AxisLabelStep)
     End Sub
     Private Function AddItem(ByVal id As Integer) As StarSystem
-        Dim result = AddEntity(id.ToString(), 25000, VectorMath.cct(GetWorld().fij) * 100000.0F, 1500000, GetWorld().fix, True, id)
+        Dim result = AddEntity(id.ToString(), 25000, VectorMath.RandomDirection(GetWorld().fij) * 100000.0F, 1500000, GetWorld().fix, True, id)
         ' Links the new item to the entity named id - 1, so id 9 links to "8". That entity must
         ' already exist.
         Dim row = New Tether(GetEntity((id - 1).ToString()), result, Graphics.Color.White, 1024, 0)

@@ -38,7 +38,7 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
             SnapToPathTarget()
             Return
         End If
-        FindTarget(True, _linkedEntity)
+        TryFindPriorityTarget(True, _linkedEntity)
         If _linkedEntity Is Nothing Then
             If GetSector() Is Nothing Then
                 SeekNearestSector()
@@ -50,7 +50,7 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
         Dim inReach As Boolean = False
         ' When either side lacks a sector, no path is run and the target counts as reached.
         If GetSector() IsNot Nothing AndAlso _linkedEntity.GetSector() IsNot Nothing Then
-            If PathTo(_linkedEntity, False) = MoveResult.Reached Then
+            If TrackTarget(_linkedEntity, False) = MoveResult.TargetValid Then
                 inReach = True
             End If
         Else
@@ -87,7 +87,7 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
 
     Private Sub TryFire()
         ' Shots cost health, so one is fired only while health exceeds that cost.
-        If _fireCooldown <= 0 AndAlso _burstCooldown <= 0 AndAlso GetHealth() > SpawnData.SpawnKind11.FireCost AndAlso Vector3.DistanceSquared(GetPosition(), _linkedEntity.GetPosition()) <= GetFireRange() * GetFireRange() Then
+        If _fireCooldown <= 0 AndAlso _burstCooldown <= 0 AndAlso GetHealth() > SpawnData.SpawnKind11._maxHealth AndAlso Vector3.DistanceSquared(GetPosition(), _linkedEntity.GetPosition()) <= GetFireRange() * GetFireRange() Then
             Fire()
         End If
     End Sub
@@ -97,8 +97,8 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
         Dim lifetime As Single = 12.0F
         ' Spawned ahead by the speed plus twice the bounding radius, so the shot starts clear of
         ' this ship.
-        Projectile.Create(World, Me, GetPosition() + GetForwardVector() * (speed + GetModelInstance().GetBoundingShape().GetRadius() * 2.0F), GetForwardVector(), speed, False, lifetime)
-        AdjustHealth(-SpawnData.SpawnKind11.FireCost, StringResolver.Lookup(1016147408))
+        Projectile.Create(World, Me, GetPosition() + GetForwardVector() * (speed + GetModelInstance().GetBounds().GetRadius() * 2.0F), GetForwardVector(), speed, False, lifetime)
+        AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016147408))
         ' Shots come at ticks 0, 10 and 20. The third starts a 40-tick pause, so the next shot is
         ' at tick 60.
         _fireCooldown = 10

@@ -34,8 +34,8 @@ Friend NotInheritable Class DataSerializer
         WriteObject(o, config, node)
     End Sub
 
-    Protected Overrides Sub __na5a88ee30c69631ecaea0936()
-        MyBase.__na5a88ee30c69631ecaea0936()
+    Protected Overrides Sub OnBeginWrite()
+        MyBase.OnBeginWrite()
     End Sub
 
     Protected Overrides Sub OnEndWrite()

@@ -98,6 +98,43 @@ Public Class DebugDrawGame
         drawingHandlers = CType([Delegate].Remove(drawingHandlers, handler), DrawHandler)
     End Sub
 
+    ''' <summary>
+    ''' AddHandler and RemoveHandler on these events go through the Add and Remove methods above.
+    ''' </summary>
+    Public Custom Event ContentLoaded As ContentLoadedHandler
+        AddHandler(ByVal handler As ContentLoadedHandler)
+            AddContentLoaded(handler)
+        End AddHandler
+        RemoveHandler(ByVal handler As ContentLoadedHandler)
+            RemoveContentLoaded(handler)
+        End RemoveHandler
+        RaiseEvent()
+            If contentLoadedHandlers IsNot Nothing Then contentLoadedHandlers.Invoke()
+        End RaiseEvent
+    End Event
+    Public Custom Event Updating As UpdateHandler
+        AddHandler(ByVal handler As UpdateHandler)
+            AddUpdating(handler)
+        End AddHandler
+        RemoveHandler(ByVal handler As UpdateHandler)
+            RemoveUpdating(handler)
+        End RemoveHandler
+        RaiseEvent()
+            If updatingHandlers IsNot Nothing Then updatingHandlers.Invoke()
+        End RaiseEvent
+    End Event
+    Public Custom Event Drawing As DrawHandler
+        AddHandler(ByVal handler As DrawHandler)
+            AddDrawing(handler)
+        End AddHandler
+        RemoveHandler(ByVal handler As DrawHandler)
+            RemoveDrawing(handler)
+        End RemoveHandler
+        RaiseEvent()
+            If drawingHandlers IsNot Nothing Then drawingHandlers.Invoke()
+        End RaiseEvent
+    End Event
+
     Protected Overrides Sub LoadContent()
         ' Captured once, before any derived loading hook runs, so GetMainRenderTarget returns what
         ' was bound at load time even if hooks switch targets.

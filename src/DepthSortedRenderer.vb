@@ -41,7 +41,7 @@ Friend NotInheritable Class DepthSortedRenderer
         ' fixed order.
         _items.Sort()
         For index As Integer = 0 To _items.Count - 1
-            instanceQueue.Add(_items(index)._model, _items(index)._world, New Nullable(Of Color)(_items(index)._tint))
+            instanceQueue.Enqueue(_items(index)._model, _items(index)._world, New Nullable(Of Color)(_items(index)._tint))
             _items(index).Release()
         Next
         _items.Clear()

@@ -39,6 +39,9 @@ Friend NotInheritable Class EmitterConfig
     ''' Not set by the constructor; starts empty.
     ''' </summary>
     Friend Abilities As New List(Of AbilityController.Ability)
+    Friend Enum Tier
+        C
+    End Enum
 #End Region
 
     Friend Sub New(ByVal typeIndex As Integer, ByVal models As List(Of CEntityModel), ByVal tint As Color, ByVal minCount As Integer, ByVal maxCount As Integer, ByVal stepCount As Integer, ByVal maxHealth As Integer, ByVal isFixed As Boolean, ByVal isRepeating As Boolean, ByVal weight As Single, ByVal isHidden As Boolean, ByVal isLocked As Boolean, ByVal cost As Integer, ByVal range As Single, ByVal scale As Single, ByVal turnRate As Single, ByVal isEnabled As Boolean, ByVal isLooping As Boolean, ByVal tier As Tier, ByVal group As Integer, ByVal label As String)
@@ -107,15 +110,15 @@ Friend NotInheritable Class EmitterConfig
     Friend Function GetName() As String
         ' Name, description and hidden flag come from the resource at TypeID, not from _label or
         ' _isHidden.
-        Return AchievementData.Resources(TypeID).GetName()
+        Return AchievementData.Resources(TypeID).GetLabel()
     End Function
 
     Friend Function GetDescription() As String
-        Return AchievementData.Resources(TypeID).GetDescription()
+        Return AchievementData.Resources(TypeID).GetValue()
     End Function
 
     Friend Function IsHidden() As Boolean
-        Return AchievementData.Resources(TypeID).IsHidden()
+        Return Not AchievementData.Resources(TypeID).IsEnabled()
     End Function
 
 End Class

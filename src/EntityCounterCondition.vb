@@ -22,11 +22,11 @@ Partial Friend NotInheritable Class EntityCounterCondition : Inherits ScoreFilte
     Public Overrides Function IsMatch(ecc As CEntryData) As Boolean
         Select Case _kind
             Case ResourceRequirementKind.Active
-                Return ecc.entityCounters(_entityIndex).GetActiveAmount() >= _score
+                Return ecc.entityCounters(_entityIndex).GetHits() >= _score
             Case ResourceRequirementKind.Idle
-                Return ecc.entityCounters(_entityIndex).GetIdleAmount() >= _score
+                Return ecc.entityCounters(_entityIndex).GetMisses() >= _score
             Case ResourceRequirementKind.Total
-                Return ecc.entityCounters(_entityIndex).GetTotalAmount() >= _score
+                Return ecc.entityCounters(_entityIndex).GetEvictions() >= _score
             ' Any other kind throws rather than returning False.
             Case Else
                 Throw New Exception(StringResolver.Lookup(1016170232))
@@ -37,4 +37,14 @@ Partial Friend NotInheritable Class EntityCounterCondition : Inherits ScoreFilte
         Return _entityIndex
     End Function
 #End Region ' /Methods
+
+    ''' <summary>
+    ''' Which counter of the entity's CacheStatistics a condition tests: Active the hits, Idle the
+    ''' misses, Total the evictions.
+    ''' </summary>
+    Public Enum ResourceRequirementKind
+        Active
+        Idle
+        Total
+    End Enum
 End Class

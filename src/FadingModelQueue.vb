@@ -28,14 +28,14 @@ Friend NotInheritable Class FadingModelQueue
 
     Friend Sub AddEntities(entity As SpaceObject)
 
-        For i As Int32 = 0 To entity.GetDefinitionData().Meshes.Count - 1
+        For i As Int32 = 0 To entity.GetDefinitionData()._models.Count - 1
 
             Dim p As FadingModelEntry = PoolableObject.Create(Of FadingModelEntry)(New Object() {})
             ' The bounds are captured once, when the entry is added, and later only cull against
             ' the frustum.
-            p._bounds = entity.GetModelInstance().GetCollisionVolume().GetBoundingBox()
+            p._bounds = entity.GetModelInstance().GetShape().GetWorldBox()
             p._world = entity.GetWorldTransform()
-            p._model = entity.GetDefinitionData().Meshes(i)
+            p._model = entity.GetDefinitionData()._models(i)
             p._tint = entity.GetTintColor()
             p._age = 0
             ' Projectiles get 0.25 per Advance and are removed on the fifth call, at 1.25. Other

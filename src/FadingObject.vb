@@ -12,7 +12,7 @@ Friend Class FadingObject
 	Private m_AlphaStep As Single = 0.02F
 
 	Protected Sub New(config As EmitterConfig, maxHealth As Integer, hos_parent As Ship, layer As Integer, spawn As SpawnInfo)
-		Initialize(hos_parent.GetWorld().atr(), Microsoft.Xna.Framework.Vector3.Zero, config, spawn)
+		Initialize(hos_parent.GetWorld().GetOwner(), Microsoft.Xna.Framework.Vector3.Zero, config, spawn)
 
 		m_CurrentGoalLayer = layer
 		m_HostileParent = hos_parent
@@ -20,7 +20,7 @@ Friend Class FadingObject
 
 		SetHealth(GetMaxHealth(), StringResolver.Lookup(1016147083))
 
-		_offset = VectorMath.cct(RandomSource.fij) * 2500.0F
+		_offset = VectorMath.RandomDirection(World.fij) * 2500.0F
 		' Ensure our position and our target start in the same layer.
 		m_TargetArea = hos_parent.GetPerimeterPoint(layer, hos_parent.GetSliceCount())
 		SetPosition(m_TargetArea)
@@ -46,14 +46,14 @@ Friend Class FadingObject
 			End If
 
 			Dim targetPos As Microsoft.Xna.Framework.Vector3 = GetBasePosition()
-			Dim playerLayer As Integer = m_HostileParent.GetWorld().ath()
+			Dim playerLayer As Integer = m_HostileParent.GetWorld().GetLevel()
 			If GetPosition() <> targetPos AndAlso GetSector() IsNot Nothing Then
-				GetSector().aub(Nothing)
+				GetSector().DestroyByAttacker(Nothing)
 			End If
 
 			' Setting _fading stops this branch from running again, so the landing damage below is
 			' applied at most once.
-			If GetSector() Is Nothing OrElse GetSector().asx IsNot m_HostileParent Then
+			If GetSector() Is Nothing OrElse GetSector()._mapField IsNot m_HostileParent Then
 				_fading = True
 
 				' Transition just ended to an area we're on!
@@ -75,7 +75,7 @@ Friend Class FadingObject
 				If maxChance > 1.0F Then
 					maxChance = 1.0F
 				End If
-				Dim falseChance As Single = CSng(RandomSource.fij.NextDouble()) * (maxChance - chance) + chance
+				Dim falseChance As Single = CSng(World.fij.NextDouble()) * (maxChance - chance) + chance
 				' The roll is uniform in [chance, maxChance). For example, max health 1000 with a
 				' roll of 0.05 gives damage 50.
 				Dim damage As Integer = CInt(Math.Floor(GetMaxHealth() * falseChance))
@@ -96,7 +96,7 @@ Friend Class FadingObject
 
 	Protected Overrides Sub UpdateIdleMotion()
 		If _fading Then
-			apb(True, _target)
+			TryFindPriorityTarget(True, _target)
 			If _target Is Nothing Then
 
 				If IsCurrentWorldIndex() Then
@@ -117,9 +117,9 @@ Friend Class FadingObject
 		Return MyBase.HasMass()
 	End Function
 
-	Protected Overrides Function GetDrawColor() As Microsoft.Xna.Framework.Graphics.Color
+	Protected Overrides Function GetBaseColor() As Microsoft.Xna.Framework.Graphics.Color
 		If Not _fading Then
-			Dim tint As Microsoft.Xna.Framework.Graphics.Color = MyBase.GetDrawColor()
+			Dim tint As Microsoft.Xna.Framework.Graphics.Color = MyBase.GetBaseColor()
 			' Fading scales RGB and leaves the alpha channel alone. For example, R = 200 at alpha
 			' 0.5 becomes 100.
 			tint.R = CByte(Math.Floor(tint.R * m_CurrentAlpha))
@@ -127,7 +127,7 @@ Friend Class FadingObject
 			tint.B = CByte(Math.Floor(tint.B * m_CurrentAlpha))
 			Return tint
 		End If
-		Return MyBase.GetDrawColor()
+		Return MyBase.GetBaseColor()
 	End Function
 
 	Friend Function IsFading() As Boolean
@@ -142,7 +142,7 @@ Friend Class FadingObject
 
 	Protected Overrides Sub OnDeath()
 		If m_HostileParent.HasChildren() Then
-			m_HostileParent.GetWorld().aub(RandomSource.fjr())
+			m_HostileParent.GetWorld().DestroyByAttacker(World.fjr())
 		End If
 		MyBase.OnDeath()
 	End Sub
@@ -158,12 +158,12 @@ Friend Class FadingObject
 		If GetSector() Is Nothing Then
 			Return
 		End If
-		If (GetSector().atm(RandomSource.fix, SpawnData.SpawnKind05) > 0) Then
+		If (GetSector().CountOccupantsOfFaction(World.fix, SpawnData.SpawnKind05) > 0) Then
 			Return
 		End If
 		' About 1 chance in 2000 on each call.
-		If RandomSource.fij.NextDouble() < 0.0005000000237487257 Then
-			GetSector().aub(Nothing)
+		If World.fij.NextDouble() < 0.0005000000237487257 Then
+			GetSector().DestroyByAttacker(Nothing)
 		End If
 	End Sub
 End Class

@@ -62,4 +62,12 @@ Friend NotInheritable Class FreeCamera
 		Me.Orientation = value
 	End Sub
 
+	''' <summary>
+	''' Turns the camera, where it stands, to face target with its top toward up. Orientation
+	''' becomes the rotation of the camera's world matrix, the inverse of the look-at view.
+	''' </summary>
+	Public Sub LookAt(ByVal target As Vector3, ByVal up As Vector3)
+		Me.Orientation = Quaternion.CreateFromRotationMatrix(Matrix.Invert(Matrix.CreateLookAt(Me.Position2, target, up)))
+	End Sub
+
 End Class

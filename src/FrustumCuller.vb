@@ -106,7 +106,7 @@ Friend NotInheritable Class FrustumCuller
             Else
                 ' Without preserveOrder, opaque draws go straight to the instance queue and are
                 ' drawn by the DrawQueued call in FlushNearQueue.
-                renderDevice.Render(batch, world, tint)
+                renderDevice.Enqueue(batch, world, tint)
             End If
         End If
 
@@ -119,8 +119,8 @@ Friend NotInheritable Class FrustumCuller
     Friend Sub FlushNearQueue()
         If preserveOrder Then
             For i = 0 To opaqueCommands.Count - 1
-                renderDevice.Render(opaqueCommands(i).Instances, opaqueCommands(i).World, opaqueCommands(i).Tint)
-                ' Release runs only after this record's fields have been handed to Render.
+                renderDevice.Enqueue(opaqueCommands(i).Instances, opaqueCommands(i).World, opaqueCommands(i).Tint)
+                ' Release runs only after this record's fields have been handed to Enqueue.
                 opaqueCommands(i).Release()
             Next i
             opaqueCommands.Clear()
@@ -144,7 +144,7 @@ Friend NotInheritable Class FrustumCuller
         translucentCommands.Sort()
 
         For i = 0 To translucentCommands.Count - 1
-            renderDevice.Render(translucentCommands(i).Instances, translucentCommands(i).World, translucentCommands(i).Tint)
+            renderDevice.Enqueue(translucentCommands(i).Instances, translucentCommands(i).World, translucentCommands(i).Tint)
             ' A run of consecutive commands with the same layer is drawn in one call. For sorted
             ' layers 0.25, 0.25, 1.0 this makes two DrawQueued calls.
             If i = translucentCommands.Count - 1 OrElse translucentCommands(i).Layer <> translucentCommands(i + 1).Layer Then

@@ -48,7 +48,7 @@ Friend NotInheritable Class GamePadVibration
         ' replaced.
         Me._timer.Reset()
         Me._timer.SetInterval(duration)
-        Me._timer.__nae81a8c15ea6bcea2b0818a8()
+        Me._timer.Start()
     End Sub
 
     Public Function IsVibrating() As Boolean

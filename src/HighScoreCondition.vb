@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class HighScoreCondition
                 ' parallel with entityCounters and must be at least as long. Empty counters give
                 ' True.
                 For index As Integer = 0 To data.entityCounters.Length - 1
-                    If AchievementData.Resources(index).IsRequired() AndAlso data.entityCounters(index).GetValue() <= 0 Then
+                    If AchievementData.Resources(index).IsEnabled() AndAlso data.entityCounters(index).GetHits() <= 0 Then
                         Return False
                     End If
                 Next
@@ -86,4 +86,37 @@ Partial Friend NotInheritable Class HighScoreCondition
                 Throw New Exception(StringResolver.Lookup(1016170134))
         End Select
     End Function
+
+    ''' <summary>
+    ''' The statistic of a CEntryData that a condition tests; IsMatch says how each is compared.
+    ''' </summary>
+    Public Enum GlobalRequirementKind
+        GatesBuilt
+        BossDefeated
+        GatesDestroyed
+        ShotsFired
+        GameOver
+        PlayTimeAtLeast
+        PlayTimeAtMost
+        EnergyGiven
+        AllEntitiesEncountered
+        ScoreBelow
+        ScoreAtLeast
+        EnergyStolen
+        EntitiesDestroyed
+        EntitiesDestroyedByShooting
+        EntitiesDestroyedByDrainingEnergy
+        EntitiesDestroyedByOvercharging
+        EntitiesDestroyedByRamming
+        EntitiesDestroyedByVortexes
+        EntitiesDroppedOff
+        EntitiesEnslaved
+        EntitiesPickedUp
+        UseCarryingAsShield
+        MinionsBuilt
+        SuperShotsFired
+        WormholesEntered
+        VortexesBuilt
+        Won
+    End Enum
 End Class

@@ -24,8 +24,8 @@ Friend NotInheritable Class HighScoreTable
         End If
         ' The timestamp uses local time and the current culture's format.
         ret = ret & "<BR><FONT SIZE=1>Updated: " & DateTime.Now.ToString() & "</FONT>"
-        ' Three tables of the same entries, sorted by levels, score, and modes.
-        ret = ret & CHighScores.HTMLTable(entries, CHighScores.ESort.Levels, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.Score, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.Modes, True)
+        ' Three tables of the same entries, sorted by achievement points, score, and score per second.
+        ret = ret & CHighScores.HTMLTable(entries, CHighScores.ESort.achievementPoints, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.Score, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.scorePerSecond, True)
         Return ret
     End Function
     Public Function BuildDocument(ByVal topTitle As String) As String

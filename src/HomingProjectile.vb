@@ -12,19 +12,19 @@ Friend NotInheritable Class HomingProjectile
         Initialize(owner, pos, SpawnData.SpawnKind01, info)
 
         'Projectiles aim at an offset around the target.
-        If Me.GetSector() IsNot Nothing AndAlso Me.GetSector().otherBounds IsNot Nothing Then
-            ' The random direction is scaled by the bounds' shortest length, then Z is replaced
-            ' with 0.75 of that length. The parity of the next random number picks the sign.
-            Me.targetOffset = VectorMath.randomDirection(World.fxSeed) * GetSector().otherBounds.getMinLength()
+        If Me.GetSector() IsNot Nothing AndAlso Me.GetSector()._mapField IsNot Nothing Then
+            ' The random direction is scaled by the gate's radius, then Z is replaced
+            ' with 0.75 of that radius. The parity of the next random number picks the sign.
+            Me.targetOffset = VectorMath.RandomDirection(World.fxSeed) * GetSector()._mapField.GetRadius()
             If World.fxSeed.Next() Mod 2 = 0 Then
-                Me.targetOffset.Z = GetSector().otherBounds.getMinLength() * 0.75F
+                Me.targetOffset.Z = GetSector()._mapField.GetRadius() * 0.75F
             Else
-                Me.targetOffset.Z = GetSector().otherBounds.getMinLength() * 0.75F * -1.0F
+                Me.targetOffset.Z = GetSector()._mapField.GetRadius() * 0.75F * -1.0F
             End If
 
         Else
-            ' Without sector bounds the offset radius is a fixed 1024.
-            Me.targetOffset = VectorMath.randomDirection(World.fxSeed) * 1024
+            ' Without a gate the offset radius is a fixed 1024.
+            Me.targetOffset = VectorMath.RandomDirection(World.fxSeed) * 1024
         End If
 	End Sub
 	Friend Shared Function Create(owner As World, pos As Vector3, info As SpawnInfo) As HomingProjectile
@@ -41,13 +41,13 @@ Friend NotInheritable Class HomingProjectile
 			spin -= 6.28F
 		End If
 
-		If GetSector() IsNot Nothing AndAlso GetSector().otherBounds IsNot Nothing Then
+		If GetSector() IsNot Nothing AndAlso GetSector()._mapField IsNot Nothing Then
 
-			Dim potentials = GetSector().encounter.generateListOfCreaturesSharingMyAlignment( GetCurrentRegion() )
+			Dim potentials = GetSector()._occupants.generateListOfCreaturesSharingMyAlignment( GetCurrentRegion() )
 			Dim indx As Integer = 0
 			For indx = 0 To potentials.Count - 1
 				'if the creature touching
-				If Vector3.DistanceSquared( GetPosition(), potentials( indx ).GetPosition() ) < Me.GetModelInstance().getCircle().getRadiusSquared() * 2.0F * Me.GetModelInstance().getCircle().getRadiusSquared() * 2.0F Then
+				If Vector3.DistanceSquared( GetPosition(), potentials( indx ).GetPosition() ) < Me.GetModelInstance().GetBounds().GetWorldRadius() * 2.0F * Me.GetModelInstance().GetBounds().GetWorldRadius() * 2.0F Then
 					'HIT!
 					MoveToward( potentials( indx ).GetPosition() )
 					Exit For
@@ -58,7 +58,7 @@ Friend NotInheritable Class HomingProjectile
 			' list.
 			If indx >= potentials.Count Then
 				'was not next to anyone.
-				MoveToward( GetSector().otherBounds.getOrigin() + targetOffset )
+				MoveToward( GetSector()._mapField.GetPosition() + targetOffset )
 			End If
 
 		Else
@@ -75,7 +75,7 @@ Friend NotInheritable Class HomingProjectile
         Else
             ' Every segment except 0 gets an extra spin on all three axes, applied before the draw
             ' transform.
-            MyBase.__ncbe9a16e6101c1fa1f93316a( subObj, Matrix.CreateFromYawPitchRoll( spin, spin, spin ) * GetDrawTransform(), worldView )
+            MyBase.DrawPart( subObj, Matrix.CreateFromYawPitchRoll( spin, spin, spin ) * GetDrawTransform(), worldView )
         End If
 	End Sub
 End Class

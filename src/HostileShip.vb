@@ -53,11 +53,11 @@ Friend NotInheritable Class HostileShip
 
 		Me._targetSystem = Nothing
 
-		If Me.World.Systems.GetCount() = 0 Then Return Nothing
+		If Me.World.Systems.Count() = 0 Then Return Nothing
 
 		Dim nearestDistance As Single = Single.MaxValue
 		Dim i As Integer
-		For i = Me.World.Systems.FirstIndex() To Me.World.Systems.LastIndex()
+		For i = Me.World.Systems.GetFirstIndex() To Me.World.Systems.GetLastIndex()
 			If Me.World.Systems.GetAt(i) Is Nothing = False Then
 				Dim distance As Single = Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.World.Systems.GetAt(i).GetPosition())
 				If distance < nearestDistance Then
@@ -145,7 +145,7 @@ Friend NotInheritable Class HostileShip
 
 				If count > 4 Then
 					Dim j As Integer
-					For j = Me.World.Systems.FirstIndex() To Me.World.Systems.LastIndex()
+					For j = Me.World.Systems.GetFirstIndex() To Me.World.Systems.GetLastIndex()
 						If Me.World.Systems.GetAt(j) Is Nothing = False AndAlso Me.CanCapture(Me.World.Systems.GetAt(j)) AndAlso Not Me.World.Systems.GetAt(j).HasOccupantOfFaction(Me.GetCurrentRegion(), SpawnData.SpawnKind05) AndAlso Me.TryHeadToSector(Me.World.Systems.GetAt(j)) Then
 							Me._targetSystem = Me.World.Systems.GetAt(j)
 							Exit Sub
@@ -224,12 +224,12 @@ Friend NotInheritable Class HostileShip
 	Private Function TryAct() As Boolean
 		' The ship does nothing while within twice the map field radius, or within 4 tether radii
 		' of any anchor in the sector. Distances are squared, so 16 is 4².
-		If Not Me.GetSector()._mapField Is Nothing AndAlso Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.GetSector()._mapField.GetCenter()) <= Me.GetSector()._mapField.GetRadius() * Me.GetSector()._mapField.GetRadius() * 2.0F * 2.0F Then
+		If Not Me.GetSector()._mapField Is Nothing AndAlso Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.GetSector()._mapField.GetPosition()) <= Me.GetSector()._mapField.GetRadius() * Me.GetSector()._mapField.GetRadius() * 2.0F * 2.0F Then
 			Return False
 		End If
 
 		Dim index As Integer
-		For index = Me.GetSector()._components.FirstIndex() To Me.GetSector()._components.LastIndex()
+		For index = Me.GetSector()._components.GetFirstIndex() To Me.GetSector()._components.GetLastIndex()
 			If Not Me.GetSector()._components.GetAt(index) Is Nothing AndAlso Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetSector()._components.GetAt(index).GetPosition(), Me.GetPosition()) <= Me.GetSector()._components.GetAt(index).GetTether().Radius * Me.GetSector()._components.GetAt(index).GetTether().Radius * 16.0F Then Return False
 		Next
 

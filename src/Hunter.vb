@@ -96,7 +96,7 @@ Friend NotInheritable Class Hunter
                         ' truncated; 1300 units gives 2.
                         arcLength = CInt(Fix(Vector3.Distance(GetPosition(), _partner.GetPosition()) / 512.0F))
                     End If
-                    Dim start As Vector3 = BoundingBoxHelper.RandomPointInside(World.Random, GetModelInstance().GetBox().GetBoundingBox())
+                    Dim start As Vector3 = BoundingBoxHelper.RandomPointInside(World.Random, GetModelInstance().GetShape().GetWorldBox())
                     World.Effects.AddLightning(start, VectorMath.Direction(GetPosition(), _partner.GetPosition()), 512.0F, ColorHelper.RandomColor(World.Random), True, arcLength)
                 End If
             Next
@@ -139,11 +139,11 @@ Friend NotInheritable Class Hunter
         If Vector3.DistanceSquared(GetPosition(), GetSector().GetPosition()) > (GetSector().GetMinSize() * 0.7F) ^ 2 Then
             Return False
         End If
-        If GetSector()._mapField IsNot Nothing AndAlso Vector3.DistanceSquared(GetPosition(), GetSector()._mapField.GetCenter()) < GetSector()._mapField.GetRadius() * GetSector()._mapField.GetRadius() Then
+        If GetSector()._mapField IsNot Nothing AndAlso Vector3.DistanceSquared(GetPosition(), GetSector()._mapField.GetPosition()) < GetSector()._mapField.GetRadius() * GetSector()._mapField.GetRadius() Then
             Return False
         End If
         For index As Integer = GetSector()._components.GetFirstIndex() To GetSector()._components.GetLastIndex()
-            If GetSector()._components.GetItem(index) IsNot Nothing AndAlso Vector3.DistanceSquared(GetPosition(), GetSector()._components.GetItem(index).GetCenter()) <= GetSector()._components.GetItem(index).GetTether().Radius * GetSector()._components.GetItem(index).GetTether().Radius Then
+            If GetSector()._components.GetAt(index) IsNot Nothing AndAlso Vector3.DistanceSquared(GetPosition(), GetSector()._components.GetAt(index).GetPosition()) <= GetSector()._components.GetAt(index).GetTether().Radius * GetSector()._components.GetAt(index).GetTether().Radius Then
                 Return False
             End If
         Next
@@ -161,17 +161,17 @@ Friend NotInheritable Class Hunter
         ' If this sector already has a component leading in that direction, no partner is sought
         ' that way.
         For index As Integer = GetSector()._components.GetFirstIndex() To GetSector()._components.GetLastIndex()
-            If GetSector()._components.GetItem(index) IsNot Nothing AndAlso IsInDirection(direction, GetSector()._components.GetItem(index).GetDestination().GetStarSystem().GetLevel()) Then
+            If GetSector()._components.GetAt(index) IsNot Nothing AndAlso IsInDirection(direction, GetSector()._components.GetAt(index).GetOtherAnchor().GetSite().GetLevel()) Then
                 Return Nothing
             End If
         Next
 
         Dim best As StarSystem = Nothing
         For index As Integer = World.Systems.GetFirstIndex() To World.Systems.GetLastIndex()
-            If World.Systems.GetItem(index) IsNot Nothing AndAlso World.Systems.GetItem(index) IsNot GetSector() AndAlso IsInDirection(direction, World.Systems.GetItem(index).GetLevel()) Then
+            If World.Systems.GetAt(index) IsNot Nothing AndAlso World.Systems.GetAt(index) IsNot GetSector() AndAlso IsInDirection(direction, World.Systems.GetAt(index).GetLevel()) Then
                 ' The closest level wins, and on a tie the first one found is kept.
-                If best Is Nothing OrElse Math.Abs(World.Systems.GetItem(index).GetLevel() - GetSector().GetLevel()) < Math.Abs(GetSector().GetLevel() - best.GetLevel()) Then
-                    best = World.Systems.GetItem(index)
+                If best Is Nothing OrElse Math.Abs(World.Systems.GetAt(index).GetLevel() - GetSector().GetLevel()) < Math.Abs(GetSector().GetLevel() - best.GetLevel()) Then
+                    best = World.Systems.GetAt(index)
                 End If
             End If
         Next
@@ -202,9 +202,9 @@ Friend NotInheritable Class Hunter
         If segment = 0 Then
             ' Segment 0 spins about Z on the world transform. The other segments spin about Y,
             ' then Z, on the draw transform.
-            DrawWithTransform(0, Matrix.CreateRotationZ(_spin) * GetWorldTransform(), culler)
+            DrawPart(0, Matrix.CreateRotationZ(_spin) * GetWorldTransform(), culler)
             Return
         End If
-        DrawWithTransform(segment, Matrix.CreateRotationY(_spin) * Matrix.CreateRotationZ(_spin) * GetDrawTransform(), culler)
+        DrawPart(segment, Matrix.CreateRotationY(_spin) * Matrix.CreateRotationZ(_spin) * GetDrawTransform(), culler)
     End Sub
 End Class

@@ -20,7 +20,7 @@ Friend NotInheritable Class InfoPanel
     Protected Overrides Sub OnSelect()
         MyBase.OnSelect()
         If ClampSelectedIndex() = _options.Count - 1 Then
-            _input.GetSceneController().SetMode(SceneController.Mode.MainMenu)
+            _input.GetSceneController().SetMode(SceneController.Mode.Root)
         End If
     End Sub
 End Class

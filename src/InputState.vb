@@ -53,7 +53,7 @@ Public NotInheritable Class InputState
         ' Only one keyboard is tracked, so GetKeyboard with any index other than 0 throws
         ' IndexOutOfRangeException.
         _keyboards(0).Update(Microsoft.Xna.Framework.Input.Keyboard.GetState())
-        Mouse.exn(Microsoft.Xna.Framework.Input.Mouse.GetState())
+        Mouse.Update(Microsoft.Xna.Framework.Input.Mouse.GetState())
     End Sub
 
     Private Sub OnGameUpdating()

@@ -55,6 +55,15 @@ Partial Public NotInheritable Class InstanceQueue
     End Sub
 
     ''' <summary>
+    ''' The array doubles when full. A slot's old entry is replaced, and the new one has no depth.
+    ''' </summary>
+    Public Sub Enqueue(ByVal material As InstancingBatch, ByVal transform As Matrix, ByVal tint As Color?)
+        If _count = _instances.Length Then Array.Resize(_instances, _instances.Length * 2)
+        _instances(_count) = New QueuedInstance(material, transform, tint, Nothing)
+        _count += 1
+    End Sub
+
+    ''' <summary>
     ''' Only the count is reset. Old entries stay in the array until they are overwritten.
     ''' </summary>
     Public Sub Clear()

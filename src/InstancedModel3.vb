@@ -37,7 +37,7 @@ Friend NotInheritable Class InstancedModel3
 
         For i = 0 To subsets.Count - 1
             ' Bounds merge every part's box; with zero parts they stay the default zero box.
-            If i = 0 Then _bounds = subsets(i).dnp() Else _bounds = BoundingBox.CreateMerged(_bounds, subsets(i).dnp())
+            If i = 0 Then _bounds = subsets(i).CalculateBounds() Else _bounds = BoundingBox.CreateMerged(_bounds, subsets(i).CalculateBounds())
         Next
     End Sub
 
@@ -58,7 +58,7 @@ Friend NotInheritable Class InstancedModel3
     Public Sub SetMode(ByVal policy As InstancingPolicy)
         mathod = policy
         For Each subset In subsets
-            subset.dnd(policy)
+            subset.SetInstancingMode(policy)
         Next
     End Sub
 
@@ -71,7 +71,7 @@ Friend NotInheritable Class InstancedModel3
         If instances.Count = 0 Then Return
 
         For i = 0 To subsets.Count - 1
-            subsets(i).dnj(mathod, instances, view, projection, lightIntensity, lightDirection, ambient, diffuse)
+            subsets(i).Draw(mathod, instances, view, projection, lightIntensity, lightDirection, ambient, diffuse)
         Next
     End Sub
 

@@ -101,7 +101,7 @@ Friend NotInheritable Class InstancedSpriteRenderer
         ''' SetPosition, because the setters write into _batch._vertices(_index). Configure runs
         ''' last, so overrides see the defaults of white and scale 64.
         ''' </summary>
-        Protected NotOverridable Overrides Sub Initialize(ByRef succeeded As Boolean, ByVal ParamArray args As Object())
+        Protected NotOverridable Overrides Sub Initialize(ByRef succeeded As Boolean, ByVal args As Object())
             _batch = DirectCast(args(0), TextureBatch)
             _index = DirectCast(args(1), Integer)
             SetPosition(DirectCast(args(2), Vector3))

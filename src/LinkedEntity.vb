@@ -10,11 +10,11 @@ Friend Class LinkedEntity
     End Function
 
     ''' <summary>
-    ''' Passing Nothing clears the link without calling aoz.
+    ''' Passing Nothing clears the link without calling ValidateTarget.
     ''' </summary>
     Friend Sub SetLinkedEntity(ByVal Entity As SpaceObject)
         If Entity IsNot Nothing Then
-            aoz(Entity)
+            ValidateTarget(Entity)
             If Entity Is Nothing Then Return
         End If
         _linkedEntity = Entity

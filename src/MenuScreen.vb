@@ -38,7 +38,7 @@ Friend Class MenuScreen
             If _selectedIndex >= _options.Count Then _selectedIndex = 0
         Else
             If _input.IsConfirmPressed(False) Then OnSelect() : Exit Sub
-            If _input.IsBackPressed Then _input.GetSceneController.SetMode(SceneController.Mode.MainMenu)
+            If _input.IsBackPressed Then _input.GetSceneController.SetMode(SceneController.Mode.Root)
         End If
     End Sub
 

@@ -13,7 +13,7 @@ Friend NotInheritable Class MoveOrder
     Private Shared knownValues As New ObjectPool2(Of MoveOrder)
 
     Friend Shared Function CreateFromPosition(ByVal owner As SpaceObject, ByVal destination As Vector3) As MoveOrder
-        Dim order As MoveOrder = knownValues.dqx()
+        Dim order As MoveOrder = knownValues.Add()
         order._owner = owner
         order._VectorDestination = destination
         order._PointerDestination = Nothing
@@ -22,7 +22,7 @@ Friend NotInheritable Class MoveOrder
     End Function
 
     Friend Shared Function CreateFromTarget(ByVal owner As SpaceObject, ByVal target As SpaceObject) As MoveOrder
-        Dim order As MoveOrder = knownValues.dqx()
+        Dim order As MoveOrder = knownValues.Add()
         order._owner = owner
         order._VectorDestination = Vector3.Zero
         order._PointerDestination = target
@@ -35,7 +35,7 @@ Friend NotInheritable Class MoveOrder
     ''' object to another owner.
     ''' </summary>
     Friend Sub Release()
-        knownValues.dqy(Me)
+        knownValues.Remove(Me)
         _empty = True
     End Sub
 

@@ -24,7 +24,7 @@ Friend NotInheritable Class OrbitalEffect
         Initialize(gameWorld, location, SpawnData.SpawnKind09, spawn)
         ' The offset is picked once at creation and scaled by 1000, so each effect keeps its own
         ' approach offset.
-        _leadOffset = VectorMath.RandomUnitVector(World.Randomizer) * 1000.0F
+        _leadOffset = VectorMath.RandomDirection(World.Randomizer) * 1000.0F
     End Sub
 
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo) As OrbitalEffect
@@ -39,9 +39,9 @@ Friend NotInheritable Class OrbitalEffect
 #Region "SpaceObject Overrides"
 
     Protected Overrides Sub UpdateIdleMotion()
-        ' Seeking happens only while the target reports Tracking, and the spin continues either
+        ' Seeking happens only while the target reports TargetValid, and the spin continues either
         ' way.
-        If CheckTarget(_linkedEntity, False) = MoveResult.Tracking Then
+        If TrackTarget(_linkedEntity, False) = MoveResult.TargetValid Then
             SeekWithLead(_linkedEntity.GetPosition(), _leadOffset)
         End If
 
@@ -58,9 +58,9 @@ Friend NotInheritable Class OrbitalEffect
         'Both parts turn in opposite directions
         Select Case index
             Case 0
-                MyBase.DrawSegmentWithMatrix(index, Matrix.CreateRotationZ(_spin) * GetDrawTransform(), culler)
+                MyBase.DrawPart(index, Matrix.CreateRotationZ(_spin) * GetDrawTransform(), culler)
             Case 1
-                MyBase.DrawSegmentWithMatrix(index, Matrix.CreateRotationZ(-_spin) * GetDrawTransform(), culler)
+                MyBase.DrawPart(index, Matrix.CreateRotationZ(-_spin) * GetDrawTransform(), culler)
         End Select
     End Sub
 

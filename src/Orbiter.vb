@@ -155,7 +155,7 @@ Friend NotInheritable Class Orbiter
             Return
         End If
         ' Models other than 0 spin about their local Y axis before the world transform is applied.
-        DrawModelData(ModelIndex, Matrix.CreateRotationY(RotationAddition) * GetDrawTransform(), Batch)
+        DrawPart(ModelIndex, Matrix.CreateRotationY(RotationAddition) * GetDrawTransform(), Batch)
     End Sub
 
     Protected Overrides Sub OnDeath()
@@ -198,7 +198,7 @@ Friend NotInheritable Class Orbiter
             RagdollBeamVectors = beamVectors
         End Sub
 
-        Protected Overrides Sub Initialize(ByRef Forced As Boolean, ByVal ParamArray args() As Object)
+        Protected Overrides Sub Initialize(ByRef Forced As Boolean, ByVal args() As Object)
             ' _owner must be set before UpdateModelPositions, which reads its transform.
             _owner = DirectCast(args(0), Global.Orbiter)
             MyBase.Initialize(Forced, args)
@@ -263,7 +263,7 @@ Friend NotInheritable Class Orbiter
             Public Overrides Sub Tick()
                 MyBase.Tick()
 
-                Dim distanceTo As Single = VectorMath.Distance(GetPosition(), MyRagdoll._points(RagdollMirrors))
+                Dim distanceTo As Single = Vector3.Distance(GetPosition(), MyRagdoll._points(RagdollMirrors))
                 ' Counts as arrived within 10% of the owner's bounding radius. It then snaps to
                 ' the corner and steps to a neighbouring corner, either way with equal chance,
                 ' wrapping at 0 and 3.

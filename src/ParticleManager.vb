@@ -24,9 +24,9 @@ Friend NotInheritable Class ParticleManager
         Dim entry = _pool.Acquire()
 
         ' The slot index is handed to the particle so it stays tied to its pool slot.
-        entry.bjz.AttachToTarget(_world, entry.GetIndex(), shapeRay, VectorMath.cct(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, target)
+        entry.Value.AttachToTarget(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, target)
 
-        Return entry.bjz
+        Return entry.Value
     End Function
 
     Friend Function AddParticle(ByVal shapeRay As Vector3, ByVal radius As Single, ByVal ColorString As Color, ByVal ParticleLifeSpan As Integer, ByVal config As EmitterConfig) As Seeker
@@ -36,9 +36,9 @@ Friend NotInheritable Class ParticleManager
 
         Dim entry = _pool.Acquire()
 
-        entry.bjz.Attach(_world, entry.GetIndex(), shapeRay, VectorMath.cct(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, config)
+        entry.Value.Attach(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, config)
 
-        Return entry.bjz
+        Return entry.Value
     End Function
 
 
@@ -54,9 +54,9 @@ Friend NotInheritable Class ParticleManager
 
         Dim entry = _pool.Acquire()
 
-        entry.bjz.Attach(_world, entry.GetIndex(), Position, Velocity, radius, owner, ColorString, ParticleLifeSpan, config)
+        entry.Value.Attach(_world, entry.GetIndex(), Position, Velocity, radius, owner, ColorString, ParticleLifeSpan, config)
 
-        Return entry.bjz
+        Return entry.Value
     End Function
 
     Friend Function AddTrail(ByVal Position As Vector3, ByVal Velocity As Vector3, ByVal radius As Single, ByVal owner As SpaceObject, ByVal ColorString As Color, ByVal ParticleLifeSpan As Integer, ByVal target As SpaceObject) As Seeker
@@ -70,17 +70,17 @@ Friend NotInheritable Class ParticleManager
 
         Dim entry = _pool.Acquire()
 
-        entry.bjz.AttachToTarget(_world, entry.GetIndex(), Position, Velocity, radius, owner, ColorString, ParticleLifeSpan, target)
+        entry.Value.AttachToTarget(_world, entry.GetIndex(), Position, Velocity, radius, owner, ColorString, ParticleLifeSpan, target)
 
-        Return entry.bjz
+        Return entry.Value
     End Function
 
     Friend Sub UpdateParticles()
         For Each node As ObjectPool(Of Seeker).Slot In _pool.GetSlots()
-            node.bjz.Update()
+            node.Value.Update()
 
             'Remove it from the list of in-use particles if it has expired
-            If node.bjz.IsActive() = False Then
+            If node.Value.IsActive() = False Then
                 _pool.Release(node)
             End If
         Next
@@ -89,7 +89,7 @@ Friend NotInheritable Class ParticleManager
     Friend Iterator Function GetParticles() As IEnumerable(Of Seeker)
         ' Yields the particle of each active slot.
         For Each node As ObjectPool(Of Seeker).Slot In _pool.GetSlots()
-            Yield node.bjz
+            Yield node.Value
         Next
     End Function
 
@@ -97,7 +97,7 @@ Friend NotInheritable Class ParticleManager
     Friend Sub ClearParticles()
         For Each node As ObjectPool(Of Seeker).Slot In _pool.GetSlots()
             'these are all the active slots in the pool.
-            node.bjz.Stop()
+            node.Value.Stop()
             _pool.Release(node)
         Next
         ' then reset the pool.

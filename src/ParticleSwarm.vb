@@ -4,14 +4,14 @@ Imports Microsoft.Xna.Framework.Content
 
 
 ''' <summary>
-''' Cloud of point sprites kept inside the spawn emitter's radius and drawn with additive blending.
+''' Cloud of point sprites kept inside the ship's radius and drawn with additive blending.
 ''' </summary>
 Friend NotInheritable Class ParticleSwarm
     Private vertField As VertexDeclaration
     Private vertBuffer As PointSpriteBatch.PointVertex()
     Private mTexture As Texture2D
     Private bPoint As Boolean
-    Private cSeg As SparkEmitter
+    Private cSeg As Ship
     Private rand As Random
     Private mEffect As Effect
     Private mPointEffect As Effect
@@ -22,7 +22,7 @@ Friend NotInheritable Class ParticleSwarm
     Private game As DebugDrawGame
     Private CellSize As Single = 512
 
-    Friend Sub New(ByVal _game As DebugDrawGame, ByVal text As Texture2D, ByVal pCount As Integer, ByVal pointSprite As Boolean, ByVal spawnCell As SparkEmitter)
+    Friend Sub New(ByVal _game As DebugDrawGame, ByVal text As Texture2D, ByVal pCount As Integer, ByVal pointSprite As Boolean, ByVal spawnCell As Ship)
         game = _game
         pContent = _game.Content
         gdM = _game.Graphics
@@ -79,7 +79,7 @@ Friend NotInheritable Class ParticleSwarm
         For n2 = 0 To vertBuffer.Length - 1 Step 1
             With vertBuffer(n2)
                 ' Jitter scaled by 16 on every call.
-                .Position = .Position + VectorMath.cct(rand) * 16.0F
+                .Position = .Position + VectorMath.RandomDirection(rand) * 16.0F
             End With
             ' Squared lengths avoid a square root. Points outside the radius are projected back
             ' onto the sphere surface.

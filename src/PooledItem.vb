@@ -9,8 +9,8 @@ Friend Class PooledItem(Of T As New)
 
     'Better performance
     Private Shared _invokeArgs(0) As Object
-    Public Shared Function Obtain(ByVal parameters_() As Object) As T
-        Dim newlogic_ As T = _pool.dqx
+    Public Shared Function Obtain(ByVal ParamArray parameters_() As Object) As T
+        Dim newlogic_ As T = _pool.Add()
 
         _invokeArgs(0) = parameters_
         _activateMethod.Invoke(newlogic_, _invokeArgs)
@@ -28,10 +28,10 @@ Friend Class PooledItem(Of T As New)
     Public Sub ReturnToPool()
         ' Searches the pool for this instance and calls Deactivated before removal. An instance
         ' that is not found raises an exception.
-        For i As Integer = 0 To _pool.drd - 1
-            If (_pool.dre(i).Equals(Me)) Then
+        For i As Integer = 0 To _pool.Count() - 1
+            If (_pool.Item(i).Equals(Me)) Then
                 Deactivated()
-                _pool.dqz(i)
+                _pool.RemoveAt(i)
                 Return
             End If
         Next

@@ -13,12 +13,12 @@ Friend NotInheritable Class Projectile
     End Sub
     Private Shared _pool As New ObjectPool2(Of Projectile)
     ''' <summary>
-    ''' A plain shot uses the same SpawnKind11.ark value for damage and for penetration, which
+    ''' A plain shot uses the same SpawnKind11._maxHealth value for damage and for penetration, which
     ''' GetMaxHealth returns.
     ''' </summary>
     Friend Shared Function Create(ByVal chealth_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
                                ByVal speed_ As Single, ByVal anchorheight_ As Boolean, ByVal chargeratio_ As Single) As Projectile
-        Return CreateHoming(chealth_, shooter_, pos_, dir_, SpawnData.SpawnKind11.ark, SpawnData.SpawnKind11.ark, speed_, anchorheight_, chargeratio_)
+        Return CreateHoming(chealth_, shooter_, pos_, dir_, SpawnData.SpawnKind11._maxHealth, SpawnData.SpawnKind11._maxHealth, speed_, anchorheight_, chargeratio_)
     End Function
 
     Friend Shared Function CreateHoming(ByVal chealth_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
@@ -31,7 +31,7 @@ Friend NotInheritable Class Projectile
             Return Nothing
         End If
 
-        Dim ret As Projectile = _pool.dqx
+        Dim ret As Projectile = _pool.Add()
 
         ret.Initialize(chealth_, pos_, SpawnData.SpawnKind11, shooter_.GetCurrentRegion)
         ret._penetration = penetration_
@@ -46,7 +46,7 @@ Friend NotInheritable Class Projectile
         ret._speed = speed_
 
         ret._shooter = shooter_
-        ret._trailColor = shooter_.GetDefinitionData.arh
+        ret._trailColor = shooter_.GetDefinitionData._tint
         ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016153066), shooter_.GetEmitter)
 
         ret._chargeRatio = chargeratio_
@@ -67,7 +67,7 @@ Friend NotInheritable Class Projectile
                     ' Objects of SpawnKind07 are cast to AnchoredPart and skipped once aligned.
                     ' Every other kind is always considered.
                     If (fo_.GetDefinitionData IsNot SpawnData.SpawnKind07 OrElse DirectCast(fo_, AnchoredPart).IsAligned = False) Then
-                        Dim dist_ As Single = VectorMath.ccx(ret.GetForwardVector, VectorMath.ccu(ret.GetPosition, fo_.GetPosition))
+                        Dim dist_ As Single = VectorMath.AngleBetween(ret.GetForwardVector, VectorMath.Direction(ret.GetPosition, fo_.GetPosition))
                         If (dist_ < checkdist) Then
                             checkdist = dist_
                             ret._homingTarget = fo_
@@ -106,7 +106,7 @@ Friend NotInheritable Class Projectile
     ''' Zero or negative bonus: zero keeps scale 1, and a negative value uses its absolute size.
     ''' </summary>
     Private Sub ApplyLengthScale(ByVal heightbonus_ As Single)
-        Dim scale_ As Single = GetDefinitionData.arg.GetMax.Z - GetDefinitionData.arg.GetMin.Z
+        Dim scale_ As Single = GetDefinitionData.Bounds.GetMax.Z - GetDefinitionData.Bounds.GetMin.Z
 
         Dim height_ As Single
 
@@ -162,7 +162,7 @@ Friend NotInheritable Class Projectile
     End Sub
     'CONDITIONS
 
-    Protected Overrides Function __ndba4b5563ff399e3c41b412e() As Color
+    Protected Overrides Function GetBaseColor() As Color
         Return ApplyTint(_trailColor)
     End Function
 
@@ -238,7 +238,7 @@ Friend NotInheritable Class Projectile
         ' Checked after the base call so IsAlive reflects this hit. Only a PlayerShip shooter is
         ' credited.
         If (hurt_.IsAlive = False AndAlso TypeOf (_shooter) Is PlayerShip) Then
-            DirectCast(_shooter, PlayerShip).Record.AddEntitiesDestroyedByShooting(hurt_.GetDefinitionData.arx)
+            DirectCast(_shooter, PlayerShip).Record.AddEntitiesDestroyedByShooting(hurt_.GetDefinitionData.GetTypeIndex)
         End If
     End Sub
 
@@ -246,7 +246,7 @@ Friend NotInheritable Class Projectile
         MyBase.OnDeath()
         ' Skipped for destroyed shots so they are not put back in the pool.
         If (IsDestroyed = False) Then
-            _pool.dqy(Me)
+            _pool.Remove(Me)
         End If
     End Sub
 End Class

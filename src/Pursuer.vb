@@ -11,7 +11,7 @@ Friend NotInheritable Class Pursuer
     Private Sub New(ByVal owner As World, ByVal seg As Vector3, ByVal team As SpawnInfo, ByVal _target As SpaceObject)
         Initialize(owner, seg, SpawnData.SpawnKind27, team)
         Me._linkedEntity = _target
-        Me.mVelocity = VectorMath.cct(World.fij) * 2500.0F
+        Me.mVelocity = VectorMath.RandomDirection(World.fij) * 2500.0F
     End Sub
     Friend Shared Function Create(ByVal owner As World, ByVal seg As Vector3, ByVal team As SpawnInfo, ByVal _target As SpaceObject) As Pursuer
         ' Create can return Nothing, so callers must check the result.
@@ -21,7 +21,7 @@ Friend NotInheritable Class Pursuer
         Return New Pursuer(owner, seg, team, _target)
     End Function
     Protected Overrides Sub UpdateIdleMotion()
-        Me.apb(True, Me._linkedEntity)
+        Me.TryFindPriorityTarget(True, Me._linkedEntity)
         If Me._linkedEntity Is Nothing Then
             If Me.IsCurrentWorldIndex() Then
                 ' A new target is only searched for when IsCurrentWorldIndex holds.

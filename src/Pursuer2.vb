@@ -13,7 +13,7 @@ Friend NotInheritable Class Pursuer2
     Public Sub New()
     End Sub
 
-    Friend Sub Pursue(ByVal gameWorld As World, ByVal viewCamera As Camera)
+    Friend Sub Pursue(ByVal gameWorld As World, ByVal viewCamera As FreeCamera)
         ' A new target is picked when there is none, when it has died, or on a rare random roll
         ' (about 1 in 100,000 per call).
         If _target Is Nothing OrElse Not _target.IsAlive() OrElse gameWorld.Random.NextDouble() < 0.00001 Then
@@ -24,7 +24,7 @@ Friend NotInheritable Class Pursuer2
         End If
 
         If _target IsNot Nothing Then
-            Dim distanceSq As Single = Vector3.DistanceSquared(viewCamera.Position, _target.GetPosition())
+            Dim distanceSq As Single = Vector3.DistanceSquared(viewCamera.Position2, _target.GetPosition())
             ' 400000000 is 20000 squared. Within 20000 units the speed decays by 1% per call, and
             ' beyond that it grows by 1%.
             If distanceSq <= 400000000.0F Then
@@ -49,15 +49,15 @@ Friend NotInheritable Class Pursuer2
                 _speed = 256.0F
             End If
             If _speed > 0.0F Then
-                viewCamera.Position = viewCamera.Position + GetMoveDirection() * _speed
+                viewCamera.Position2 = viewCamera.Position2 + GetMoveDirection() * _speed
             End If
 
-            Dim direction As Vector3 = VectorMath.Direction(viewCamera.Position, _target.GetPosition())
+            Dim direction As Vector3 = VectorMath.Direction(viewCamera.Position2, _target.GetPosition())
             ' Movement turns at half the look rate (0.01 against 0.02).
             _moveRotation = RotationHelper.SlerpTowardDirection(_moveRotation, direction, 0.01F)
             _lookRotation = RotationHelper.SlerpTowardDirection(_lookRotation, direction, 0.02F)
-            viewCamera.LookAt(viewCamera.Position + GetLookDirection(), GetLookUp())
-            gameWorld.Listener.Position = viewCamera.Position
+            viewCamera.LookAt(viewCamera.Position2 + GetLookDirection(), GetLookUp())
+            gameWorld.Listener.Position = viewCamera.Position2
         End If
     End Sub
 

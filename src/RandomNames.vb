@@ -1,6 +1,17 @@
 Friend Module RandomNames
 
     ''' <summary>
+    ''' The first byte of each packet exchanged with the high-score server.
+    ''' </summary>
+    Public Enum MessageType As Byte
+        ES_HEADER
+        ES_CHALLENGE
+        ES_CONNECTED
+        ES_GETSCOREPLAYER
+        ES_GETSCORE
+    End Enum
+
+    ''' <summary>
     ''' Creates a list of random numbers based on a seed.
     ''' </summary>
     ''' <param name="seed">The identifier for this list of numbers.</param>

@@ -46,7 +46,7 @@ Friend Module RotationHelper
 	Public Function AngleBetween( q1 As Quaternion, q2 As Quaternion ) As Single
 		Dim forward1 = Vector3.TransformNormal( Vector3.Forward, Matrix.CreateFromQuaternion( q1 ) )
 		Dim forward2 = Vector3.TransformNormal( Vector3.Forward, Matrix.CreateFromQuaternion( q2 ) )
-		Return VectorMath.vectorAngle( forward1, forward2 )
+		Return VectorMath.AngleBetween( forward1, forward2 )
 	End Function
 
 	Public Function YawTangent( orientation As Quaternion ) As Single
@@ -108,7 +108,7 @@ Friend Module RotationHelper
 		Dim toOrigin = arcPlaneProjection( plane, [to] )
 		Dim orOrigin = arcPlaneProjection( plane, up )
 
-		Dim beta = VectorMath.vectorAngle( toOrigin, orOrigin )
+		Dim beta = VectorMath.AngleBetween( toOrigin, orOrigin )
 
 		If beta > increment Then
 			outTheta = beta
@@ -122,7 +122,7 @@ Friend Module RotationHelper
 			poss.Normalize()
 			orOrigin = arcPlaneProjection( plane, Vector3.TransformNormal( Vector3.Up, Matrix.CreateFromQuaternion( poss ) ) )
 
-			Dim gamma = VectorMath.vectorAngle( toOrigin, orOrigin )
+			Dim gamma = VectorMath.AngleBetween( toOrigin, orOrigin )
 
 			If gamma > beta Then outTheta = outTheta * -1
 

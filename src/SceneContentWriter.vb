@@ -3,15 +3,15 @@ Imports Microsoft.Xna.Framework.Content.Pipeline.Serialization.Compiler
 
 <ContentTypeWriterAttribute()>
 Friend NotInheritable Class SceneContentWriter
-    Inherits ContentTypeWriter(Of ProcessedModel)
+    Inherits ContentTypeWriter(Of MeshPartCollector)
 
     Public Sub New()
     End Sub
 
-    Protected Overrides Sub Write(ByVal output As ContentWriter, ByVal value As ProcessedModel)
+    Protected Overrides Sub Write(ByVal output As ContentWriter, ByVal value As MeshPartCollector)
         ' Serialization is handed to the model itself; what it writes must be what the reader
         ' named in GetRuntimeReader expects.
-        value.cdh(output)
+        value.Write2(output)
     End Sub
 
     ''' <summary>

@@ -347,7 +347,7 @@ Friend NotInheritable Class SceneController
             For keyValue As Keys = Keys.A To Keys.Z
                 If m_player.IsKeyPressed(keyValue) Then
                     ' Letters are added in upper case only while either Shift key is held down.
-                    m_playersName &= If(m_game.GetGame().GetInput().GetCurrent().Keyboard.IsKeyDown(Keys.LeftShift) OrElse m_game.GetGame().GetInput().GetCurrent().Keyboard.IsKeyDown(Keys.RightShift), keyValue.ToString().ToUpper(), keyValue.ToString().ToLower())
+                    m_playersName &= If(m_game.GetGame().GetInput().GetKeyboard()._currentState.IsKeyDown(Keys.LeftShift) OrElse m_game.GetGame().GetInput().GetKeyboard()._currentState.IsKeyDown(Keys.RightShift), keyValue.ToString().ToUpper(), keyValue.ToString().ToLower())
                     Exit For
                 End If
             Next

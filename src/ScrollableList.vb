@@ -37,15 +37,14 @@ Friend NotInheritable Class ScrollableList
         _selectionChanged = CType([Delegate].Remove(_selectionChanged, handler), SelectionChangedHandler)
     End Sub
 
-    Public Overrides Property Size() As Vector2
-        Get
-            Return MyBase.Size
-        End Get
-        Set(ByVal value As Vector2)
-            MyBase.Size = value
-            UpdateLayout()
-        End Set
-    End Property
+    Public Overrides Function Size() As Vector2
+        Return MyBase.Size()
+    End Function
+
+    Public Overrides Sub SetSize(ByVal value As Vector2)
+        MyBase.SetSize(value)
+        UpdateLayout()
+    End Sub
 
     Public Function GetItemHeight() As Integer
         Return _itemHeight
@@ -114,7 +113,7 @@ Friend NotInheritable Class ScrollableList
         _lastItems.AddRange(Items)
         If _children.GetCount() > 0 Then
             ' Selects the first child, which is the up button when the buttons are shown.
-            _children.GetItem(0).SetSelected(True)
+            _children.GetChild(0).SetSelected(True)
         End If
     End Sub
 

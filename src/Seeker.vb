@@ -1,5 +1,5 @@
 ''' <summary>
-''' A homing projectile whose position and color live in the World.fie.ehh(index) slot. World and
+''' A homing projectile whose position and color live in the World.fie.Vertices(index) slot. World and
 ''' index must be set before any getter or setter is used.
 ''' </summary>
 Friend NotInheritable Class Seeker
@@ -138,9 +138,9 @@ Friend NotInheritable Class Seeker
 
 
         Else
-            ' The heading eases 10% per update toward VectorMath.ccu from here to the target. The
+            ' The heading eases 10% per update toward VectorMath.Direction from here to the target. The
             ' color drifts 0.1% per update toward the target's tint.
-            acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.ccu( _
+            acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.Direction( _
                                                      GetPosition(), cEntityDisplay.GetPosition()), _
                                                      0.1F)
 
@@ -190,7 +190,7 @@ Friend NotInheritable Class Seeker
         If cEntityDisplay Is Nothing AndAlso contactImpulseCount <= 0 AndAlso tested = False Then
             ' A seeker without a target steers toward the origin. It ends once World.fid.egn
             ' returns True for its position.
-            acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.ccu( _
+            acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.Direction( _
                                                       GetPosition(), Microsoft.Xna.Framework.Vector3.Zero _
                                                       ), _
                   0.1F)
@@ -226,11 +226,11 @@ Friend NotInheritable Class Seeker
     End Sub
     Friend Function GetPosition() As Microsoft.Xna.Framework.Vector3
 
-        Return World.fie.ehh(index).ehy
+        Return World.fie.Vertices(index).Position
 
     End Function
     Friend Sub SetPosition(ByVal p As Microsoft.Xna.Framework.Vector3)
-        World.fie.ehh(index).ehy = p
+        World.fie.Vertices(index).Position = p
 
         ' The audio emitter follows the projectile.
         vparticleemitter.Position = p
@@ -259,17 +259,17 @@ Friend NotInheritable Class Seeker
         strength = value
 
         ' The slot value is always 64 plus strength, so Deactivate resets it to 64.
-        World.fie.ehh(index).eif(64 + strength)
+        World.fie.Vertices(index).SetSpriteSize(64 + strength)
 
     End Sub
 
     Private Function GetColor() As Microsoft.Xna.Framework.Graphics.Color
-        Return World.fie.ehh(index).ehz
+        Return World.fie.Vertices(index).Tint
 
     End Function
 
     Private Sub SetColor(ByVal clr As Microsoft.Xna.Framework.Graphics.Color)
-        World.fie.ehh(index).ehz = clr
+        World.fie.Vertices(index).Tint = clr
     End Sub
 
     Friend Function IsActive() As Boolean
@@ -298,7 +298,7 @@ Friend NotInheritable Class Seeker
         em.Position = GetPosition()
 
 
-        ExceptionReporter.Game.eha.cnz(StringResolver.Lookup(1016143956), em, 3000.0F, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.cnz(StringResolver.Lookup(1016143956), em, 3000.0F, New AudioParameter() {})
 
     End Sub
 

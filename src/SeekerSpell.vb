@@ -23,7 +23,7 @@ Friend NotInheritable Class SeekerSpell
             SeekNearestSector()
             Return
         End If
-        Select Case apg(_linkedEntity, False)
+        Select Case TrackTarget(_linkedEntity, False)
             Case SpaceObject.MoveResult.NoTarget, SpaceObject.MoveResult.TargetLost
                 Patrol()
             Case SpaceObject.MoveResult.TargetValid
@@ -43,7 +43,7 @@ Friend NotInheritable Class SeekerSpell
         Dim damage As Integer = GetHealth() \ 10
         For i As Integer = 0 To 9
             Projectile.CreateHoming(World, Me, GetPosition(), _
-                Vector3.Normalize(VectorMath.cct(World.fij) + VectorMath.ccu(GetPosition(), _linkedEntity.GetPosition())), _
+                Vector3.Normalize(VectorMath.RandomDirection(World.fij) + VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition())), _
                 damage, damage, 512.0F, False, 1.0F)
         Next
         ' Health is zeroed only after all ten shots exist.

@@ -56,7 +56,7 @@ Friend NotInheritable Class SeekerUnit
             ' Empty slots are skipped, and a system counts only when its region is the same
             ' instance as the unit's.
             For index As Integer = World.StarSystems.GetFirstIndex() To World.StarSystems.GetLastIndex()
-                If World.StarSystems.GetAt(index) IsNot Nothing AndAlso World.StarSystems.GetAt(index)._mapField.GetRegion() Is GetCurrentRegion() Then
+                If World.StarSystems.GetAt(index) IsNot Nothing AndAlso World.StarSystems.GetAt(index)._mapField.GetOwner() Is GetCurrentRegion() Then
                     systemCount += 1
                 End If
             Next
@@ -106,7 +106,7 @@ Friend NotInheritable Class SeekerUnit
                                 Dim playerIndex As Integer
                                 For playerIndex = 0 To players.Count - 1
                                     Dim player As PlayerShip = CType(players(playerIndex), PlayerShip)
-                                    If player.GetSector() Is World.StarSystems.GetAt(s) OrElse player.GetPathDefinition() IsNot Nothing AndAlso (player.GetPathDefinition().GetEndpoints()(0).GetStarSystem() Is World.StarSystems.GetAt(s) OrElse player.GetPathDefinition().GetEndpoints()(1).GetStarSystem() Is World.StarSystems.GetAt(s)) Then
+                                    If player.GetSector() Is World.StarSystems.GetAt(s) OrElse player.GetPathDefinition() IsNot Nothing AndAlso (player.GetPathDefinition().Anchors()(0).GetSite() Is World.StarSystems.GetAt(s) OrElse player.GetPathDefinition().Anchors()(1).GetSite() Is World.StarSystems.GetAt(s)) Then
                                         Exit For
                                     End If
                                 Next
@@ -145,7 +145,7 @@ Friend NotInheritable Class SeekerUnit
             MyBase.DrawSegment(index, culler)
             Return
         End If
-        MyBase.DrawSegmentWithMatrix(index, Matrix.CreateRotationY(_spin) * GetDrawTransform(), culler)
+        MyBase.DrawPart(index, Matrix.CreateRotationY(_spin) * GetDrawTransform(), culler)
     End Sub
 
 #End Region

@@ -17,7 +17,7 @@ Partial Friend NotInheritable Class Ship
     Private _strength As Integer
     Private _spawnInfo As SpawnInfo
     Private _emitterConfig As EmitterConfig
-    Private _trail As TrailEffect
+    Private _trail As ParticleSwarm
     Private _audioEmitter As AudioEmitter
     Private _engineSound As SoundHandle
     Private _hits As New CollisionTracker()
@@ -32,7 +32,7 @@ Partial Friend NotInheritable Class Ship
         ' Must follow the emitter creation above, because SetPosition also moves the audio
         ' emitter.
         SetPosition(aPosition)
-        _engineSound = ExceptionReporter.Game.eha.coa(StringResolver.Lookup(1016161349), _audioEmitter, New AudioParameter() {})
+        _engineSound = ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161349), _audioEmitter, New AudioParameter() {})
         _radius = aRadius
         _speed = aSpeed
         _direction = aDirection
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class Ship
     End Function
 
     Friend Sub CreateTrail(ByVal aGame As DebugDrawGame)
-        _trail = New TrailEffect(aGame, SparkEmitter.Texture, 200, True, Me)
+        _trail = New ParticleSwarm(aGame, SparkEmitter.Texture, 200, True, Me)
 
     End Sub
 
@@ -131,7 +131,7 @@ Partial Friend NotInheritable Class Ship
 
     Friend Sub Move()
         If _trail IsNot Nothing Then
-            _trail.eyq()
+            _trail.MoveParticles()
         End If
         If _speed > 0.0F Then
             SetPosition(GetPosition() + _direction * _speed)
@@ -141,22 +141,22 @@ Partial Friend NotInheritable Class Ship
             ' (-1, 0.5, 0).
             For attempt As Byte = 0 To 254
                 Dim bounced As Boolean = False
-                If _position.X + _radius > _system.GetNode().cko().GetWorldMax().X Then
+                If _position.X + _radius > _system.GetNode().GetShape().GetWorldMax().X Then
                     _direction = Vector3.Reflect(_direction, Vector3.Left)
                     bounced = True
-                ElseIf _position.X - _radius < _system.GetNode().cko().GetWorldMin().X Then
+                ElseIf _position.X - _radius < _system.GetNode().GetShape().GetWorldMin().X Then
                     _direction = Vector3.Reflect(_direction, Vector3.Right)
                     bounced = True
-                ElseIf _position.Y + _radius > _system.GetNode().cko().GetWorldMax().Y Then
+                ElseIf _position.Y + _radius > _system.GetNode().GetShape().GetWorldMax().Y Then
                     _direction = Vector3.Reflect(_direction, Vector3.Down)
                     bounced = True
-                ElseIf _position.Y - _radius < _system.GetNode().cko().GetWorldMin().Y Then
+                ElseIf _position.Y - _radius < _system.GetNode().GetShape().GetWorldMin().Y Then
                     _direction = Vector3.Reflect(_direction, Vector3.Up)
                     bounced = True
-                ElseIf _position.Z + _radius > _system.GetNode().cko().GetWorldMax().Z Then
+                ElseIf _position.Z + _radius > _system.GetNode().GetShape().GetWorldMax().Z Then
                     _direction = Vector3.Reflect(_direction, Vector3.Forward)
                     bounced = True
-                ElseIf _position.Z - _radius < _system.GetNode().cko().GetWorldMin().Z Then
+                ElseIf _position.Z - _radius < _system.GetNode().GetShape().GetWorldMin().Z Then
                     _direction = Vector3.Reflect(_direction, Vector3.Backward)
                     bounced = True
                 End If
@@ -174,7 +174,7 @@ Partial Friend NotInheritable Class Ship
             ' The trail is built on first render, not at construction.
             CreateTrail(aGame)
         End If
-        _trail.eyr(aCamera)
+        _trail.Draw(aCamera)
 
     End Sub
 
@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class Ship
             Return
         End If
         SpreadHealth(missing, aTarget)
-        ExceptionReporter.Game.eha.coa(StringResolver.Lookup(1016161367), aTarget.GetEmitter(), New AudioParameter() {})
+        ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161367), aTarget.GetEmitter(), New AudioParameter() {})
 
     End Sub
 
@@ -296,7 +296,7 @@ Partial Friend NotInheritable Class Ship
                 End If
             Next
             aTarget.ApplyDamage(aTarget.GetHealth() - aTarget.GetMaxHealth(), weakest, 64.0F, StringResolver.Lookup(1016161384))
-            ExceptionReporter.Game.eha.coa(StringResolver.Lookup(1016161392), aTarget.GetEmitter(), New AudioParameter() {})
+            ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161392), aTarget.GetEmitter(), New AudioParameter() {})
         End If
 
     End Sub
@@ -350,6 +350,13 @@ Partial Friend NotInheritable Class Ship
         Return result
 
     End Function
+
+    Friend Enum Corner
+        TopLeft
+        TopRight
+        BottomLeft
+        BottomRight
+    End Enum
 
     Friend Function GetCornerPosition(ByVal aCorner As Corner) As Vector3
         Dim selected As Corner = aCorner
@@ -427,14 +434,14 @@ Partial Friend NotInheritable Class Ship
         Friend Function WasRecentlyHit(ByVal aTarget As SpaceObject, ByVal aiFrame As Integer) As Boolean
             ' Walks backwards so removals skip no entries. Stale records for this target and
             ' records of dead targets are dropped along the way.
-            For i As Integer = _records.drd() - 1 To 0 Step -1
-                If _records.dre(i)._target Is aTarget Then
-                    If aiFrame - _records.dre(i)._frame <= 40 Then
+            For i As Integer = _records.Count() - 1 To 0 Step -1
+                If _records.Item(i)._target Is aTarget Then
+                    If aiFrame - _records.Item(i)._frame <= 40 Then
                         Return True
                     End If
-                    _records.dqz(i)
-                ElseIf Not _records.dre(i)._target.IsAlive() Then
-                    _records.dqz(i)
+                    _records.RemoveAt(i)
+                ElseIf Not _records.Item(i)._target.IsAlive() Then
+                    _records.RemoveAt(i)
                 End If
             Next
             Return False
@@ -442,7 +449,7 @@ Partial Friend NotInheritable Class Ship
         End Function
 
         Friend Sub RecordHit(ByVal aTarget As SpaceObject, ByVal aiFrame As Integer)
-            Dim record As HitRecord = _records.dqx()
+            Dim record As HitRecord = _records.Add()
             record._target = aTarget
             record._frame = aiFrame
 

@@ -105,7 +105,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       World = ownerWorld
       Definition = config
 
-      ModelInstance = BoundsTransform.CreateFromShape(Definition._shape)
+      ModelInstance = BoundsTransform.CreateFromShape(Definition.Bounds)
 
       _health = Definition._maxHealth
       Shields = config._step
@@ -114,7 +114,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       SetPosition(startPosition)
       SetScale(Vector3.One)
       UpdateSector(True)
-      If GetDefinitionData()._label IsNot Nothing AndAlso GetDefinitionData()._label.Length > 0 Then SoundCue = ExceptionReporter.Game.Sounds.Play(GetDefinitionData()._label, Emitter)
+      If GetDefinitionData()._label IsNot Nothing AndAlso GetDefinitionData()._label.Length > 0 Then SoundCue = ExceptionReporter.Game.Audio.Play(GetDefinitionData()._label, Emitter)
 
       ' Registration comes last, so SetCurrentRegion during setup does not call ChangeRegion on
       ' the entity list.
@@ -197,7 +197,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' The sound and OnDisabled fire only on the change from enabled to disabled.
       If Not IsDisabled Then
          If disabled Then
-            ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016144056), Emitter)
+            ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144056), Emitter)
             OnDisabled()
          End If
       End If
@@ -284,7 +284,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          World.Particles.Burst(GetPosition, 256, GetTintColor, False, 10)
       Next
 
-      ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016143956), Emitter)
+      ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016143956), Emitter)
       OnDeath()
       IsDestroyed = True
       OnRemoved()
@@ -470,7 +470,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       DrawPart(index, GetDrawTransform(), culler)
    End Sub
    Protected Overridable Sub DrawPart(ByVal index As Integer, ByVal transform As Matrix, ByVal culler As FrustumCuller)
-      IsVisible = culler.QueueSphere(ModelInstance.GetBounds.ToBoundingSphere(), Definition._models(index).GetModel().Effect, transform, GetTintColor(), False, HasPath())
+      IsVisible = culler.QueueSphere(ModelInstance.GetBounds.ToBoundingSphere(), Definition._models(index).GetModel().InstancingEffect, transform, GetTintColor(), False, HasPath())
    End Sub
    Protected Function GetRecoilOffset() As Matrix
       ' Shielded objects never shake. Unshielded ones jitter by up to 10 percent of their radius,
@@ -617,7 +617,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       Dim sector As StarSystem = GetSector()
       If sector Is Nothing OrElse sector._mapField Is Nothing Then Return False
 
-      If Vector3.DistanceSquared(GetPosition, sector._mapField.GetCenter) <= (GetModelInstance.GetBounds.GetWorldRadius + sector._mapField.GetRadius) * (GetModelInstance.GetBounds.GetWorldRadius + sector._mapField.GetRadius) Then
+      If Vector3.DistanceSquared(GetPosition, sector._mapField.GetPosition) <= (GetModelInstance.GetBounds.GetWorldRadius + sector._mapField.GetRadius) * (GetModelInstance.GetBounds.GetWorldRadius + sector._mapField.GetRadius) Then
          Return True
       End If
       Return False
@@ -698,7 +698,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
             If Not IsAlive() Then Exit Sub
          Next
          If Not TypeOf Me Is FadingObject OrElse DirectCast(Me, FadingObject).IsFading Then
-            If IsNearTarget() Then If GetModelInstance.GetShape.Intersects(GetSector._mapField.GetShape) Then GetSector._mapField.Absorb(Me)
+            If IsNearTarget() Then If GetModelInstance.GetShape.IntersectsOrientedBox(GetSector._mapField.GetFullBounds) Then GetSector._mapField.ShareHealth(Me)
          End If
 
          ' Anything beyond a million units on any axis is killed.
@@ -853,14 +853,14 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' The box test comes first, and if neither definition is hidden a box overlap is enough.
       ' Otherwise an exact shape test follows, using the unscaled variant when both are at unit
       ' scale.
-      If GetModelInstance.GetShape.GetBox.Intersects(other.GetModelInstance.GetShape.GetBox) Then
+      If GetModelInstance.GetShape.GetWorldBox.Intersects(other.GetModelInstance.GetShape.GetWorldBox) Then
          If Not GetDefinitionData._isHidden AndAlso Not other.GetDefinitionData._isHidden Then
             Return True
          Else
             If GetScale = Vector3.One AndAlso other.GetScale = Vector3.One Then
-               Return GetModelInstance.GetShape.IntersectsUnscaled(other.GetModelInstance.GetShape)
+               Return GetModelInstance.GetShape.SeparatingAxisTest(other.GetModelInstance.GetShape)
             Else
-               Return GetModelInstance.GetShape.Intersects(other.GetModelInstance.GetShape)
+               Return GetModelInstance.GetShape.IntersectsOrientedBox(other.GetModelInstance.GetShape)
             End If
          End If
       End If
@@ -1045,7 +1045,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       'Move towards our target
       If GetSector() Is Nothing Then Return False
       If GetSector._mapField Is Nothing Then Return False
-      MoveToward(GetSector._mapField.GetCenter)
+      MoveToward(GetSector._mapField.GetPosition)
       Return True
    End Function
    Protected Sub Turn(ByVal target As Vector3)
@@ -1087,7 +1087,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       If GetSector() IsNot Nothing Then Return True
       Dim closestDistance As Single = Single.MaxValue
       Dim closest As StarSystem = Nothing
-      For index As Integer = World.Sectors.FirstIndex To World.Sectors.LastIndex
+      For index As Integer = World.Sectors.GetFirstIndex To World.Sectors.GetLastIndex
          If World.Sectors.GetAt(index) IsNot Nothing Then
             Dim distance As Single = Vector3.DistanceSquared(GetPosition, World.Sectors.GetAt(index).GetPosition)
             If distance < closestDistance Then closestDistance = distance : closest = World.Sectors.GetAt(index)
@@ -1101,7 +1101,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    Protected Function TryHeadToSector(ByVal destination As StarSystem) As Boolean
       If GetPathRoute() IsNot Nothing Then SnapToPathTarget() : Return True
       ' Needs a current sector unless the object is already on a path.
-      For index As Integer = GetSector._components.FirstIndex To GetSector._components.LastIndex
+      For index As Integer = GetSector._components.GetFirstIndex To GetSector._components.GetLastIndex
          If GetSector._components.GetAt(index) IsNot Nothing Then
             If GetSector._components.GetAt(index).GetOtherAnchor.GetSite Is destination Then
                If Vector3.DistanceSquared(GetSector._components.GetAt(index).GetPosition, GetPosition) <= GetSector._components.GetAt(index).GetTether.Radius * GetSector._components.GetAt(index).GetTether.Radius Then
@@ -1155,6 +1155,80 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       'Returns the nearest character
       Return TryFindClosest(World.Unsectored.GetOpponents(GetCurrentRegion), target)
    End Function
+   ''' <summary>
+   ''' Drops a target that is no longer valid. With preferPlayers, the closest valid opposing player
+   ''' then replaces it. True only when a player was taken, so TryFindTarget goes on to the nearest
+   ''' search otherwise; a still valid target is kept either way.
+   ''' </summary>
+   Protected Function TryFindPriorityTarget(ByVal preferPlayers As Boolean, ByRef target As SpaceObject) As Boolean
+      ValidateTarget(target)
+      If Not preferPlayers Then Return False
+      Dim players As New List(Of SpaceObject)
+      For Each player As PlayerShip In World.Entities.GetByKind(Of PlayerShip)(SpawnData.SpawnKind02)
+         players.Add(player)
+      Next
+      Return TryFindClosest(players, target)
+   End Function
+   ''' <summary>
+   ''' Takes the closest valid candidate. With none, target is left as it was and False returned.
+   ''' </summary>
+   Protected Function TryFindClosest(ByVal candidates As IList(Of SpaceObject), ByRef target As SpaceObject) As Boolean
+      Dim closestDistance As Single = Single.MaxValue
+      Dim closest As SpaceObject = Nothing
+      For index As Integer = 0 To candidates.Count - 1
+         If IsTargetable(candidates(index)) Then
+            Dim distance As Single = Vector3.DistanceSquared(GetPosition, candidates(index).GetPosition)
+            If distance < closestDistance Then closest = candidates(index) : closestDistance = distance
+         End If
+      Next
+      If closest Is Nothing Then Return False
+      target = closest
+      Return True
+   End Function
+   ''' <summary>
+   ''' Clears target once it is dead, can no longer pair with this object (CanPairWith) or has no
+   ''' desirability left, so SpawnKind11 objects are never kept.
+   ''' </summary>
+   Protected Sub ValidateTarget(ByRef target As SpaceObject)
+      If target IsNot Nothing AndAlso Not IsTargetable(target) Then target = Nothing
+   End Sub
+   Private Function IsTargetable(ByVal other As SpaceObject) As Boolean
+      Return other.IsAlive() AndAlso CanPairWith(other) AndAlso GetDesirability(other) > 0
+   End Function
+
+   ''' <summary>
+   ''' Result of TrackTarget. TargetValid means the target shares this object's sector, or both
+   ''' have none; EnRoute means TrackTarget steered toward the target's sector on this call.
+   ''' </summary>
+   Friend Enum MoveResult
+      NoTarget
+      TargetLost
+      EnRoute
+      TargetValid
+   End Enum
+   ''' <summary>
+   ''' Keeps target valid and, when there is none, searches on this object's turn
+   ''' (IsCurrentWorldIndex). A target in another sector is reached through the tethers, as
+   ''' TryHeadToSector does; one that cannot be reached is dropped and reported as TargetLost.
+   ''' </summary>
+   Protected Function TrackTarget(ByRef target As SpaceObject, ByVal preferPlayers As Boolean) As MoveResult
+      If target IsNot Nothing Then
+         ValidateTarget(target)
+         If target Is Nothing Then Return MoveResult.TargetLost
+      ElseIf IsCurrentWorldIndex() Then
+         TryFindTarget(preferPlayers, target)
+      End If
+      If target Is Nothing Then Return MoveResult.NoTarget
+
+      If GetPathRoute() Is Nothing Then
+         If target.GetSector() Is GetSector() Then Return MoveResult.TargetValid
+         ' TryHeadToSector needs a current sector, so an unsectored object first seeks one.
+         If GetSector() Is Nothing Then SeekNearestSector() : Return MoveResult.EnRoute
+      End If
+      If TryHeadToSector(target.GetSector()) Then Return MoveResult.EnRoute
+      target = Nothing
+      Return MoveResult.TargetLost
+   End Function
 
    Friend Sub DamageFraction(ByVal fraction As Single, ByVal spread As Single, ByVal reason As String)
       ApplyDamage(CInt(Fix(GetHealth() * fraction)), Nothing, spread, reason)
@@ -1195,7 +1269,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' Only breakups of four or more pieces play this sound, through the limited player with
       ' 5000.
       If pieces >= 4 Then
-         ExceptionReporter.Game.Sounds.PlayLimited(StringResolver.Lookup(1016144230), Emitter, 5000)
+         ExceptionReporter.Game.Audio.PlayLimited(StringResolver.Lookup(1016144230), Emitter, 5000)
       End If
    End Sub
    Friend Function GetThrustForward() As Single
@@ -1229,10 +1303,10 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' Locks on only when the path cooldown has run out and the object is both within a tether's
       ' radius and touching its model.
       If GetSector() Is Nothing OrElse _pathCooldown > 0 Then Exit Sub
-      For index As Integer = GetSector._components.FirstIndex To GetSector._components.LastIndex
+      For index As Integer = GetSector._components.GetFirstIndex To GetSector._components.GetLastIndex
          If GetSector._components.GetAt(index) IsNot Nothing Then
             Dim distanceSq As Single = Vector3.DistanceSquared(Position, GetSector._components.GetAt(index).GetPosition)
-            If distanceSq < GetSector._components.GetAt(index).GetTether.Radius * GetSector._components.GetAt(index).GetTether.Radius AndAlso GetModelInstance.GetShape.Intersects(GetSector._components.GetAt(index).GetModel.GetShape) Then
+            If distanceSq < GetSector._components.GetAt(index).GetTether.Radius * GetSector._components.GetAt(index).GetTether.Radius AndAlso GetModelInstance.GetShape.IntersectsOrientedBox(GetSector._components.GetAt(index).GetModel.GetShape) Then
                AttachToPath(GetSector._components.GetAt(index)) : Exit Sub
             End If
          End If
@@ -1247,7 +1321,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' Advancing at once makes the next waypoint the first target, so the object faces along the
       ' path rather than at its own anchor.
       AdvanceWaypoint() : Dim heading As Vector3 = VectorMath.Direction(GetPosition(), CurrentPath.GetTether.Waypoints(_waypointIndex).Position) : SetOrientation(RotationHelper.RotationToward(heading)) : OnPathHeading(heading)
-      World.Particles.Ring(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016144240), Emitter)
+      World.Particles.Ring(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144240), Emitter)
       OnPathStarted()
       ' A towed object is released and attached to the same anchor, so it travels the path on its
       ' own.
@@ -1270,7 +1344,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' sector. It is set down two radii past the final waypoint along its facing.
       CurrentPath = Nothing
       SetPosition(route.GetTether.Waypoints(_waypointIndex).Position + GetForwardVector() * (GetModelInstance.GetBounds.GetWorldRadius * 2))
-      ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016144240), Emitter)
+      ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144240), Emitter)
       ' During the 200-frame shield cooldown, collisions push instead of dealing damage. The
       ' 40-frame path cooldown keeps TryLockNearest from locking on again at once.
       If GetDefinitionData IsNot SpawnData.SpawnKind11 Then ShieldCooldown = 200
@@ -1342,7 +1416,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       If other.GetCarrier Is Nothing Then
          _tethered = other : other._carrier = Me : other.GetPosition()
 
-         ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016144156), Emitter)
+         ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144156), Emitter)
 
          Return True
       Else
@@ -1352,7 +1426,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    Friend Sub Release(ByVal dropHere As Boolean)
       _tethered.ClearBonds()
       If _tethered Is Nothing Then
-         ExceptionReporter.Game.Sounds.Play(StringResolver.Lookup(1016144145), Emitter)
+         ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144145), Emitter)
       End If
       _tethered._carrier = Nothing
 

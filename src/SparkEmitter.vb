@@ -52,7 +52,7 @@ Friend NotInheritable Class SparkEmitter
             ' Next(0, 255) excludes 255, so burst channels span 0 to 254. Sparks use Next(256) and
             ' reach 255.
             Dim drawcolor_ As Color = New Color(CByte(_world.fij.Next(0, 255)), CByte(_world.fij.Next(0, 255)), CByte(_world.fij.Next(0, 255)))
-            _world.fig.bii(Vector3.Zero, Vector3.TransformNormal(Vector3.Up, Matrix.CreateRotationZ(6.28F * CSng(_world.fij.NextDouble))), _
+            _world.fig.EmitWithDrift(Vector3.Zero, Vector3.TransformNormal(Vector3.Up, Matrix.CreateRotationZ(6.28F * CSng(_world.fij.NextDouble))), _
                         _range * 0.33F, drawcolor_, False, 20)
             ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016165343), _emitter)
         End If
@@ -73,7 +73,7 @@ Friend NotInheritable Class SparkEmitter
         Public Overrides Sub Configure(ByVal parameters_() As Object)
             MyBase.Configure(parameters_)
             _emitter = DirectCast(parameters_(0), SparkEmitter)
-            _velocity = VectorMath.cct(GetRandom)
+            _velocity = VectorMath.RandomDirection(GetRandom)
 
             Restart()
         End Sub
@@ -91,13 +91,13 @@ Friend NotInheritable Class SparkEmitter
 
         'ROUTINE
         Private Sub StartWave()
-            _destination = VectorMath.cct(GetRandom) * _emitter.GetRadius
+            _destination = VectorMath.RandomDirection(GetRandom) * _emitter.GetRadius
             _mode = SparkMode.wave
         End Sub
         Private Sub StartSurface()
             ' Surface targets reach 1.33 times the radius with Z cut to 10%, keeping them near the
             ' Z = 0 plane.
-            _destination = VectorMath.cct(GetRandom) * _emitter.GetRadius * 1.33F
+            _destination = VectorMath.RandomDirection(GetRandom) * _emitter.GetRadius * 1.33F
             _destination.Z *= 0.1F
             _mode = SparkMode.surface
         End Sub
@@ -111,10 +111,10 @@ Friend NotInheritable Class SparkEmitter
             ' Tick.
             If (_emitter.Emitting = False) Then Return
 
-            Dim dist_ As Vector3 = VectorMath.ccv(GetPosition, _destination)
+            Dim dist_ As Vector3 = VectorMath.Direction(GetPosition, _destination)
             _velocity = Vector3.Lerp(_velocity, dist_, 0.5F)
 
-            Dim fulldist_ As Single = VectorMath.ccy(GetPosition, _destination)
+            Dim fulldist_ As Single = Vector3.Distance(GetPosition, _destination)
             ' Step is 10% of the remaining distance, clamped to 10..512. 2000 gives 200, 20000
             ' gives 512 and 50 gives 10. On reaching the target within one step, a new destination
             ' of the same mode is picked.

@@ -51,7 +51,7 @@ Friend Class SpatialObject
     Friend Function IsInView(f As BoundingFrustum) As Boolean
         '*
         If f.Intersects(GetNode().GetShape().GetLocalBox()) Then Return True
-        If f.Intersects(GetNode().GetBounds().GetVolume()) Then Return True
+        If f.Intersects(GetNode().GetBounds().ToBoundingSphere()) Then Return True
         If f.Contains(GetNode().GetShape().GetMin()) <> ContainmentType.Disjoint Then Return True
         If f.Contains(GetNode().GetShape().GetMax()) <> ContainmentType.Disjoint Then Return True
         If f.Contains(GetPosition()) <> ContainmentType.Disjoint Then Return True

@@ -21,14 +21,14 @@ Friend NotInheritable Class SpinningShooter
         ' Nine attempts. Health is rechecked each time because every chaser's health is subtracted
         ' from this shooter's, so spawning stops once health reaches the threshold.
         For i As Integer = 0 To 8
-            If GetHealth() > SpawnData.SpawnKind26.ark Then
-                Dim AC As ChaserUnit = ChaserUnit.Create(World, GetPosition() + VectorMath.cct(World.fij) * 64.0F, GetCurrentRegion(), Me)
+            If GetHealth() > SpawnData.SpawnKind26._maxHealth Then
+                Dim AC As ChaserUnit = ChaserUnit.Create(World, GetPosition() + VectorMath.RandomDirection(World.fij) * 64.0F, GetCurrentRegion(), Me)
                 AdjustHealth(-AC.GetHealth(), StringResolver.Lookup(1016150197))
             End If
         Next
     End Sub
     Private Sub SpawnOne()
-        If GetHealth() > SpawnData.SpawnKind26.ark Then
+        If GetHealth() > SpawnData.SpawnKind26._maxHealth Then
             Dim AC As ChaserUnit = ChaserUnit.Create(World, GetPosition(), GetCurrentRegion(), Me)
             AdjustHealth(-AC.GetHealth(), StringResolver.Lookup(1016150197))
         End If
@@ -69,8 +69,8 @@ Friend NotInheritable Class SpinningShooter
     End Sub
     Protected Overrides Sub DrawSegment(ByVal Section As Integer, ByVal Culler As FrustumCuller)
         Select Case Section
-            Case 0 : __ncbe9a16e6101c1fa1f93316a(0, Matrix.CreateFromYawPitchRoll(0.0F, 0.0F, -_angle) * GetDrawTransform(), Culler)
-            Case 1 : __ncbe9a16e6101c1fa1f93316a(1, Matrix.CreateFromYawPitchRoll(0.0F, 0.0F, _angle) * GetDrawTransform(), Culler)
+            Case 0 : DrawPart(0, Matrix.CreateFromYawPitchRoll(0.0F, 0.0F, -_angle) * GetDrawTransform(), Culler)
+            Case 1 : DrawPart(1, Matrix.CreateFromYawPitchRoll(0.0F, 0.0F, _angle) * GetDrawTransform(), Culler)
         End Select
     End Sub
 End Class

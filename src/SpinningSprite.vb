@@ -37,7 +37,7 @@ Friend NotInheritable Class SpinningSprite
     Protected Overloads Overrides Sub DrawSegment(ByVal aiIndex As Integer, ByVal aCuller As FrustumCuller)
         ' The same angle drives yaw, pitch and roll, so the model tumbles on all three axes
         ' together.
-        aCuller.QueueSphere(ModelInstance.ckp().un(), Definition._models(aiIndex).evg().fkn, Matrix.CreateFromYawPitchRoll(aVar_angle, aVar_angle, aVar_angle) * GetDrawTransform(), GetTintColor(), False, HasPath())
+        aCuller.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), Definition._models(aiIndex).GetModel().InstancingEffect, Matrix.CreateFromYawPitchRoll(aVar_angle, aVar_angle, aVar_angle) * GetDrawTransform(), GetTintColor(), False, HasPath())
 
     End Sub
 

@@ -29,9 +29,9 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
         ElseIf Leader() IsNot Nothing Then
             ' Squared distances avoid a square root. The follower turns and thrusts at twice the
             ' base speed only while farther from its leader than the model value.
-            If Vector3.DistanceSquared(Leader().GetPosition(), GetPosition()) > GetModelInstance().ckp().uf() * GetModelInstance().ckp().uf() Then
+            If Vector3.DistanceSquared(Leader().GetPosition(), GetPosition()) > GetModelInstance().GetBounds().GetWorldRadius() * GetModelInstance().GetBounds().GetWorldRadius() Then
                 Orientation = RotationHelper.RotationBetween(GetPosition(), Leader().GetPosition())
-                ForwardSpeed = Definition.arc * 2.0F
+                ForwardSpeed = Definition._range * 2.0F
 
                 SetThrustForward(1.0F)
             Else
@@ -41,7 +41,7 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
             ' Only an unlinked ship joins a chain, and only at a tail with fewer than five
             ' members, so chains never exceed five.
             If GetChainLength() <= 1 Then
-                Dim candidates As IList(Of SpaceObject) = GetSector().asz.euz(GetCurrentRegion())
+                Dim candidates As IList(Of SpaceObject) = GetSector()._occupants.euz(GetCurrentRegion())
                 For i As Integer = 0 To candidates.Count - 1
                     If TypeOf candidates(i) Is SquadMember AndAlso candidates(i) IsNot Me Then
                         Dim other As SquadMember = CType(candidates(i), SquadMember)
@@ -58,9 +58,9 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
 
             ' Caps speed back to the base value, undoing the doubled catch-up speed a former
             ' follower may still carry.
-            If ForwardSpeed > Definition.arc Then ForwardSpeed = Definition.arc
+            If ForwardSpeed > Definition._range Then ForwardSpeed = Definition._range
 
-            apb(False, _linkedEntity)
+            TryFindPriorityTarget(False, _linkedEntity)
             If _linkedEntity IsNot Nothing Then
                 If GetChainLength() < 4 Then
                     ArriveAt(_linkedEntity.GetPosition(), 3000.0F)

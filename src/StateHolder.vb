@@ -16,4 +16,11 @@ Partial Friend NotInheritable Class StateHolder
         Private _addend As Single 'Value to Add
 
     End Structure
+
+    ''' <summary>
+    ''' The kind of a Snapshot's function. Nothing sets it, so every Snapshot holds None.
+    ''' </summary>
+    Private Enum FunctionKind
+        None
+    End Enum
 End Class

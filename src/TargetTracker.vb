@@ -45,7 +45,7 @@ Friend NotInheritable Class TargetTracker
         MyBase.OnSelect()
         ' The last option always returns to the menu mode.
         If ClampSelectedIndex() = _options.Count - 1 Then
-            _input.bbx().SetMode(SceneController.Mode.Menu)
+            _input.bbx().SetMode(SceneController.Mode.Root)
         End If
     End Sub
 
@@ -82,8 +82,8 @@ Friend NotInheritable Class TargetTracker
                         _cameraDistance = 1024
                         ' With no entries this returns Vector3.Zero without a target and skips the
                         ' fallback below.
-                        If _hostScreen.dxd.fhx.bgl() > 0 Then
-                            For Each mobile As Seeker In _hostScreen.dxd.fhx.bgi()
+                        If _hostScreen.dxd.fhx.GetActiveCount() > 0 Then
+                            For Each mobile As Seeker In _hostScreen.dxd.fhx.GetParticles()
                                 _hasTarget = True
                                 Return mobile.GetPosition()
                             Next
@@ -97,25 +97,25 @@ Friend NotInheritable Class TargetTracker
                     Case 3, 4
                         ' Cases 3 and 4 share the first non-empty area; the selected option's text
                         ' only changes the distance.
-                        For area As Integer = _hostScreen.dxd.fib.ti() To _hostScreen.dxd.fib.tk()
-                            If _hostScreen.dxd.fib.ta(area) IsNot Nothing Then
+                        For area As Integer = _hostScreen.dxd.fib.GetFirstIndex() To _hostScreen.dxd.fib.GetLastIndex()
+                            If _hostScreen.dxd.fib.GetAt(area) IsNot Nothing Then
                                 If GetSelectedOption() = StringResolver.Lookup(1016147273) Then
-                                    _cameraDistance = _hostScreen.dxd.fib.ta(area).att() * 2.5F
+                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).att() * 2.5F
                                 Else
-                                    _cameraDistance = _hostScreen.dxd.fib.ta(area).asx.cje() * 4
+                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).asx.cje() * 4
                                 End If
                                 _hasTarget = True
-                                Return _hostScreen.dxd.fib.ta(area).zo()
+                                Return _hostScreen.dxd.fib.GetAt(area).zo()
                             End If
                         Next
                     Case 5
-                        For area As Integer = _hostScreen.dxd.fib.ti() To _hostScreen.dxd.fib.tk()
-                            If _hostScreen.dxd.fib.ta(area) IsNot Nothing Then
+                        For area As Integer = _hostScreen.dxd.fib.GetFirstIndex() To _hostScreen.dxd.fib.GetLastIndex()
+                            If _hostScreen.dxd.fib.GetAt(area) IsNot Nothing Then
                                 ' Uses the first collision entry of the first non-empty area.
-                                For collision As Integer = _hostScreen.dxd.fib.ta(area).asy.ti() To _hostScreen.dxd.fib.ta(area).asy.tk()
-                                    _cameraDistance = _hostScreen.dxd.fib.ta(area).asy.ta(collision).abw().zv * 5
+                                For collision As Integer = _hostScreen.dxd.fib.GetAt(area).asy.GetFirstIndex() To _hostScreen.dxd.fib.GetAt(area).asy.GetLastIndex()
+                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).asy.GetAt(collision).abw().zv * 5
                                     _hasTarget = True
-                                    Return _hostScreen.dxd.fib.ta(area).asy.ta(collision).abx()
+                                    Return _hostScreen.dxd.fib.GetAt(area).asy.GetAt(collision).abx()
                                 Next
                             End If
                         Next

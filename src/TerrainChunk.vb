@@ -31,7 +31,7 @@ Friend NotInheritable Class TerrainChunk
     Friend Function Contains(ByVal aCell As GridCell) As Boolean
         ' This is a half-open test: only cells _left to _left + _width - 1 and _top to _top +
         ' _height - 1 belong to this chunk.
-        Dim result As Boolean = aCell.doi() >= _left AndAlso aCell.doj() >= _top AndAlso aCell.doi() < _left + _width AndAlso aCell.doj() < _top + _height
+        Dim result As Boolean = aCell.GetColumn() >= _left AndAlso aCell.GetRow() >= _top AndAlso aCell.GetColumn() < _left + _width AndAlso aCell.GetRow() < _top + _height
         Return result
 
     End Function
@@ -85,16 +85,16 @@ Friend NotInheritable Class TerrainChunk
         _vertices = New VertexPositionNormalTexture(_width * _height - 1) {}
         For z As Integer = _top To _top + _height - 1
             For x As Integer = _left To _left + _width - 1
-                Dim elevation As Single = _map.GetScene().ebf().dyq(x, z)
+                Dim elevation As Single = _map.GetScene().GetLayout().GetElevation(x, z)
                 If elevation < _bounds.Min.Y Then
                     _bounds.Min.Y = elevation
                 End If
                 If elevation > _bounds.Max.Y Then
                     _bounds.Max.Y = elevation
                 End If
-                Dim position As New Vector3(x * _map.GetCellWidth() + _map.Bounds.cmv(x, z), elevation, z * _map.GetCellHeight() + _map.Bounds.cmw(x, z))
+                Dim position As New Vector3(x * _map.GetCellWidth() + _map.Bounds.RandomX(x, z), elevation, z * _map.GetCellHeight() + _map.Bounds.RandomY(x, z))
                 Dim normal As Vector3
-                CalculateNormal(_map.GetScene().ebf(), x, z, normal)
+                CalculateNormal(_map.GetScene().GetLayout(), x, z, normal)
                 ' UV is the local index over the vertex count, so with _width 17 u runs from 0 to
                 ' 16/17. RenderOverlay spaces cells at back buffer width / _width, which keeps
                 ' texels and vertices aligned.
@@ -144,15 +144,15 @@ Friend NotInheritable Class TerrainChunk
     ''' slopes the length varies.
     ''' </summary>
     Private Sub CalculateNormal(ByVal aLayout As GridLayout, ByVal aX As Integer, ByVal aZ As Integer, ByRef aNormal As Vector3)
-        Dim layoutWidth As Integer = aLayout.dym()
-        Dim layoutDepth As Integer = aLayout.dyn()
+        Dim layoutWidth As Integer = aLayout.GetWidth()
+        Dim layoutDepth As Integer = aLayout.GetDepth()
         Dim sum As Vector3 = Vector3.Zero
         Dim count As Integer = 0
         Dim hasBack As Boolean = False
         Dim hasFront As Boolean = False
         Dim hasLeft As Boolean = False
         Dim hasRight As Boolean = False
-        Dim center As New Vector3(CSng(aX), aLayout.dyq(aX, aZ), CSng(aZ))
+        Dim center As New Vector3(CSng(aX), aLayout.GetElevation(aX, aZ), CSng(aZ))
         If aX > 0 Then
             hasLeft = True
         End If
@@ -168,8 +168,8 @@ Friend NotInheritable Class TerrainChunk
         Dim neighbourA, neighbourB, edgeA, edgeB, cross As Vector3
         If hasBack Then
             If hasLeft Then
-                neighbourA = New Vector3(CSng(aX - 1), aLayout.dyq(aX - 1, aZ), CSng(aZ))
-                neighbourB = New Vector3(CSng(aX - 1), aLayout.dyq(aX - 1, aZ - 1), CSng(aZ - 1))
+                neighbourA = New Vector3(CSng(aX - 1), aLayout.GetElevation(aX - 1, aZ), CSng(aZ))
+                neighbourB = New Vector3(CSng(aX - 1), aLayout.GetElevation(aX - 1, aZ - 1), CSng(aZ - 1))
                 edgeA = neighbourA - center
                 edgeB = neighbourB - neighbourA
                 cross = Vector3.Cross(edgeA, edgeB)
@@ -179,8 +179,8 @@ Friend NotInheritable Class TerrainChunk
         End If
         If hasBack Then
             If hasRight Then
-                neighbourA = New Vector3(CSng(aX), aLayout.dyq(aX, aZ - 1), CSng(aZ - 1))
-                neighbourB = New Vector3(CSng(aX + 1), aLayout.dyq(aX + 1, aZ - 1), CSng(aZ - 1))
+                neighbourA = New Vector3(CSng(aX), aLayout.GetElevation(aX, aZ - 1), CSng(aZ - 1))
+                neighbourB = New Vector3(CSng(aX + 1), aLayout.GetElevation(aX + 1, aZ - 1), CSng(aZ - 1))
                 edgeA = neighbourA - center
                 edgeB = neighbourB - neighbourA
                 cross = Vector3.Cross(edgeA, edgeB)
@@ -190,8 +190,8 @@ Friend NotInheritable Class TerrainChunk
         End If
         If hasFront Then
             If hasRight Then
-                neighbourA = New Vector3(CSng(aX + 1), aLayout.dyq(aX + 1, aZ), CSng(aZ))
-                neighbourB = New Vector3(CSng(aX + 1), aLayout.dyq(aX + 1, aZ + 1), CSng(aZ + 1))
+                neighbourA = New Vector3(CSng(aX + 1), aLayout.GetElevation(aX + 1, aZ), CSng(aZ))
+                neighbourB = New Vector3(CSng(aX + 1), aLayout.GetElevation(aX + 1, aZ + 1), CSng(aZ + 1))
                 edgeA = neighbourA - center
                 edgeB = neighbourB - neighbourA
                 cross = Vector3.Cross(edgeA, edgeB)
@@ -201,8 +201,8 @@ Friend NotInheritable Class TerrainChunk
         End If
         If hasFront Then
             If hasLeft Then
-                neighbourA = New Vector3(CSng(aX), aLayout.dyq(aX, aZ + 1), CSng(aZ + 1))
-                neighbourB = New Vector3(CSng(aX - 1), aLayout.dyq(aX - 1, aZ + 1), CSng(aZ + 1))
+                neighbourA = New Vector3(CSng(aX), aLayout.GetElevation(aX, aZ + 1), CSng(aZ + 1))
+                neighbourB = New Vector3(CSng(aX - 1), aLayout.GetElevation(aX - 1, aZ + 1), CSng(aZ + 1))
                 edgeA = neighbourA - center
                 edgeB = neighbourB - neighbourA
                 cross = Vector3.Cross(edgeA, edgeB)
@@ -274,11 +274,11 @@ Friend NotInheritable Class TerrainChunk
         ' with 32 px cells a sprite is 74 px wide.
         For x As Integer = _left - 1 To _left + _width - 1
             For z As Integer = _top - 1 To _top + _height - 1
-                If _map.IsInside(x, z) AndAlso _map.GetTile(x, z).dol() IsNot Nothing Then
+                If _map.IsInside(x, z) AndAlso _map.GetTile(x, z).GetTileTexture() IsNot Nothing Then
                     Dim localX As Integer = x - _left
                     Dim localZ As Integer = z - _top
                     Dim destination As New Rectangle(CInt(Fix(localX * cellSize.X - cellSize.X * 0.333F)), CInt(Fix(localZ * cellSize.Y - cellSize.Y * 0.333F)), CInt(Fix(cellSize.X * 2.333F)), CInt(Fix(cellSize.Y * 2.333F)))
-                    host.ShapeBatch.Draw(_map.GetTile(x, z).dol().up(), destination, Color.White)
+                    host.ShapeBatch.Draw(_map.GetTile(x, z).GetTileTexture().GetTexture(), destination, Color.White)
                 End If
             Next
         Next
@@ -302,11 +302,11 @@ Friend NotInheritable Class TerrainChunk
         Implements IComparer(Of GridCell)
 
         ''' <summary>
-        ''' Orders by the hash code of dol(), so different objects with equal hash codes compare as
-        ''' equal.
+        ''' Orders by the hash code of GetTileTexture(), so different objects with equal hash codes
+        ''' compare as equal.
         ''' </summary>
         Private Function Compare(ByVal aFirst As GridCell, ByVal aSecond As GridCell) As Integer Implements IComparer(Of GridCell).Compare
-            Return aFirst.dol().GetHashCode().CompareTo(aSecond.dol().GetHashCode())
+            Return aFirst.GetTileTexture().GetHashCode().CompareTo(aSecond.GetTileTexture().GetHashCode())
 
         End Function
 

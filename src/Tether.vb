@@ -9,6 +9,16 @@ Partial Friend NotInheritable Class Tether
     Friend Radius As Single = 1024.0F
     Private _scale As Single = 1.0F
     Private _shade As Color = Color.Cyan
+    ''' <summary>
+    ''' Inactive comes first: a new tether starts there, so the constructor's SetActive(True)
+    ''' begins an activation.
+    ''' </summary>
+    Private Enum TetherState
+        Inactive
+        Activating
+        Active
+        Deactivating
+    End Enum
 
     ''' <summary>
     ''' Anchors are made before BuildPath because the path starts and ends at their positions.
@@ -298,7 +308,7 @@ Partial Friend NotInheritable Class Tether
         Next
 
         For Each endpoint As Anchor In _anchors
-            endpoint.GetSite()._components.Remove(endpoint, 1)
+            endpoint.GetSite()._components.RemoveAllMatching(endpoint, 1)
         Next
     End Sub
 
@@ -486,7 +496,7 @@ Partial Friend NotInheritable Class Tether
             _tether = owner
             _site = site
             ' The position must lie inside the star system's node shape.
-            If Not _site.GetNode().GetShape().Contains(location, Matrix.Identity) Then
+            If Not _site.GetNode().GetShape().ContainsPoint(location, Matrix.Identity) Then
                 Throw New Exception(StringResolver.Lookup(1016161062))
             End If
             _position = location

@@ -15,7 +15,7 @@ Friend NotInheritable Class TextStateSerializer
 
         Dim s As String = System.Text.Encoding.ASCII.GetString(b)
 
-        Dim node As New XmlConfig(XmlConfig.XmlSourceMode.CONTAINER, s)
+        Dim node As New XmlConfig(XmlConfig.XmlSourceMode.Memory, s)
 
         Dim parser As New DataSerializer()
         parser.Read(data, node)

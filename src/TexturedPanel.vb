@@ -13,13 +13,13 @@ Friend NotInheritable Class TexturedPanel
     Public Sub New(host As DebugDrawGame)
         MyBase.New(host)
 
-        AddInitialized(New UiPanel.InitializedHandler(Sub()
+        AddHandler MyBase.Initialized, New UiPanel.InitializedHandler(Sub()
                                                           ' The texture loads on initialization. The draw
                                                           ' handler checks IsInitialized before it touches
                                                           ' lSpinner.
                                                           lSpinner = GetHost().Content.Load(Of Texture2D)("SpinnerL")
-                                                      End Sub))
-        AddDrawn(New DebugDrawGame.DrawHandler(Sub()
+                                                      End Sub)
+        AddHandler MyBase.Drawn, New DebugDrawGame.DrawHandler(Sub()
                                                    If IsInitialized() Then
                                                        Dim spin As Vector2 = GetHost().GetViewportCenter()
                                                        GetHost().ShapeBatch.Begin()
@@ -35,7 +35,7 @@ Friend NotInheritable Class TexturedPanel
                                                        ' that actually drew the spinner.
                                                        drawn = True
                                                    End If
-                                               End Sub))
+                                               End Sub)
     End Sub
 
     Public Function IsDrawn() As Boolean

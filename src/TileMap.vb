@@ -34,11 +34,11 @@ Friend NotInheritable Class TileMap
 	End Sub
 
 	Public Function IsLightingEnabled() As Boolean
-		Return Me.GetScene().eax.LightingEnabled
+		Return Me.GetScene().TerrainEffect.LightingEnabled
 	End Function
 
 	Public Sub SetLightingEnabled(ByVal enabled As Boolean)
-		Me.GetScene().eax.LightingEnabled = enabled
+		Me.GetScene().TerrainEffect.LightingEnabled = enabled
 	End Sub
 
 	Public Function GetLights() As LightSet
@@ -50,11 +50,11 @@ Friend NotInheritable Class TileMap
 	End Sub
 
 	Public Function GetAmbientColor() As Color
-		Return New Color(Me.GetScene().eax.AmbientLightColor)
+		Return New Color(Me.GetScene().TerrainEffect.AmbientLightColor)
 	End Function
 
 	Public Sub SetAmbientColor(ByVal value As Color)
-		Me.GetScene().eax.AmbientLightColor = value.ToVector3()
+		Me.GetScene().TerrainEffect.AmbientLightColor = value.ToVector3()
 	End Sub
 
 	Public Sub Resize(ByVal width As Single, ByVal height As Single)
@@ -99,11 +99,11 @@ Friend NotInheritable Class TileMap
 		Me._ground.BuildMesh()
 		Me._ground.SetPosition(Vector3.Zero)
 		' X and Z are scaled by the scene value over the ground grid size, and Y stays 1.
-		Me._ground.SetScale(New Vector3(Me._scene.ebd() / Me._ground.GetGridWidth(), 1, Me._scene.ebe() / Me._ground.GetGridHeight()))
+		Me._ground.SetScale(New Vector3(Me._scene.GetWidth() / Me._ground.GetGridWidth(), 1, Me._scene.GetDepth() / Me._ground.GetGridHeight()))
 	End Sub
 
 	Private Sub UpdateScene()
-		Me._scene.ebn()
+		Me._scene.Rebuild()
 	End Sub
 
 	Public Function GetScene() As Scene
@@ -119,21 +119,21 @@ Friend NotInheritable Class TileMap
 	End Sub
 
 	Public Function GetWidth() As Single
-		Return Me._scene.ebf().dym() * Me.GetCellWidth()
+		Return Me._scene.GetLayout().GetWidth() * Me.GetCellWidth()
 	End Function
 
 	Public Function GetHeight() As Single
-		Return Me._scene.ebf().dyn() * Me.GetCellHeight()
+		Return Me._scene.GetLayout().GetDepth() * Me.GetCellHeight()
 	End Function
 
 	Public Function GetColumnCount() As Short
-		' Counts are one less than dym()/dyn(), while GetWidth/GetHeight use those values
-		' unreduced.
-		Return CShort(Me._scene.ebf().dym() - 1)
+		' Counts are one less than the layout's GetWidth()/GetDepth(), while GetWidth/GetHeight use
+		' those values unreduced.
+		Return CShort(Me._scene.GetLayout().GetWidth() - 1)
 	End Function
 
 	Public Function GetRowCount() As Short
-		Return CShort(Me._scene.ebf().dyn() - 1)
+		Return CShort(Me._scene.GetLayout().GetDepth() - 1)
 	End Function
 
 	Public Function GetCellWidth() As Single
@@ -164,7 +164,7 @@ Friend NotInheritable Class TileMap
 	End Function
 
 	Public Sub AddObject(ByVal camera As Camera2)
-		Me._scene.ebk(Me.Context.GetUpdateTime(), camera)
+		Me._scene.Draw(Me.Context.GetUpdateTime(), camera)
 	End Sub
 
 	Public Sub RegisterDebugObject(ByVal camera As Camera2)

@@ -6,7 +6,7 @@ Imports Microsoft.Xna.Framework.Content.Pipeline.Processors
 
 <ContentProcessor(DisplayName:="Alneren.XNA.ContentPipeline.CTintableInstancedModelProcessor")> _
 Friend NotInheritable Class TintableInstancedModelProcessor
-    Inherits ContentProcessor(Of NodeContent, ProcessedModel)
+    Inherits ContentProcessor(Of NodeContent, MeshPartCollector)
 
     ' This is the easiest way to access this stuff.
     Dim RootNode As NodeContent
@@ -15,14 +15,14 @@ Friend NotInheritable Class TintableInstancedModelProcessor
     ''' cleared between Process calls.
     ''' </summary>
     Dim Context As ContentProcessorContext
-    Dim Model As ProcessedModel
+    Dim Model As MeshPartCollector
 
     Dim mesh_dictionary As New Dictionary(Of MaterialContent, MaterialContent)
 
-    Public Overrides Function Process(ByVal input As NodeContent, ByVal build_context As ContentProcessorContext) As ProcessedModel
+    Public Overrides Function Process(ByVal input As NodeContent, ByVal build_context As ContentProcessorContext) As MeshPartCollector
         RootNode = input
         Me.Context = build_context
-        Model = New ProcessedModel()
+        Model = New MeshPartCollector()
 
         ProcessNode(input)
 
@@ -92,7 +92,7 @@ Friend NotInheritable Class TintableInstancedModelProcessor
         Dim compiled_material As MaterialContent = ConvertMaterial(geometry.Material)
 
         ' Actually submit the information.
-        Model.SubmitGeometry(numIndices, numVertices, vertex_stride_size, vertex_elements, vertexBuffer, geometry.Indices, compiled_material)
+        Model.AddPart(numIndices, numVertices, vertex_stride_size, vertex_elements, vertexBuffer, geometry.Indices, compiled_material)
     End Sub
 
     Private Function ConvertMaterial(ByVal original_material As MaterialContent) As MaterialContent

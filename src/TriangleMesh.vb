@@ -40,7 +40,7 @@ Friend NotInheritable Class TriangleMesh
     Vector3.Transform(_tris, transform, workTris)
 
     For i As Integer = 0 To workTris.Length - 1 Step 3
-      _kdTree.dzc(New TriangleEntry(New Triangle(workTris(i), workTris(i + 1), workTris(i + 2))))
+      _kdTree.Insert(New TriangleEntry(New Triangle(workTris(i), workTris(i + 1), workTris(i + 2))))
     Next
   End Sub
 
@@ -74,8 +74,8 @@ Friend NotInheritable Class TriangleMesh
     Return QueryTriangles(bounds)
   End Function
   Public Function QueryTriangles(ByRef bounds As BoundingBox) As List(Of Triangle)
-    Dim foundNodes As List(Of BoundingVolumeTree.li) = _kdTree.dzi(bounds)
-    Dim foundTris As List(Of BoundingVolumeTree.lf) = _kdTree.dzl(foundNodes)
+    Dim foundNodes As List(Of BoundingVolumeTree.Node) = _kdTree.Query(bounds)
+    Dim foundTris As List(Of BoundingVolumeTree.LeafNode) = _kdTree.GetLeaves(foundNodes)
 
     Dim tris As New List(Of Triangle)(foundTris.Count)
     For i As Integer = 0 To foundTris.Count - 1
@@ -207,7 +207,7 @@ Friend NotInheritable Class TriangleMesh
   ''' A tree entry whose bounds are the box around its single triangle.
   ''' </summary>
   Private NotInheritable Class TriangleEntry
-    Inherits BoundingVolumeTree.le
+    Inherits BoundingVolumeTree.LeafNode
     Friend _triangle As Triangle
     Friend Sub New(ByRef tri As Triangle)
       MyBase.New(BoundingBox.CreateFromPoints(tri.ToArray()))

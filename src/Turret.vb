@@ -21,7 +21,7 @@ Friend NotInheritable Class Turret
 		If Me._rotation > 6.28F Then Me._rotation -= 6.28F
 		' FireAt resets this to 40, so volleys are at least 40 calls apart.
 		If Me._cooldown > 0 Then Me._cooldown -= 1
-		Me.apb(True, Me._target)
+		Me.TryFindPriorityTarget(True, Me._target)
 		If Me._target IsNot Nothing Then
 			Me.SeekWithLead(Me._target.GetPosition(), Me._offset)
 			' Cooldown is checked once, so all four shots in a volley fire even though each FireAt
@@ -42,19 +42,19 @@ Friend NotInheritable Class Turret
 		Dim cost As Integer = 40
 		' Each shot costs the turret 40 health, so a full volley costs 160.
 		Me.AdjustHealth(-cost, StringResolver.Lookup(1016147408))
-		Projectile.Create(Me.World, Me, Me.GetPosition(), VectorMath.ccu(Me.GetPosition(), target), Me.GetForwardSpeed() + 1024.0F, False, 20.0F)
+		Projectile.Create(Me.World, Me, Me.GetPosition(), VectorMath.Direction(Me.GetPosition(), target), Me.GetForwardSpeed() + 1024.0F, False, 20.0F)
 		Me._cooldown = 40
 	End Sub
 
-	Friend Overrides Function __ndfe039896babd8bf3848668c(ByVal other As SpaceObject) As Single
+	Friend Overrides Function GetDesirability(ByVal other As SpaceObject) As Single
 		' Beyond 35000 units (35000² = 1225000000) this returns 0 without calling the base.
 		If Vector3.DistanceSquared(Me.GetPosition(), other.GetPosition()) > 1225000000.0F Then Return 0.0!
-		Return MyBase.__ndfe039896babd8bf3848668c(other)
+		Return MyBase.GetDesirability(other)
 	End Function
 
 	Protected Overrides Sub DrawSegment(ByVal pass As Integer, ByVal culler As FrustumCuller)
 		' The spin is applied before the draw transform, so the model turns about its own Z axis.
-		culler.QueueSphere(Me.ModelInstance.GetBounds().ToBoundingSphere(), Me.Definition.aqz(0).evg().fkn, Matrix.CreateRotationZ(Me._rotation) * Me.GetDrawTransform(), Me.GetTintColor(), False, Me.HasPath())
+		culler.QueueSphere(Me.ModelInstance.GetBounds().ToBoundingSphere(), Me.Definition._models(0).GetModel().InstancingEffect, Matrix.CreateRotationZ(Me._rotation) * Me.GetDrawTransform(), Me.GetTintColor(), False, Me.HasPath())
 	End Sub
 
 End Class

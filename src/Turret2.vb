@@ -34,14 +34,14 @@ Friend NotInheritable Class Turret2
             Return
         End If
 
-        AcquireTarget(False, _linkedEntity)
-        If TrackTarget(_linkedEntity, False) = MoveResult.Targeted Then
+        TryFindPriorityTarget(False, _linkedEntity)
+        If TrackTarget(_linkedEntity, False) = MoveResult.TargetValid Then
             Dim distanceSq As Single = Vector3.DistanceSquared(GetPosition(), _linkedEntity.GetPosition())
             ' The range is 20000 outside a sector, or the sector node's outer radius inside one.
             ' Beyond the range it moves toward the target; within it, it thrusts forward.
             Dim range As Single = 20000.0F
             If GetSector() IsNot Nothing Then
-                range = GetSector().GetNode().GetSphere().GetOuterRadius()
+                range = GetSector().GetNode().GetBounds().GetWorldRadius()
             End If
             If distanceSq > range * range Then
                 MoveToward(_linkedEntity.GetPosition())
@@ -66,9 +66,9 @@ Friend NotInheritable Class Turret2
         Dim speed As Single = GetForwardSpeed() + 1536.0F
         Dim damage As Single = 12.0F
         Dim direction As Vector3 = GetAimDirection()
-        Projectile.Create(World, Me, direction + GetAimDirection() * (speed + GetModelInstance().GetSphere().GetRadius() * 2.0F), direction, speed, False, damage)
+        Projectile.Create(World, Me, direction + GetAimDirection() * (speed + GetModelInstance().GetBounds().GetRadius() * 2.0F), direction, speed, False, damage)
         ' Each shot costs health equal to the SpawnKind11 cost.
-        AdjustHealth(-SpawnData.SpawnKind11.Cost, StringResolver.Lookup(1016150838))
+        AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016150838))
         _fireCooldown = 10
         _burstCount += 1
         ' A burst of five takes about 40 updates and is followed by a 120-update pause.
@@ -84,12 +84,12 @@ Friend NotInheritable Class Turret2
             Return
         End If
         ' Turret segments are rotated to the aim direction and placed at the mount point.
-        MyBase.DrawWithTransform(segment, DirectionMath.CreateRotation(GetAimDirection()) * Matrix.CreateTranslation(GetMountPosition()), culler)
+        MyBase.DrawPart(segment, DirectionMath.CreateRotation(GetAimDirection()) * Matrix.CreateTranslation(GetMountPosition()), culler)
     End Sub
 
     Private Function GetMountPosition() As Vector3
         ' The mount point sits half the box height above the center, along the up vector.
-        Return GetPosition() + GetUpVector() * (GetModelInstance().GetBox().GetSize().Y * 0.5F)
+        Return GetPosition() + GetUpVector() * (GetModelInstance().GetShape().GetHalfExtents().Y)
     End Function
 
     Private Function GetAimDirection() As Vector3

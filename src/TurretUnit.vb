@@ -23,7 +23,7 @@ Friend NotInheritable Class TurretUnit
         If fireTimer > 0 Then
             fireTimer -= 1
         End If
-        FindNearestTarget(True, _target)
+        TryFindPriorityTarget(True, _target)
 
         ' Drop a target that has moved too far away and look for a new one.
         If _target IsNot Nothing AndAlso Vector3.DistanceSquared(GetPosition(), _target.GetPosition()) > 400000000.0F Then
@@ -44,9 +44,9 @@ Friend NotInheritable Class TurretUnit
         ' Up to three pursuers are launched, each paid for in health. Any the turret cannot afford
         ' are skipped, and the timer still resets to 200 updates.
         For i As Integer = 0 To 2
-            If GetHealth() >= SpawnData.SpawnKind27.Cost Then
-                AdjustHealth(-SpawnData.SpawnKind27.Cost, StringResolver.Lookup(1016147130))
-                Pursuer.Create(World, GetPosition() + VectorMath.RandomDirection(World.Random) * GetModelInstance().GetModel().GetRadius(), GetCurrentRegion(), target)
+            If GetHealth() >= SpawnData.SpawnKind27._maxHealth Then
+                AdjustHealth(-SpawnData.SpawnKind27._maxHealth, StringResolver.Lookup(1016147130))
+                Pursuer.Create(World, GetPosition() + VectorMath.RandomDirection(World.Random) * GetModelInstance().GetBounds().GetRadius(), GetCurrentRegion(), target)
             End If
         Next
         fireTimer = 200
@@ -55,9 +55,9 @@ Friend NotInheritable Class TurretUnit
     Protected Overrides Sub DrawSegment(ByVal shape As Integer, ByVal culler As FrustumCuller)
         If shape = 0 Then
             ' The two parts turn by the same angle about X in opposite directions.
-            culler.QueueSphere(ModelInstance.GetModel().GetBoundingSphere(), Definition.Parts(0).GetMesh().Geometry, Matrix.CreateRotationX(spin) * GetDrawTransform(), GetTintColor(), False, HasPath())
+            culler.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), Definition._models(0).GetModel().InstancingEffect, Matrix.CreateRotationX(spin) * GetDrawTransform(), GetTintColor(), False, HasPath())
         Else
-            culler.QueueSphere(ModelInstance.GetModel().GetBoundingSphere(), Definition.Parts(1).GetMesh().Geometry, Matrix.CreateRotationX(-spin) * GetDrawTransform(), GetTintColor(), False, HasPath())
+            culler.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), Definition._models(1).GetModel().InstancingEffect, Matrix.CreateRotationX(-spin) * GetDrawTransform(), GetTintColor(), False, HasPath())
         End If
     End Sub
 End Class

@@ -15,7 +15,7 @@ Friend NotInheritable Class TutorialScene
         _isRepeat = repeat
     End Sub
 
-    Friend Overrides Sub Start()
+    Friend Overrides Sub Initialize()
         Me.SetState(New IntroStep())
     End Sub
 

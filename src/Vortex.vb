@@ -32,7 +32,7 @@ Friend NotInheritable Class Vortex
         vt.apow_ratio = powratio
         vt.Emitter = New AudioEmitter
         vt.Emitter.Position = loc
-        ExceptionReporter.Game.eha.coa("vortex", vt.Emitter, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.coa("vortex", vt.Emitter, New AudioParameter() {})
         vt.Attacker = att
         mgr.fhy.ffu(vt)
         Return vt
@@ -72,7 +72,7 @@ Friend NotInheritable Class Vortex
         ' including SetStrength(0) on a vortex that is already spent.
         If apow <= 0 Then
             apow = 0
-            man.fig.bif(32, Aloc, 256.0F, New Color(VectorMath.ccw(man.fij, 0.0F, 1.0F)), True, 40)
+            man.fig.EmitMany(32, Aloc, 256.0F, New Color(VectorMath.RandomVector(man.fij, 0.0F, 1.0F)), True, 40)
             man.fhy.fgc(Me)
         End If
     End Sub
@@ -109,7 +109,7 @@ Friend NotInheritable Class Vortex
                 ShakesToShot -= 1
             End If
             If man.fij.NextDouble < 0.025 Then
-                ExceptionReporter.Game.eha.coa("vortex", Emitter, New AudioParameter() {})
+                ExceptionReporter.Game.Audio.coa("vortex", Emitter, New AudioParameter() {})
             End If
             ' Inside bounds strength rises 1000 per update. Outside it falls 10, and SetStrength
             ' clamps or retires the vortex.
@@ -122,17 +122,17 @@ Friend NotInheritable Class Vortex
     End Sub
 
     Private Sub Shoot(ByVal target As SpaceObject)
-        Dim X2 As Color = New Color(VectorMath.ccw(man.fij, 0.0F, 1.0F))
+        Dim X2 As Color = New Color(VectorMath.RandomVector(man.fij, 0.0F, 1.0F))
         Dim len As Single = GetRadius()
         Dim blen As Single = len / 5.0F
         For i As Integer = 0 To 2
             Dim loc As Vector3
             If target Is Nothing Then
-                loc = GetPosition() + Vector3.Multiply(VectorMath.cct(man.fij), len)
-                man.fig.big(loc, VectorMath.ccu(loc, GetPosition()), blen, X2, True, CInt(Fix(len / blen)))
+                loc = GetPosition() + Vector3.Multiply(VectorMath.RandomDirection(man.fij), len)
+                man.fig.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, X2, True, CInt(Fix(len / blen)))
             Else
-                loc = BoundingBoxHelper.RandomPointInside(man.fij, target.GetModelInstance().cko().ctv())
-                man.fig.big(loc, VectorMath.ccu(loc, GetPosition()), blen, target.GetTintColor(), False, _
+                loc = BoundingBoxHelper.RandomPointInside(man.fij, target.GetModelInstance().GetShape().GetWorldBox())
+                man.fig.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, target.GetTintColor(), False, _
                             CInt(Fix(Vector3.Distance(loc, GetPosition()) / blen)))
             End If
         Next i
@@ -152,7 +152,7 @@ Friend NotInheritable Class Vortex
                         Return
                     End If
                     If TypeOf Attacker Is PlayerShip AndAlso Not o.GetSector() Is Nothing Then
-                        o.GetSector().aub(CType(Attacker, PlayerShip))
+                        o.GetSector().DestroyByAttacker(CType(Attacker, PlayerShip))
                     End If
                 End If
             ElseIf TypeOf e Is ChaseBehavior Then
@@ -169,7 +169,7 @@ Friend NotInheritable Class Vortex
             ' Beyond the pull distance the object moves enbdis along ccu and is shot. Within it,
             ' the object snaps to the centre.
             If dis >= enbdis * enbdis Then
-                e.SetPosition(e.GetPosition() + Vector3.Multiply(VectorMath.ccu(e.GetPosition(), Aloc), enbdis))
+                e.SetPosition(e.GetPosition() + Vector3.Multiply(VectorMath.Direction(e.GetPosition(), Aloc), enbdis))
                 Shoot(e)
                 Return
             End If
@@ -187,7 +187,7 @@ Friend NotInheritable Class Vortex
                 ' requires that attacker to be a PlayerShip.
                 If Not e.IsAlive() AndAlso Not Attacker Is Nothing AndAlso Attacker.IsAlive() _
                     AndAlso Attacker.GetDefinitionData() Is SpawnData.SpawnKind02 Then
-                    CType(Attacker, PlayerShip).Record.AddEntitiesDestroyedByVortexes(e.GetDefinitionData().arx())
+                    CType(Attacker, PlayerShip).Record.AddEntitiesDestroyedByVortexes(e.GetDefinitionData().GetTypeIndex())
                 End If
             End If
         End If

@@ -304,4 +304,14 @@ Partial Public MustInherit Class Widget
 
     Public Delegate Sub WidgetHandler(sender As Widget, mouse As MouseHub)
 
+    ''' <summary>
+    ''' The values are the indexes of _neighbours.
+    ''' </summary>
+    Private Enum Direction
+        Left = 0
+        Up = 1
+        Right = 2
+        Down = 3
+    End Enum
+
 End Class

@@ -158,7 +158,7 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function GetInt(ByVal path As DataNode, ByVal defaultValue As Integer) As Integer
-        Return Me.GetInt(path.ewf(), defaultValue)
+        Return Me.GetInt(path.ToString(), defaultValue)
     End Function
 
     Public Function GetInt(ByVal path As String, ByVal defaultValue As Integer) As Integer
@@ -173,7 +173,7 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function GetInt(ByVal path As DataNode) As Integer
-        Return Me.GetInt(path.ewf())
+        Return Me.GetInt(path.ToString())
     End Function
 
     Public Function GetInt(ByVal path As String) As Integer
@@ -211,7 +211,7 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function GetString(ByVal path As DataNode, ByVal defaultValue As String) As String
-        Return Me.GetString(path.ewf(), defaultValue)
+        Return Me.GetString(path.ToString(), defaultValue)
     End Function
 
     Public Function GetString(ByVal path As String, ByVal defaultValue As String) As String
@@ -226,7 +226,7 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function GetString(ByVal path As DataNode) As String
-        Return Me.GetString(path.ewf())
+        Return Me.GetString(path.ToString())
     End Function
 
     Public Function GetString(ByVal path As String) As String
@@ -262,10 +262,10 @@ Friend NotInheritable Class XmlConfig
         Dim document As XmlNode = Me.xmlDoc
 
         ' Iterate for the path.
-        For i As Integer = 0 To myPath.ewg() - 1
+        For i As Integer = 0 To myPath.GetCount() - 1
 
             ' Get the current tag.
-            Dim tag As ArrayTypeName = myPath.ewh(i)
+            Dim tag As ArrayTypeName = myPath.GetItem(i)
 
             ' Check if the child node exists.
             Dim childNode As XmlNode = document.SelectSingleNode(tag.ToString())
@@ -315,14 +315,14 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function CountNodes(ByVal path As DataNode) As Integer
-        Return Me.CountNodes(path.ewf())
+        Return Me.CountNodes(path.ToString())
     End Function
 
     Public Sub ClearChildren(ByVal path As DataNode)
 
         ' Select the node
         Dim node As XmlNode = Nothing
-        node = Me.xmlDoc.SelectSingleNode(path.ewf())
+        node = Me.xmlDoc.SelectSingleNode(path.ToString())
 
         '-- Delete --
         If node Is Nothing Then
@@ -350,7 +350,7 @@ Friend NotInheritable Class XmlConfig
         Dim node As XmlNode = Nothing
 
         Try
-            node = Me.xmlDoc.SelectSingleNode(path.ewf())
+            node = Me.xmlDoc.SelectSingleNode(path.ToString())
         Catch
             Return Nothing
         End Try
@@ -364,7 +364,7 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function HasNode(ByVal path As DataNode) As Boolean
-        Return Me.HasNode(path.ewf())
+        Return Me.HasNode(path.ToString())
     End Function
 
     Public Function HasNode(ByVal path As String) As Boolean

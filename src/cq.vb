@@ -89,11 +89,11 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
     End Function
 
     Private Sub Process(ByVal mode As Direction, ByRef instance As Object, ByVal filter As T0)
-        If instance Is Nothing OrElse filter Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException4"))
+        If instance Is Nothing OrElse filter Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException4"))
         ' A set _currentValue means a Read or Write is already running on this instance, so nested
         ' or concurrent calls are rejected.
         If _currentValue IsNot Nothing Then
-            Throw New InvalidOperationException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException2"))
+            Throw New InvalidOperationException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException2"))
         End If
 
         ' The runtime type is used, not the declared type of the argument.
@@ -264,7 +264,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
                                 Dim obj = GetOrCreateItem(listValue, i)
                                 ' The element type is the first generic argument, so the list type
                                 ' must be generic.
-                                SerializeValue(t.GetGenericArguments(0), obj)
+                                SerializeValue(t.GetGenericArguments()(0), obj)
                                 listValue.Add(obj) ' will this work? We assume that "Clear" worked
                                 _contextStack.Pop()
                             Next
@@ -274,7 +274,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
 
                     End Select
                 Else
-                    If instance Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException"))
+                    If instance Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException"))
 
                     ' writing: walk the existing items
                     For i As Integer = 0 To count - 1
@@ -290,7 +290,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
             ElseIf type_style = CollectionKind.Scalar Then
                 ' On read, a non-null composite must already exist. Only collection items are
                 ' constructed here, so composite fields must be created by their owner.
-                If instance Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException"))
+                If instance Is Nothing Then Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException"))
 
                 Dim composite_flag As System.Nullable(Of Priority) = GetContractMode(t)
                 If composite_flag IsNot Nothing Then
@@ -366,7 +366,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
             If t.IsValueType Then
                 Return Activator.CreateInstance(t)
             Else
-                Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException8") & t.Name & New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException9"))
+                Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException8") & t.Name & New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException9"))
             End If
         Else
             Return constr.Invoke(New Object(-1) {})
@@ -383,9 +383,9 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
             Case CollectionKind.Array
                 Return item_type.GetElementType
             Case CollectionKind.UserList
-                Return item_type.GetGenericArguments(0)
+                Return item_type.GetGenericArguments()(0)
             Case Else
-                Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException7") & item_type.ToString & New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LOCStrings).Assembly).GetString("XmlLoadException10"))
+                Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException7") & item_type.ToString & New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException10"))
         End Select
     End Function
 
@@ -421,6 +421,23 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
         ' Every reference type returns True here, String included.
         Return t.IsClass
     End Function
+
+    ''' <summary>
+    ''' Whether a walk writes the values out or reads them back in.
+    ''' </summary>
+    Protected Enum Direction
+        Read
+        Write
+    End Enum
+
+    ''' <summary>
+    ''' How GetCollectionKind sees a type: a single value, an array, or an IList.
+    ''' </summary>
+    Protected Enum CollectionKind
+        Scalar
+        Array
+        UserList
+    End Enum
 End Class
 
 Public NotInheritable Class Cursor
@@ -431,7 +448,7 @@ Public NotInheritable Class Cursor
         _useMouse = useMouse
         _useLeftStick = use_leftStick
         _useRightStick = use_rightStick
-        If _useMouse Then _game.GetInput().Mouse.exk(AddressOf OnMouse)
+        If _useMouse Then _game.GetInput().Mouse.AddMoved(AddressOf OnMouse)
 
         _game.AddUpdating(AddressOf UpdateSticks)
         _game.AddContentLoading(AddressOf LoadContent)
@@ -459,7 +476,7 @@ Public NotInheritable Class Cursor
     End Sub
     Protected Overrides Sub Finalize()
         Try
-            If _useMouse Then _game.GetInput().Mouse.exl(AddressOf OnMouse)
+            If _useMouse Then _game.GetInput().Mouse.RemoveMoved(AddressOf OnMouse)
             _game.RemoveUpdating(AddressOf UpdateSticks)
             _game.RemoveContentLoading(AddressOf LoadContent)
         Finally
@@ -540,8 +557,8 @@ Public NotInheritable Class Cursor
         ' _panel is set only by the UiPanel constructors.
         If _panel.IsEnabled() = False OrElse _panel.UpdatesEnabled = False Then Exit Sub
 
-        SetX(e.exh.X)
-        SetY(e.exh.Y)
+        SetX(e.GetPosition().X)
+        SetY(e.GetPosition().Y)
     End Sub
 
     Public Sub Draw(ByVal use_begin_end As Boolean)

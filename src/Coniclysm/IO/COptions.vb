@@ -33,12 +33,12 @@ Friend Class COptions
   ''' screen if the window was not already full screen.
   ''' </summary>
   Friend Sub ApplyDisplayModeIndex()
-    Dim resolution As Microsoft.Xna.Framework.Point = ExceptionReporter.Game.ScreenResolution(myResolutionIndex)
-    ExceptionReporter.Game.GraphicsDeviceManager.PreferredBackBufferWidth = resolution.X
-    ExceptionReporter.Game.GraphicsDeviceManager.PreferredBackBufferHeight = resolution.Y
-    ExceptionReporter.Game.GraphicsDeviceManager.ApplyChanges()
+    Dim resolution As Microsoft.Xna.Framework.Point = ExceptionReporter.Game.GetResolution(myResolutionIndex)
+    ExceptionReporter.Game.Graphics.PreferredBackBufferWidth = resolution.X
+    ExceptionReporter.Game.Graphics.PreferredBackBufferHeight = resolution.Y
+    ExceptionReporter.Game.Graphics.ApplyChanges()
     If myResolutionIndex = -1 Then
-      ExceptionReporter.Game.GraphicsDeviceManager.ToggleFullScreen()
+      ExceptionReporter.Game.Graphics.ToggleFullScreen()
     End If
   End Sub
 
@@ -47,14 +47,14 @@ Friend Class COptions
       If myResolutionIndex = -1 Then
         Return "Full Screen"
       Else
-        Dim resolution As Microsoft.Xna.Framework.Point = ExceptionReporter.Game.ScreenResolution(myResolutionIndex)
+        Dim resolution As Microsoft.Xna.Framework.Point = ExceptionReporter.Game.GetResolution(myResolutionIndex)
         Return "Window " & resolution.X.ToString() & " x " & resolution.Y.ToString()
       End If
     End Get
   End Property
 
   ''' <summary>
-  ''' -1 means full screen. Other values index ExceptionReporter.Game.ScreenResolutions.
+  ''' -1 means full screen. Other values index ExceptionReporter.Game.GetSupportedResolutions.
   ''' </summary>
   Friend Property DisplayModeIndex() As Integer
     Get
@@ -64,8 +64,8 @@ Friend Class COptions
       myResolutionIndex = value
       ' Out-of-range values wrap, so stepping past either end cycles through full screen. With 4
       ' resolutions, -2 becomes 3 and 4 becomes -1.
-      If myResolutionIndex < -1 Then myResolutionIndex = ExceptionReporter.Game.ScreenResolutions().Length - 1
-      If myResolutionIndex > ExceptionReporter.Game.ScreenResolutions().Length - 1 Then myResolutionIndex = -1
+      If myResolutionIndex < -1 Then myResolutionIndex = ExceptionReporter.Game.GetSupportedResolutions().Length - 1
+      If myResolutionIndex > ExceptionReporter.Game.GetSupportedResolutions().Length - 1 Then myResolutionIndex = -1
     End Set
   End Property
 #End Region

@@ -70,6 +70,10 @@ Namespace Microsoft.Xna.Framework.Graphics
             _value = CopyOf(value)
         End Sub
 
+        Public Sub SetValue(value As Vector3)
+            _value = value
+        End Sub
+
         Public Sub SetValue(value As Vector4)
             _value = value
         End Sub

@@ -116,6 +116,17 @@ Namespace Microsoft.Xna.Framework
         ''' Right-handed perspective projection looking down -Z: view depth -nearPlaneDistance maps to 0 and
         ''' -farPlaneDistance to 1 after the divide by w (= -z).
         ''' </summary>
+        ''' <summary>
+        ''' A right-handed view matrix: the camera at cameraPosition looks at cameraTarget, so that the target lies on -Z.
+        ''' </summary>
+        Public Shared Function CreateLookAt(cameraPosition As Vector3, cameraTarget As Vector3, cameraUpVector As Vector3) As Matrix
+            Dim zAxis As Vector3 = Vector3.Normalize(cameraPosition - cameraTarget)
+            Dim xAxis As Vector3 = Vector3.Normalize(Vector3.Cross(cameraUpVector, zAxis))
+            Dim yAxis As Vector3 = Vector3.Cross(zAxis, xAxis)
+            Return New Matrix(xAxis.X, yAxis.X, zAxis.X, 0, xAxis.Y, yAxis.Y, zAxis.Y, 0, xAxis.Z, yAxis.Z, zAxis.Z, 0,
+                              -Vector3.Dot(xAxis, cameraPosition), -Vector3.Dot(yAxis, cameraPosition), -Vector3.Dot(zAxis, cameraPosition), 1)
+        End Function
+
         Public Shared Function CreatePerspectiveFieldOfView(fieldOfView As Single, aspectRatio As Single,
                                                             nearPlaneDistance As Single, farPlaneDistance As Single) As Matrix
             If fieldOfView <= 0 OrElse fieldOfView >= MathHelper.Pi Then Throw New System.ArgumentOutOfRangeException(NameOf(fieldOfView))

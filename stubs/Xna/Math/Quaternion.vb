@@ -112,6 +112,11 @@ Namespace Microsoft.Xna.Framework
             Return X.GetHashCode() Xor (Y.GetHashCode() << 8) Xor (Z.GetHashCode() << 16) Xor (W.GetHashCode() << 24)
         End Function
 
+        Public Shared Function CreateFromRotationMatrix(matrix As Matrix) As Quaternion
+            Return FromRotationRows(New Vector3(matrix.M11, matrix.M12, matrix.M13), New Vector3(matrix.M21, matrix.M22, matrix.M23),
+                                    New Vector3(matrix.M31, matrix.M32, matrix.M33))
+        End Function
+
         ''' <summary>
         ''' The quaternion of a pure rotation given by its three rows (the images of the X, Y, Z axes), as used by
         ''' Matrix.Decompose. Inverse of Matrix.CreateFromQuaternion.

@@ -187,6 +187,10 @@ Namespace Microsoft.Xna.Framework
             Return New Vector3(value.X * scaleFactor, value.Y * scaleFactor, value.Z * scaleFactor)
         End Operator
 
+        Public Shared Operator *(scaleFactor As Single, value As Vector3) As Vector3
+            Return value * scaleFactor
+        End Operator
+
         Public Shared Operator /(value As Vector3, divider As Single) As Vector3
             Return New Vector3(value.X / divider, value.Y / divider, value.Z / divider)
         End Operator

@@ -44,7 +44,7 @@ Namespace Alneren.XNA.ContentPipeline
             ByVal nodeReference As ExternalReference(Of NodeContent))
 
             Dim l As New List(Of Vector3)
-            CModelProcessor.fkp(node, l)
+            CModelProcessor.CollectVertexPositions(node, l)
             ' Stored as a single Vector3() so the writer emits it as one object and the runtime
             ' reader gets it back in one ReadObject call.
             VertexPositions = l.ToArray()
@@ -102,7 +102,7 @@ Namespace Alneren.XNA.ContentPipeline
 
     Friend NotInheritable Class CSuperTintableInstancedModelTagContent
         Inherits CSuperModelTagContent
-        Public TintEffect As ProcessedModel
+        Public TintEffect As MeshPartCollector
         
     #Region "Methods"
 
@@ -113,7 +113,7 @@ Namespace Alneren.XNA.ContentPipeline
             MyBase.ProcessContent(node, ppContext, nodeReference)
             ' The same source node is built a second time with TintableInstancedModelProcessor,
             ' and the processed result is kept alongside the positions.
-            TintEffect = ppContext.BuildAndLoadAsset(Of NodeContent, ProcessedModel)( _
+            TintEffect = ppContext.BuildAndLoadAsset(Of NodeContent, MeshPartCollector)( _
                 nodeReference, GetType(TintableInstancedModelProcessor).Name)
         End Sub
         
@@ -137,7 +137,7 @@ Namespace Alneren.XNA.ContentPipeline
             ByVal value As CSuperTintableInstancedModelTagContent)
 
             CSuperModelTagContentWriter.WriteModelTagContent(output, value)
-            value.TintEffect.cdh(output)
+            value.TintEffect.Write2(output)
         End Sub
         
         Protected Overloads Overrides Sub Write( _

@@ -37,6 +37,24 @@ Friend Class CModelProcessor
     Public Overridable Function CreateTagContent() As CModelTagContent
         Return New CModelTagContent
     End Function
+
+	''' <summary>
+	''' Adds the positions of every triangle under node, three per triangle in index order, moved
+	''' into model space by each mesh's absolute transform, as the bone-transformed bounds are.
+	''' </summary>
+	Friend Shared Sub CollectVertexPositions(ByVal node As NodeContent, ByVal positions As List(Of Vector3))
+		Dim mesh As MeshContent = TryCast(node, MeshContent)
+		If mesh IsNot Nothing Then
+			For Each geometry As GeometryContent In mesh.Geometry
+				For Each index As Integer In geometry.Indices
+					positions.Add(Vector3.Transform(mesh.Positions(geometry.Vertices.PositionIndices(index)), mesh.AbsoluteTransform))
+				Next
+			Next
+		End If
+		For Each child As NodeContent In node.Children
+			CollectVertexPositions(child, positions)
+		Next
+	End Sub
 End Class
 
 Friend Class CModelTagContent

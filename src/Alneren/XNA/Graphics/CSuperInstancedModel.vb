@@ -21,7 +21,7 @@ Namespace Alneren.XNA.Graphics
             ByVal pVerticeslights As Single)
 
             Dim batcher As New DrawBatcher
-            batcher.Add(evg().Instances, transform)
+            batcher.Add(GetCollisionData().Instances, transform)
             batcher.Draw(camera)
         End Sub
         

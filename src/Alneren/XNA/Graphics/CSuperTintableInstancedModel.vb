@@ -22,7 +22,7 @@ Namespace Alneren.XNA.Graphics
             ByVal pVerticeslights As Single)
 
             Dim batcher As New InstanceBatcher
-            batcher.Add(evg().TintInstances, transform)
+            batcher.Add(GetCollisionData().TintInstances, transform)
             batcher.Flush(camera)
         End Sub
 

@@ -201,6 +201,16 @@ Namespace Alneren.XNA.Timers
 
     #End Region
 
+        ''' <summary>
+        ''' Reset leaves Inactive, Stop leaves Stopped, Start leaves Running. GamePadVibration reads
+        ''' Running as the value 2.
+        ''' </summary>
+        Public Enum TimerState
+            Inactive = 0
+            Stopped = 1
+            Running = 2
+        End Enum
+
         <Serializable()> _
         Public NotInheritable Class TimerEventArgs
             Inherits System.EventArgs
