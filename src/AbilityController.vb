@@ -83,15 +83,15 @@ Partial Friend NotInheritable Class AbilityController
         For i = 0 To _pointCommands.Count - 1
             Dim tex As Texture2D = Nothing
             Select Case _pointCommands(i).Kind
-                Case AbilityKind.destroy : tex = _host.dwi
-                Case AbilityKind.[GoTo] : tex = _host.dwj
-                Case AbilityKind.shootAtCloseRange : tex = _host.dwk
-                Case AbilityKind.stealEnergy : tex = _host.dwl
+                Case AbilityKind.destroy : tex = _host.DestroyMarker
+                Case AbilityKind.[GoTo] : tex = _host.GoToMarker
+                Case AbilityKind.shootAtCloseRange : tex = _host.CloseRangeMarker
+                Case AbilityKind.stealEnergy : tex = _host.StealEnergyMarker
             End Select
             Dim rect As New Rectangle
             Dim baseWidth As Single = 0.5F
             Dim maxWidth As Single = 1.0F
-            Dim time As TimeSpan = _host.els().eed().TotalRealTime
+            Dim time As TimeSpan = _host.GetGame().GetUpdateTime().TotalRealTime
             ' Marker size and opacity change together. With a 64-pixel texture, w = 1 gives a
             ' 64x64 marker at alpha 0.5, and w = 0.5 gives a 32x32 marker at alpha 0.75.
             Dim w As Single = MathUtil.PingPongLerp(baseWidth, maxWidth, CSng(time.TotalSeconds), 1.0F)
@@ -103,9 +103,9 @@ Partial Friend NotInheritable Class AbilityController
             rect.Y = CInt(Fix(_pointCommands(i).Position.Y)) - rect.Height \ 2
             ' Each marker opens and closes its own batch on the host's sprite batch, so this must
             ' not run while that batch is already between Begin and End.
-            _host.els().ebz.Begin()
-            _host.els().ebz.Draw(tex, rect, New Color(1.0F, 1.0F, 1.0F, 1.0F - w * 0.5F))
-            _host.els().ebz.End()
+            _host.GetGame().ShapeBatch.Begin()
+            _host.GetGame().ShapeBatch.Draw(tex, rect, New Color(1.0F, 1.0F, 1.0F, 1.0F - w * 0.5F))
+            _host.GetGame().ShapeBatch.End()
         Next
     End Sub
 
@@ -140,7 +140,7 @@ Partial Friend NotInheritable Class AbilityController
 
         _abilities(2) = New Ability(AbilityType.Automatic, 1,
                                    StringResolver.Lookup(1016150356),
-                                   _host.els().Content.Load(Of Texture2D)(
+                                   _host.GetGame().Content.Load(Of Texture2D)(
                                        StringResolver.Lookup(1016150319)), SpawnData.SpawnKind02)
         _abilities(8) = New Ability(AbilityType.Manual, 2, StringResolver.Lookup(1016137416),
                                    Nothing, SpawnData.SpawnKind02)
@@ -492,7 +492,7 @@ Partial Friend NotInheritable Class AbilityController
             _callout.SetLeft(rect.Left)
             _callout.SetTop(rect.Bottom - _callout.GetOuterHeight())
         End If
-        _callout.Draw(_host.els(), spriteBatch)
+        _callout.Draw(_host.GetGame(), spriteBatch)
 
         If _activeAbility.Icon IsNot Nothing Then
             Dim r = _callout.GetBounds()

@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class AnchoredPart
         _system = Host
     End Sub
     Friend Shared Function CreateAt(ByVal Host As StarSystem, ByVal Location As Vector3, ByVal Spawn As SpawnInfo) As AnchoredPart
-        If Host.GetOwner().fhs.eut() Then Return Nothing
+        If Host.GetOwner().Entities.IsFull() Then Return Nothing
         Return New AnchoredPart(Host, Location, Spawn)
     End Function
     ''' <summary>
@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class AnchoredPart
     ''' gets its target scale immediately.
     ''' </summary>
     Friend Shared Function CreateOnFace(ByVal Host As StarSystem, ByVal Spawn As SpawnInfo) As AnchoredPart
-        If Host.GetOwner().fhs.eut() Then Return Nothing
+        If Host.GetOwner().Entities.IsFull() Then Return Nothing
         Dim Face As AnchorFace? = Host.FindFreeSlot()
         If Not Face.HasValue Then Return CreateAt(Host, Host.GetRandomPosition(), Spawn)
         Dim Location As Vector3 = GetFacePosition(Host, Face.Value)
@@ -51,8 +51,8 @@ Partial Friend NotInheritable Class AnchoredPart
     Protected Overrides Sub UpdateIdleMotion()
         ' Adopts a system from World.fib when it has none, and drops one that has been destroyed.
         If _system Is Nothing Then
-            If World.fib.Count() > 0 Then
-                _system = World.fib.GetFirst()
+            If World.StarSystems.Count() > 0 Then
+                _system = World.StarSystems.GetFirst()
             End If
         ElseIf _system.IsDestroyed() Then
             _system = Nothing
@@ -161,7 +161,7 @@ Partial Friend NotInheritable Class AnchoredPart
         ' An aligned part takes the region's tint when bdb() is true, and the system's tint
         ' otherwise.
         If IsAligned() Then
-            If GetCurrentRegion().bdb() Then Return GetCurrentRegion().bda()
+            If GetCurrentRegion().HasColor() Then Return GetCurrentRegion().GetColor()
             Return GetAnchor().GetTint()
         End If
         Return MyBase.GetBaseColor()

@@ -159,7 +159,7 @@ Public NotInheritable Class AudioManager
 		' Parameters are applied before Play so they take effect from the start; parameters must
 		' not be Nothing.
 		For index = 0 To parameters.Length - 1
-			parameters(index).cde(sound)
+			parameters(index).Apply(sound)
 		Next
 
 		sound.Play()
@@ -168,7 +168,7 @@ Public NotInheritable Class AudioManager
 		Return New SoundHandle(sound)
 	End Function
 
-	Public Function PlayCueNearListener(ByVal cueName As String, ByVal emitter As AudioEmitter, ByVal range As Single, ByVal parameters As AudioParameter()) As SoundHandle
+	Public Function PlayCueNearListener(ByVal cueName As String, ByVal emitter As AudioEmitter, ByVal range As Single, ByVal ParamArray parameters As AudioParameter()) As SoundHandle
 		For index = 0 To Me._listeners.Count - 1
 			Dim distanceSquared As Single = Vector3.DistanceSquared(emitter.Position, Me._listeners(index).Position)
 			' Plays once if any listener is within range. Squared distances avoid a square root:
@@ -179,7 +179,7 @@ Public NotInheritable Class AudioManager
 		Return Nothing
 	End Function
 
-	Public Function PlayCueAt(ByVal cueName As String, ByVal emitter As AudioEmitter, ByVal parameters As AudioParameter()) As SoundHandle
+	Public Function PlayCueAt(ByVal cueName As String, ByVal emitter As AudioEmitter, ByVal ParamArray parameters As AudioParameter()) As SoundHandle
 		' Without listeners this plays a plain cue and drops the emitter; the given parameters are
 		' replaced by an empty array.
 		If Me._listeners.Count = 0 Then Return Me.PlayCue(cueName, New AudioParameter(-1) {})
@@ -198,7 +198,7 @@ Public NotInheritable Class AudioManager
 			End Try
 
 			For parameterIndex = 0 To parameters.Length - 1
-				parameters(parameterIndex).cde(sound)
+				parameters(parameterIndex).Apply(sound)
 			Next
 
 			Try

@@ -41,7 +41,7 @@ Friend NotInheritable Class Beam
                     Turn(_linkedEntity.GetPosition())
                     ' The drain goes through ApplyDamage with this beam as the attacker, so the
                     ' health taken flies back to it. The lightning has one segment per 512 units.
-                    World.Effects.AddLightning(GetPosition(), VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition()), 512.0F, GetTintColor(), True, CInt(Fix(Math.Sqrt(distanceSq) / 512.0F)))
+                    World.Particles.EmitWithDrift(GetPosition(), VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition()), 512.0F, GetTintColor(), True, CInt(Fix(Math.Sqrt(distanceSq) / 512.0F)))
                     _linkedEntity.ApplyDamage(1, Me, 64.0F, GetDefinitionData().GetName())
                 End If
             Case MoveResult.NoTarget, MoveResult.TargetLost

@@ -40,19 +40,19 @@ Friend NotInheritable Class BlurRenderer
         'Extract the bright parts
         mExtractShader.Parameters(StringResolver.Lookup(1016172871)).SetValue(GetSettings().Speed)
         ' Writes into the primary target, while the back buffer is kept for the combine step.
-        mPostProcessor.DrawToTarget(backBuffer, PostProcessor.RenderTargetSlot.Primary, mExtractShader)
+        mPostProcessor.DrawToTarget(backBuffer, PostProcessor.RenderTargetSlot.Low, mExtractShader)
 
         'Horizontal pass
-        SetBlurParameters(1.0F / mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Primary).Width, 0.0F)
+        SetBlurParameters(1.0F / mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Low).Width, 0.0F)
         mPostProcessor.ResetRenderTarget()
-        mPostProcessor.DrawToTarget(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Primary).GetTexture(), PostProcessor.RenderTargetSlot.Secondary, mGausianShader)
+        mPostProcessor.DrawToTarget(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Low).GetTexture(), PostProcessor.RenderTargetSlot.High, mGausianShader)
 
         'Vertical pass
-        SetBlurParameters(0.0F, 1.0F / mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Primary).Height)
+        SetBlurParameters(0.0F, 1.0F / mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Low).Height)
         mPostProcessor.ResetRenderTarget()
         ' The horizontal pass goes from primary to secondary and the vertical pass back, so the
         ' blurred image ends in primary.
-        mPostProcessor.DrawToTarget(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Secondary).GetTexture(), PostProcessor.RenderTargetSlot.Primary, mGausianShader)
+        mPostProcessor.DrawToTarget(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.High).GetTexture(), PostProcessor.RenderTargetSlot.Low, mGausianShader)
 
         'Combine with the original image
         Dim parameters As EffectParameterCollection = mCombineShader.Parameters
@@ -64,7 +64,7 @@ Friend NotInheritable Class BlurRenderer
         ' the final draw.
         mGame.GraphicsDevice.Textures(1) = backBuffer
         mPostProcessor.ResetRenderTarget()
-        mPostProcessor.DrawToBackBuffer(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Primary).GetTexture(), mCombineShader)
+        mPostProcessor.DrawToBackBuffer(mPostProcessor.GetTarget(PostProcessor.RenderTargetSlot.Low).GetTexture(), mCombineShader)
     End Sub
 
     ''' <summary>

@@ -24,14 +24,14 @@ Friend NotInheritable Class BossController
 
     Private Sub New(ByVal gameWorld As World, ByVal position As Vector3)
 
-        Me.Initialize(gameWorld, position, SpawnData.SpawnKind21, gameWorld.fix)
+        Me.Initialize(gameWorld, position, SpawnData.SpawnKind21, gameWorld.HostSpawn)
 
     End Sub
 
     Friend Shared Function Create(ByVal gameWorld As World) As BossController
 
         ' Creation can return Nothing, so callers must check the result.
-        If gameWorld.fhs.eut() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
 
@@ -46,11 +46,11 @@ Friend NotInheritable Class BossController
     Friend Function GetDisplayName() As String
 
         ' When fjr() is Nothing, the stored high-score name is used instead.
-        If World.fjr() Is Nothing Then
+        If World.GetPlayer() Is Nothing Then
             Return HighScoreManager.GetStoredEntry().Name
         End If
 
-        Return World.fjr().Record.BossName
+        Return World.GetPlayer().Record.BossName
 
     End Function
 
@@ -69,7 +69,7 @@ Friend NotInheritable Class BossController
                 '' :::: DEFEND PHASE ::::
 
                 ' Check if minions remain.
-                If World.fhs.evc(SpawnData.SpawnKind02).Count = 0 OrElse World.fjr().GetSector() Is Nothing Then
+                If World.Entities.GetOfKind(SpawnData.SpawnKind02).Count = 0 OrElse World.GetPlayer().GetSector() Is Nothing Then
                     ' _retreating is set here and at the health check below but never cleared in
                     ' this class, so Defending always ends in retreat.
                     Me._retreating = True
@@ -77,21 +77,21 @@ Friend NotInheritable Class BossController
 
                 If Not Me._retreating Then
 
-                    Me.Turn(World.fjr().GetPosition())
+                    Me.Turn(World.GetPlayer().GetPosition())
                     ' The sector check above ensures GetSector is set here. The boss closes in
                     ' while its squared distance to the player is larger than the squared distance
                     ' between the sector's aty and atz points.
-                    If Vector3.DistanceSquared(Me.GetPosition(), World.fjr().GetPosition()) > Vector3.DistanceSquared(World.fjr().GetSector().aty(), World.fjr().GetSector().atz()) Then
+                    If Vector3.DistanceSquared(Me.GetPosition(), World.GetPlayer().GetPosition()) > Vector3.DistanceSquared(World.GetPlayer().GetSector().GetMinCorner(), World.GetPlayer().GetSector().GetMaxCorner()) Then
                         Me.SetThrustForward(CSng(1.0))
                     Else
 
                         Me.SetThrustForward(CSng(0.0))
                         ' The third argument grows with the player's speed: at speed 10 it is 64 +
                         ' 20 = 84.
-                        Me.ApplyDamage(1, World.fjr(), 64.0F + World.fjr().GetSpeed() * 2.0F, StringResolver.Lookup(1016147477))
+                        Me.ApplyDamage(1, World.GetPlayer(), 64.0F + World.GetPlayer().GetSpeed() * 2.0F, StringResolver.Lookup(1016147477))
                     End If
 
-                    If World.fjr().GetHealth() > 450 Then
+                    If World.GetPlayer().GetHealth() > 450 Then
                         Me._retreating = True
                         Return
                     End If
@@ -104,7 +104,7 @@ Friend NotInheritable Class BossController
                     Dim distanceSquared As Single = Vector3.DistanceSquared(Me.GetPosition(), Vector3.Zero)
 
                     ' Handle running away.  Going to assume this scales with the map size.
-                    If distanceSquared > World.fid.egl() * (1.0F / 2) * World.fid.egl() * (1.0F / 2) Then
+                    If distanceSquared > World.Core.GetRadius() * (1.0F / 2) * World.Core.GetRadius() * (1.0F / 2) Then
                         Me.Turn(Vector3.Zero)
                         Me.SetThrustForward(CSng(1.0))
                     Else
@@ -125,25 +125,25 @@ Friend NotInheritable Class BossController
                 Dim distanceSquared As Single = Vector3.DistanceSquared(Me.GetPosition(), Vector3.Zero)
 
                 ' Handle running away.  Going to assume this scales with the map size.
-                If distanceSquared > World.fid.egl() * (1.0F / 2) * World.fid.egl() * (1.0F / 2) Then
+                If distanceSquared > World.Core.GetRadius() * (1.0F / 2) * World.Core.GetRadius() * (1.0F / 2) Then
                     Me.Turn(Vector3.Zero)
                     Me.SetThrustForward(CSng(1.0))
                     Return
                 End If
 
-                If World.fjr() IsNot Nothing Then
+                If World.GetPlayer() IsNot Nothing Then
 
-                    Me.Turn(World.fjr().GetPosition())
+                    Me.Turn(World.GetPlayer().GetPosition())
 
                     ' Reinforcements come only when the player's still ticks exceed 2400 and fke()
                     ' is a multiple of 200.
-                    If World.fjr().GetStillTicks() > 16 * 150 AndAlso World.fke() Mod 200 = 0 Then
+                    If World.GetPlayer().GetStillTicks() > 16 * 150 AndAlso World.GetFrameCount() Mod 200 = 0 Then
 
                         ' The spawn point is cct(fij) scaled by 7500, added to the player's
                         ' position.
-                        Dim pos As Vector3 = VectorMath.RandomDirection(World.fij) * 7500.0F + World.fjr().GetPosition()
+                        Dim pos As Vector3 = VectorMath.RandomDirection(World.Random) * 7500.0F + World.GetPlayer().GetPosition()
 
-                        If World.fij.NextDouble() < 0.5 Then
+                        If World.Random.NextDouble() < 0.5 Then
 
                             Me.TransferHealth(CombatAiBehaviour.Create(World, pos, Me.GetCurrentRegion()))
 
@@ -170,7 +170,7 @@ Friend NotInheritable Class BossController
                 If Me._linkedEntity Is Nothing Then
 
                     ' Target the player.
-                    Me._linkedEntity = World.fjr()
+                    Me._linkedEntity = World.GetPlayer()
 
                 End If
 
@@ -214,7 +214,7 @@ Friend NotInheritable Class BossController
 
                                 ' At 0.001 a check, a beam spawns about once per 1000 updates
                                 ' while support holds.
-                                If World.fij.NextDouble() < 0.001F Then
+                                If World.Random.NextDouble() < 0.001F Then
                                     Me.TransferHealth(Beam.Create(World, Me.RandomSpawnPosition(), Me.GetCurrentRegion(), Me))
                                 End If
 
@@ -229,17 +229,17 @@ Friend NotInheritable Class BossController
                         Else
                             Me.SetThrustForward(CSng(1.0))
 
-                            If ina < 0.1F AndAlso World.fij.NextDouble() < 0.01F Then
+                            If ina < 0.1F AndAlso World.Random.NextDouble() < 0.01F Then
                                 Me.SpawnChaser()
                             End If
 
                             If Me.HasSupport() Then
 
-                                If World.fij.NextDouble() < 0.005F Then
+                                If World.Random.NextDouble() < 0.005F Then
                                     Me.TransferHealth(CombatAiBehaviour.Create(World, Me.RandomSpawnPosition(), Me.GetCurrentRegion()))
                                 End If
 
-                                If World.fij.NextDouble() < 0.002F Then
+                                If World.Random.NextDouble() < 0.002F Then
                                     Me.TransferHealth(BurstWeapon.Create(World, Me.RandomSpawnPosition(), Me.GetCurrentRegion()))
                                 End If
 
@@ -268,7 +268,7 @@ Friend NotInheritable Class BossController
 
         '' :::: RUN AWAY --  STOP!! :::
 
-        For Each zone As Vortex In World.fhy.ffz()
+        For Each zone As Vortex In World.Vortices.GetValues()
 
             ' Continue/Stop running away
             Dim r As Single = zone.GetRadius()
@@ -281,7 +281,7 @@ Friend NotInheritable Class BossController
                     Me.Turn(zone.GetPosition())
                 End If
 
-                If World.fij.NextDouble() < 0.05F Then
+                If World.Random.NextDouble() < 0.05F Then
                     Me.SpawnChaser()
                 End If
 
@@ -299,7 +299,7 @@ Friend NotInheritable Class BossController
         ' This uses _linkedEntity, so a target must be set. The boss counts as supported while its
         ' region's count plus 51 exceeds the count at the target: 10 and 60 gives 61 > 60, which
         ' is true.
-        Return World.fhs.euz(Me.GetAssignedRegion()).Count + 17 * 3 > World.fhs.euz(Me._linkedEntity.GetCurrentRegion()).Count
+        Return World.Entities.GetByFaction(Me.GetAssignedRegion()).Count + 17 * 3 > World.Entities.GetByFaction(Me._linkedEntity.GetCurrentRegion()).Count
 
     End Function
 
@@ -338,7 +338,7 @@ Friend NotInheritable Class BossController
         ' Random.Next excludes its upper bound, so the distance runs from 1 to half of uf() minus
         ' one. If half of uf() truncates to 1 the result is always 1; if it truncates to 0, Next
         ' throws ArgumentOutOfRangeException.
-        Return Me.GetPosition() + VectorMath.RandomDirection(World.fij) * CSng(World.fij.Next(1, CInt(Fix(Me.GetModelInstance().GetBounds().GetWorldRadius() * 0.5F))))
+        Return Me.GetPosition() + VectorMath.RandomDirection(World.Random) * CSng(World.Random.Next(1, CInt(Fix(Me.GetModelInstance().GetBounds().GetWorldRadius() * 0.5F))))
 
     End Function
 
@@ -368,7 +368,7 @@ Friend NotInheritable Class BossController
     End Sub
 
     Protected Overrides Sub OnDeath()
-        Dim players As IList(Of PlayerShip) = World.fhs.evd(Of PlayerShip)(SpawnData.SpawnKind02)
+        Dim players As IList(Of PlayerShip) = World.Entities.GetByKind(Of PlayerShip)(SpawnData.SpawnKind02)
 
         ' The boss's death ends the run for every player of spawn kind 02, and each one gets a
         ' destroyed-god record first.

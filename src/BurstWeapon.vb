@@ -14,10 +14,10 @@ Friend NotInheritable Class BurstWeapon
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing when gameWorld.fhs.eut() is true, so callers must check the result.
+    ''' Returns Nothing when gameWorld.fhs.IsFull() is true, so callers must check the result.
     ''' </summary>
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo) As BurstWeapon
-        If gameWorld.fhs.eut() Then Return Nothing
+        If gameWorld.Entities.IsFull() Then Return Nothing
         Return New BurstWeapon(gameWorld, location, spawn)
     End Function
 
@@ -34,7 +34,7 @@ Friend NotInheritable Class BurstWeapon
             ' Targets are only searched for when IsCurrentWorldIndex holds; without a target the
             ' weapon patrols.
             If IsCurrentWorldIndex() Then
-                Dim potentialTargets As IList(Of SpaceObject) = World.fhs.eva(GetCurrentRegion())
+                Dim potentialTargets As IList(Of SpaceObject) = World.Entities.GetOpponents(GetCurrentRegion())
                 TryFindClosest(potentialTargets, _linkedEntity)
             End If
             Patrol()
@@ -56,7 +56,7 @@ Friend NotInheritable Class BurstWeapon
         For shot As Integer = 0 To 2
             ' Forward is scaled by 300 before the added vector, so that vector only deflects the
             ' aim slightly before normalising.
-            Dim fired As Projectile = Projectile.Create(World, Me, GetPosition(), Vector3.Normalize(GetForwardVector() * 300.0F + VectorMath.RandomDirection(World.fij)), slackDistance, False, acceleration)
+            Dim fired As Projectile = Projectile.Create(World, Me, GetPosition(), Vector3.Normalize(GetForwardVector() * 300.0F + VectorMath.RandomDirection(World.Random)), slackDistance, False, acceleration)
             ' Health is only charged for projectiles that were actually created.
             If fired IsNot Nothing Then
                 AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016150838))

@@ -23,8 +23,8 @@ Friend NotInheritable Class ChaseBehavior
     Call SetHealth(typeId, StringResolver.Lookup(1016147012))
   End Sub
   Friend Shared Function TryCreate(ByVal world As World, ByVal center As Vector3, ByVal facing As Vector3, ByVal archetype As SpawnInfo, ByVal cobe As SpaceObject, ByVal radius As Integer, ByVal typeId As Integer) As ChaseBehavior
-    ' Returns Nothing when world.fhs.eut() is true, so callers must check the result.
-    If world.fhs.eut() Then
+    ' Returns Nothing when world.fhs.IsFull() is true, so callers must check the result.
+    If world.Entities.IsFull() Then
       Return Nothing
     Else
       Return New ChaseBehavior(world, center, facing, archetype, cobe, radius, typeId)
@@ -45,9 +45,9 @@ Friend NotInheritable Class ChaseBehavior
     If Vector3.DistanceSquared(GetPosition(), _cobe.GetPosition()) > rad * rad Then
       Dim actorsChk As IList(Of SpaceObject)
       If GetSector() Is Nothing Then
-        actorsChk = World.fht.eva(GetCurrentRegion())
+        actorsChk = World.Unsectored.GetOpponents(GetCurrentRegion())
       Else
-        actorsChk = GetSector()._occupants.eva(GetCurrentRegion())
+        actorsChk = GetSector()._occupants.GetOpponents(GetCurrentRegion())
       End If
 
       Dim sphere As Single = Vortex.ComputeRadius(GetHealth(), _radius) * 0.25F

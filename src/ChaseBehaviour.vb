@@ -14,8 +14,8 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
     Friend Shared Function TryCreate(ByVal gameWorld As World,
                                        ByVal position As Vector3,
                                        ByVal _owner As SpawnInfo) As ChaseBehaviour
-        ' Returns Nothing when gameWorld.fhs.eut() is true, so callers must check the result.
-        If gameWorld.fhs.eut() Then Return Nothing
+        ' Returns Nothing when gameWorld.fhs.IsFull() is true, so callers must check the result.
+        If gameWorld.Entities.IsFull() Then Return Nothing
         Return New ChaseBehaviour(gameWorld, position, _owner)
     End Function
 

@@ -24,7 +24,7 @@ Friend NotInheritable Class ChaserUnit
     Private Sub New(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo, ByVal shooter As SpinningShooter)
         Initialize(gameWorld, location, SpawnData.SpawnKind26, spawn)
         ' Chosen once at creation and scaled by 2500.
-        _leadOffset = VectorMath.RandomDirection(World.Randomizer) * 2500.0F
+        _leadOffset = VectorMath.RandomDirection(World.Random) * 2500.0F
         _shooter = shooter
     End Sub
 
@@ -32,7 +32,7 @@ Friend NotInheritable Class ChaserUnit
     ''' Spawner for the unit
     ''' </summary>
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo, ByVal shooter As SpinningShooter) As ChaserUnit
-        If gameWorld.Entities.IsLocked() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New ChaserUnit(gameWorld, location, spawn, shooter)

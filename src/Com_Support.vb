@@ -357,7 +357,7 @@ Friend NotInheritable Class ParticleEmitter
         Else
             Dim item = pool.Acquire()
 
-            item.Value.Emit(_world, location, VectorMath.RandomDirection(_world.fij), speed, color, [loop], kind)
+            item.Value.Emit(_world, location, VectorMath.RandomDirection(_world.Random), speed, color, [loop], kind)
 
             Return item.Value
 
@@ -652,7 +652,7 @@ Friend NotInheritable Class AxisLabelScene
         SetState(New AxisLabelStep)
     End Sub
     Private Function AddItem(ByVal id As Integer) As StarSystem
-        Dim result = AddEntity(id.ToString(), 25000, VectorMath.RandomDirection(GetWorld().fij) * 100000.0F, 1500000, GetWorld().fix, True, id)
+        Dim result = AddEntity(id.ToString(), 25000, VectorMath.RandomDirection(GetWorld().Random) * 100000.0F, 1500000, GetWorld().HostSpawn, True, id)
         ' Links the new item to the entity named id - 1, so id 9 links to "8". That entity must
         ' already exist.
         Dim row = New Tether(GetEntity((id - 1).ToString()), result, Graphics.Color.White, 1024, 0)
@@ -665,9 +665,9 @@ Friend NotInheritable Class AxisLabelScene
         Friend Overrides Sub OnEnter()
             ' Three items are placed 30000 units out along +X, -Y and -Z, with ids 8, 9 and 10.
             ' The base OnEnter runs only after they are added.
-            GetOwner().AddEntity("SpiderSpear", 25000, New Vector3(30000, 0, 0), 1500000, GetOwner().GetWorld().fix, True, 8)
-            GetOwner().AddEntity("Titanflesh", 25000, New Vector3(0, -30000, 0), 1500000, GetOwner().GetWorld().fix, True, 9)
-            GetOwner().AddEntity("TimeCrystal", 25000, New Vector3(0, 0, -30000), 1500000, GetOwner().GetWorld().fix, True, 10)
+            GetOwner().AddEntity("SpiderSpear", 25000, New Vector3(30000, 0, 0), 1500000, GetOwner().GetWorld().HostSpawn, True, 8)
+            GetOwner().AddEntity("Titanflesh", 25000, New Vector3(0, -30000, 0), 1500000, GetOwner().GetWorld().HostSpawn, True, 9)
+            GetOwner().AddEntity("TimeCrystal", 25000, New Vector3(0, 0, -30000), 1500000, GetOwner().GetWorld().HostSpawn, True, 10)
             MyBase.OnEnter()
         End Sub
     End Class

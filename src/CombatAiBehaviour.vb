@@ -16,7 +16,7 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
     ''' Returns Nothing when the population is full, so callers must check.
     ''' </summary>
     Friend Shared Function Create(gameWorld As World, position As Vector3, spawn As SpawnInfo) As CombatAiBehaviour
-        If gameWorld.Population.IsAtCapacity() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New CombatAiBehaviour(gameWorld, position, spawn)

@@ -88,15 +88,16 @@ Public NotInheritable Class ControlGroup
             For Each other As Widget In widgets
                 If other Is widget OrElse Not other.IsEnabled() Then Continue For
                 Dim offset As Vector2 = other.GetCenter() - widget.GetCenter()
+                Dim distance As Single = Vector2.DistanceSquared(other.GetCenter(), widget.GetCenter())
                 Dim side As Integer
                 If Math.Abs(offset.X) >= Math.Abs(offset.Y) Then
                     side = If(offset.X < 0, 0, 2)
                 Else
                     side = If(offset.Y < 0, 1, 3)
                 End If
-                If nearest(side) Is Nothing OrElse offset.LengthSquared() < distances(side) Then
+                If nearest(side) Is Nothing OrElse distance < distances(side) Then
                     nearest(side) = other
-                    distances(side) = offset.LengthSquared()
+                    distances(side) = distance
                 End If
             Next
             widget.SetLeft(nearest(0))

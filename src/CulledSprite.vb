@@ -25,6 +25,6 @@ Friend NotInheritable Class CulledSprite
     Protected Overrides Sub DrawSegment(layer As Integer, culler As FrustumCuller)
         ' HasPath is passed as alphaTest, so detail is 1.0 or 0.25 depending on whether it matches
         ' the culler's preserveOrder. The culled result is not used.
-        culler.QueueSphere(ModelInstance.GetCore().GetBounds(), Definition.CharacterData(0).GetRenderData().Batch, Matrix.CreateFromYawPitchRoll(-heat, -heat, -heat) * GetWorldTransform(), GetTintColor(), False, HasPath())
+        culler.QueueSphere(ModelInstance.GetBounds().ToBoundingSphere(), Definition._models(0).GetModel().InstancingEffect, Matrix.CreateFromYawPitchRoll(-heat, -heat, -heat) * GetWorldTransform(), GetTintColor(), False, HasPath())
     End Sub
 End Class

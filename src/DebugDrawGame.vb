@@ -209,6 +209,14 @@ Public Class DebugDrawGame
         Return ViewportHelper.GetSafeCenter(GraphicsDevice.Viewport)
     End Function
     ''' <summary>
+    ''' Where centred menu text starts: the horizontal centre of the title-safe area, one heading line
+    ''' (50 pixels) below its top, the point under a page's heading.
+    ''' </summary>
+    Public Function GetTitleSafeTopLeft() As Vector2
+        Dim area As Rectangle = GetViewportBounds()
+        Return New Vector2(area.Left + area.Width \ 2, area.Top + 50)
+    End Function
+    ''' <summary>
     ''' A valid viewport for the entire window client area. Should be able to show all objects that exist in 3D space (unless maxdepth is modifed etc)
     ''' </summary>
     ''' <remarks></remarks>

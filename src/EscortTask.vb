@@ -13,7 +13,7 @@ Friend NotInheritable Class EscortTask
     ''' Returns Nothing when the world's object list is full, so callers must check the result.
     ''' </summary>
     Friend Shared Function Create(ByVal map As World, ByVal position As Vector3, ByVal spawn As SpawnInfo) As EscortTask
-        If map.Objects.IsFull() Then
+        If map.Entities.IsFull() Then
             Return Nothing
         End If
         Return New EscortTask(map, position, spawn)
@@ -37,7 +37,7 @@ Friend NotInheritable Class EscortTask
 
         If _target Is Nothing Then
             If IsCurrentWorldIndex() Then
-                Dim nearby As IList(Of SpaceObject) = GetSector()._occupants.GetInRegion(GetCurrentRegion())
+                Dim nearby As IList(Of SpaceObject) = GetSector()._occupants.GetByFaction(GetCurrentRegion())
                 For i As Integer = 0 To nearby.Count - 1
                     ' Each nearby SpawnKind05 has a 25% chance. The first hit becomes the target,
                     ' and Patrol still runs this update.

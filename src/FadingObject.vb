@@ -20,7 +20,7 @@ Friend Class FadingObject
 
 		SetHealth(GetMaxHealth(), StringResolver.Lookup(1016147083))
 
-		_offset = VectorMath.RandomDirection(World.fij) * 2500.0F
+		_offset = VectorMath.RandomDirection(World.Random) * 2500.0F
 		' Ensure our position and our target start in the same layer.
 		m_TargetArea = hos_parent.GetPerimeterPoint(layer, hos_parent.GetSliceCount())
 		SetPosition(m_TargetArea)
@@ -75,7 +75,7 @@ Friend Class FadingObject
 				If maxChance > 1.0F Then
 					maxChance = 1.0F
 				End If
-				Dim falseChance As Single = CSng(World.fij.NextDouble()) * (maxChance - chance) + chance
+				Dim falseChance As Single = CSng(World.Random.NextDouble()) * (maxChance - chance) + chance
 				' The roll is uniform in [chance, maxChance). For example, max health 1000 with a
 				' roll of 0.05 gives damage 50.
 				Dim damage As Integer = CInt(Math.Floor(GetMaxHealth() * falseChance))
@@ -142,7 +142,7 @@ Friend Class FadingObject
 
 	Protected Overrides Sub OnDeath()
 		If m_HostileParent.HasChildren() Then
-			m_HostileParent.GetWorld().DestroyByAttacker(World.fjr())
+			m_HostileParent.GetWorld().DestroyByAttacker(World.GetPlayer())
 		End If
 		MyBase.OnDeath()
 	End Sub
@@ -158,11 +158,11 @@ Friend Class FadingObject
 		If GetSector() Is Nothing Then
 			Return
 		End If
-		If (GetSector().CountOccupantsOfFaction(World.fix, SpawnData.SpawnKind05) > 0) Then
+		If (GetSector().CountOccupantsOfFaction(World.HostSpawn, SpawnData.SpawnKind05) > 0) Then
 			Return
 		End If
 		' About 1 chance in 2000 on each call.
-		If World.fij.NextDouble() < 0.0005000000237487257 Then
+		If World.Random.NextDouble() < 0.0005000000237487257 Then
 			GetSector().DestroyByAttacker(Nothing)
 		End If
 	End Sub

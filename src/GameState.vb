@@ -52,6 +52,15 @@ Friend MustInherit Class GameState
         Return myWorld
     End Function
 
+    ''' <summary>
+    ''' Ended while the world has no player (before the scene spawns one) and once the player's game
+    ''' is over: the ship has died, or its record shows the game won or a reason for death.
+    ''' </summary>
+    Friend Function IsEnded() As Boolean
+        Dim player As PlayerShip = myWorld.GetPlayer()
+        Return player Is Nothing OrElse Not player.IsAlive() OrElse player.Record.GameOver
+    End Function
+
     '* SetState
     Friend Sub SetState(ByVal value As StateBehavior)
         ' value must not be Nothing, since SetOwner is called on it. The old behavior leaves
@@ -110,18 +119,18 @@ Friend MustInherit Class GameState
     '* NextInt
     Friend Function NextInt(ByVal min As Integer, ByVal max As Integer) As Integer
         ' max is inclusive: NextInt(1, 6) yields 1 to 6. max + 1 overflows for Integer.MaxValue.
-        Return myWorld.MainRand.Next(min, max + 1)
+        Return myWorld.Random.Next(min, max + 1)
     End Function
 
     '* NextFloatRange
     Friend Function NextFloatRange(ByVal min As Single, ByVal max As Single) As Single
         ' Result lies in [min, max). Example: min 2, max 5, draw 0.5 gives 3.5.
-        Return CType(myWorld.MainRand.NextDouble() * (max - min) + min, Single)
+        Return CType(myWorld.Random.NextDouble() * (max - min) + min, Single)
     End Function
 
     '* NextFloat
     Friend Function NextFloat() As Single
-        Return CType(myWorld.MainRand.NextDouble(), Single)
+        Return CType(myWorld.Random.NextDouble(), Single)
     End Function
 
 #End Region
@@ -154,11 +163,11 @@ Friend MustInherit Class GameState
 #Region "Methods - Combat Texts"
 
     Friend Sub ShowText(ByVal t As String, ByVal color As Color, ByVal life As Integer)
-        myWorld.CombatText.StartCombatText(t, color, life)
+        myWorld.CombatText.Enqueue(t, color, life)
     End Sub
 
     Friend Sub ShowText(t As String, color As Color)
-        myWorld.CombatText.StartCombatText(t, color, 0)
+        myWorld.CombatText.Enqueue(t, color, 0)
     End Sub
 
 #End Region
@@ -200,7 +209,7 @@ Friend MustInherit Class GameState
     '* Returns whether all are complete
     Friend Overridable Function AreAllComplete() As Boolean
         ' Every object of this kind is cast to PlayerShip. An empty list counts as complete.
-        Dim lF As IList(Of SpaceObject) = myWorld.myBattalion.GetObjects(SpawnData.SpawnKind02)
+        Dim lF As IList(Of SpaceObject) = myWorld.Entities.GetOfKind(SpawnData.SpawnKind02)
         For i As Integer = 0 To lF.Count - 1
             If Not CType(lF.Item(i), PlayerShip).CanEscape() Then Return False
         Next i

@@ -47,7 +47,7 @@ Friend Module HighScoreManager
     Friend Sub LoadScores()
 
         ' These defaults must match the fallback built in the Catch below.
-        m_highscores = New CHighScores(CHighScores.ESort.Days, 10)
+        m_highscores = New CHighScores(CHighScores.ESort.score, 10)
         m_best_score = New CEntryData(Nothing, GetStoredEntry.Name, 40)
 
         Dim full_path As String = System.IO.Path.Combine(GetSaveFolder, StringResolver.Lookup(1016160496))
@@ -70,7 +70,7 @@ Friend Module HighScoreManager
                 ' The file may have become corrupted, or it is a faulty entry
                 ' (from a past version of the game, or quick development). Remove the file and create a new one.
                 System.IO.File.Delete(full_path)
-                m_highscores = New CHighScores(CHighScores.ESort.Days, 10)
+                m_highscores = New CHighScores(CHighScores.ESort.score, 10)
                 m_best_score = New CEntryData(Nothing, GetStoredEntry.Name, 40)
             End Try
         End If

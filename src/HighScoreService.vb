@@ -7,12 +7,13 @@ Friend NotInheritable Class HighScoreService
 	Private m_Connected As PendingResult(Of Boolean) = New PendingResult(Of Boolean)(False)
 	Private m_HighScores As PendingResult(Of Coniclysm.HighScores.CHighScores) = New PendingResult(Of Coniclysm.HighScores.CHighScores)(Nothing)
 	Private m_PlayerHS As PendingResult(Of Coniclysm.HighScores.CEntryData) = New PendingResult(Of Coniclysm.HighScores.CEntryData)(Nothing)
+	Private m_AddedIndex As PendingResult(Of Integer) = New PendingResult(Of Integer)(-1)
 
 	Public Sub New()
 		Disconnect()
 
-		m_Query.AddDisconnected(AddressOf m_Query_NetError)
-		m_Query.AddPacketReceived(AddressOf m_Query_FinishedParsingIncoming)
+		AddHandler m_Query.Disconnected, AddressOf m_Query_NetError
+		AddHandler m_Query.PacketReceived, AddressOf m_Query_FinishedParsingIncoming
 
 		AchievementData.Initialize()
 	End Sub
@@ -44,6 +45,13 @@ Friend NotInheritable Class HighScoreService
 				Exit Select
 			Case RandomNames.MessageType.ES_GETSCORE
 				m_HighScores.SetBusy(True)
+				m_HighScores.Value = New Coniclysm.HighScores.CHighScores(answer)
+				Exit Select
+			Case RandomNames.MessageType.ES_ADDSCORE
+				' The reply to AddToScores: the entry's index in the server's table (-1 when the
+				' table did not keep it), then the table after the add.
+				m_AddedIndex.SetBusy(True)
+				m_AddedIndex.Value = answer.ReadInt32()
 				m_HighScores.Value = New Coniclysm.HighScores.CHighScores(answer)
 				Exit Select
 		End Select
@@ -199,6 +207,41 @@ Friend NotInheritable Class HighScoreService
 		Dim hi As Coniclysm.HighScores.CHighScores = m_HighScores.Value
 		Return hi
 	End Function
+
+	''' <summary>
+	''' Sends the entry to the server's table. entryIndex is its place there and newScores the
+	''' table after the add; they stay -1 and Nothing when the entry was not kept, when no
+	''' connection can be made, or when no reply comes within 10 s.
+	''' </summary>
+	Public Sub AddToScores(ByVal entry As Coniclysm.HighScores.CEntryData, ByRef entryIndex As Integer, ByRef newScores As Coniclysm.HighScores.CHighScores)
+		entryIndex = -1
+		newScores = Nothing
+
+		If Not EstablishConnection() Then
+			Return
+		End If
+
+		Dim query As PacketBuffer = New PacketBuffer()
+		query.WriteByte(CByte(RandomNames.MessageType.ES_ADDSCORE))
+		entry.Write(query)
+
+		If Not SendQuery(query) Then
+			Return
+		End If
+
+		m_AddedIndex.SetBusy(False)
+		m_AddedIndex.Value = -1
+		Dim sched As Integer = System.Environment.TickCount
+
+		Do While System.Environment.TickCount - sched < 10000 AndAlso Not m_AddedIndex.IsBusy() AndAlso IsConnected()
+			PumpNetwork()
+		Loop
+
+		If m_AddedIndex.IsBusy() AndAlso m_AddedIndex.Value >= 0 Then
+			entryIndex = m_AddedIndex.Value
+			newScores = m_HighScores.Value
+		End If
+	End Sub
 
 	Private NotInheritable Class PendingResult(Of T)
 		Private m_IsBusy As Boolean

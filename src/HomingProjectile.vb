@@ -15,8 +15,8 @@ Friend NotInheritable Class HomingProjectile
         If Me.GetSector() IsNot Nothing AndAlso Me.GetSector()._mapField IsNot Nothing Then
             ' The random direction is scaled by the gate's radius, then Z is replaced
             ' with 0.75 of that radius. The parity of the next random number picks the sign.
-            Me.targetOffset = VectorMath.RandomDirection(World.fxSeed) * GetSector()._mapField.GetRadius()
-            If World.fxSeed.Next() Mod 2 = 0 Then
+            Me.targetOffset = VectorMath.RandomDirection(World.Random) * GetSector()._mapField.GetRadius()
+            If World.Random.Next() Mod 2 = 0 Then
                 Me.targetOffset.Z = GetSector()._mapField.GetRadius() * 0.75F
             Else
                 Me.targetOffset.Z = GetSector()._mapField.GetRadius() * 0.75F * -1.0F
@@ -24,12 +24,12 @@ Friend NotInheritable Class HomingProjectile
 
         Else
             ' Without a gate the offset radius is a fixed 1024.
-            Me.targetOffset = VectorMath.RandomDirection(World.fxSeed) * 1024
+            Me.targetOffset = VectorMath.RandomDirection(World.Random) * 1024
         End If
 	End Sub
 	Friend Shared Function Create(owner As World, pos As Vector3, info As SpawnInfo) As HomingProjectile
 		' Returns Nothing while the owner is stunned, so callers must handle Nothing.
-		If owner.referencedCondition.isStunned() Then Return Nothing
+		If owner.Entities.IsFull() Then Return Nothing
 		Return New HomingProjectile(owner, pos, info)
 	End Function
 	Protected Overrides Sub UpdateIdleMotion()
@@ -43,7 +43,7 @@ Friend NotInheritable Class HomingProjectile
 
 		If GetSector() IsNot Nothing AndAlso GetSector()._mapField IsNot Nothing Then
 
-			Dim potentials = GetSector()._occupants.generateListOfCreaturesSharingMyAlignment( GetCurrentRegion() )
+			Dim potentials = GetSector()._occupants.GetByFaction( GetCurrentRegion() )
 			Dim indx As Integer = 0
 			For indx = 0 To potentials.Count - 1
 				'if the creature touching

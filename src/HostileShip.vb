@@ -26,7 +26,7 @@ Friend NotInheritable Class HostileShip
 	End Sub
 	Friend Shared Function TrySpawn(gameWorld As World, position As Microsoft.Xna.Framework.Vector3, info As SpawnInfo, health As Integer) As HostileShip
 		' Returns Nothing at registry capacity. TakeSummoned ignores Nothing.
-		If gameWorld.Registry.IsAtCapacity() Then Return Nothing
+		If gameWorld.Entities.IsFull() Then Return Nothing
 
 		Return New HostileShip(gameWorld, position, info, health)
 	End Function
@@ -53,15 +53,15 @@ Friend NotInheritable Class HostileShip
 
 		Me._targetSystem = Nothing
 
-		If Me.World.Systems.Count() = 0 Then Return Nothing
+		If Me.World.StarSystems.Count() = 0 Then Return Nothing
 
 		Dim nearestDistance As Single = Single.MaxValue
 		Dim i As Integer
-		For i = Me.World.Systems.GetFirstIndex() To Me.World.Systems.GetLastIndex()
-			If Me.World.Systems.GetAt(i) Is Nothing = False Then
-				Dim distance As Single = Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.World.Systems.GetAt(i).GetPosition())
+		For i = Me.World.StarSystems.GetFirstIndex() To Me.World.StarSystems.GetLastIndex()
+			If Me.World.StarSystems.GetAt(i) Is Nothing = False Then
+				Dim distance As Single = Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.World.StarSystems.GetAt(i).GetPosition())
 				If distance < nearestDistance Then
-					Me._targetSystem = Me.World.Systems.GetAt(i)
+					Me._targetSystem = Me.World.StarSystems.GetAt(i)
 					nearestDistance = distance
 				End If
 			End If
@@ -130,7 +130,7 @@ Friend NotInheritable Class HostileShip
 			' capturable system that has none of its faction and that TryHeadToSector accepts.
 			If Me.GetSector() Is Nothing = False AndAlso Me.IsCurrentWorldIndex() Then
 				Dim count As Integer = 0
-				Dim members As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetOfRegion(Me.GetCurrentRegion())
+				Dim members As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetByFaction(Me.GetCurrentRegion())
 				Dim i As Integer
 				For i = 0 To members.Count - 1
 					If members(i).GetDefinitionData() Is SpawnData.SpawnKind05 Then
@@ -145,9 +145,9 @@ Friend NotInheritable Class HostileShip
 
 				If count > 4 Then
 					Dim j As Integer
-					For j = Me.World.Systems.GetFirstIndex() To Me.World.Systems.GetLastIndex()
-						If Me.World.Systems.GetAt(j) Is Nothing = False AndAlso Me.CanCapture(Me.World.Systems.GetAt(j)) AndAlso Not Me.World.Systems.GetAt(j).HasOccupantOfFaction(Me.GetCurrentRegion(), SpawnData.SpawnKind05) AndAlso Me.TryHeadToSector(Me.World.Systems.GetAt(j)) Then
-							Me._targetSystem = Me.World.Systems.GetAt(j)
+					For j = Me.World.StarSystems.GetFirstIndex() To Me.World.StarSystems.GetLastIndex()
+						If Me.World.StarSystems.GetAt(j) Is Nothing = False AndAlso Me.CanCapture(Me.World.StarSystems.GetAt(j)) AndAlso Not Me.World.StarSystems.GetAt(j).HasOccupantOfFaction(Me.GetCurrentRegion(), SpawnData.SpawnKind05) AndAlso Me.TryHeadToSector(Me.World.StarSystems.GetAt(j)) Then
+							Me._targetSystem = Me.World.StarSystems.GetAt(j)
 							Exit Sub
 						End If
 					Next
@@ -200,7 +200,7 @@ Friend NotInheritable Class HostileShip
 		' health.
 		If Microsoft.Xna.Framework.Vector3.DistanceSquared(Me.GetPosition(), Me.GetSummoned().GetPosition()) <= 2048 * 2048 Then
 			Me._summonTimer = 0
-			If Me.World.Rng.NextDouble() <= 0.33 * Me.GetFramesSinceUpdate() Then
+			If Me.World.Random.NextDouble() <= 0.33 * Me.GetFramesSinceUpdate() Then
 				Dim amount As Integer = 31 * Me.GetFramesSinceUpdate()
 				If Me.GetSummoned().GetDefinitionData() Is SpawnData.SpawnKind05 AndAlso Me.GetSector().IsAllSlotsFree() Then amount = 1
 
@@ -246,7 +246,7 @@ Friend NotInheritable Class HostileShip
 		If Me.AnyEnemyFired() Then
 			shouldCast = True
 			Dim seen As Integer = 0
-			Dim allies As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetOfType(SpawnData.SpawnKind05)
+			Dim allies As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05)
 			For index = 0 To allies.Count - 1
 				If allies(index).GetCurrentRegion() Is Me.GetCurrentRegion() Then
 					seen += 1
@@ -301,7 +301,7 @@ Friend NotInheritable Class HostileShip
 		' unit.
 		Dim nextRank As Integer = Me.GetTier() + 1
 
-		Dim units As System.Collections.Generic.IList(Of SpaceObject) = Me.World.Registry.GetOfType(SpawnData.SpawnKind14)
+		Dim units As System.Collections.Generic.IList(Of SpaceObject) = Me.World.Entities.GetOfKind(SpawnData.SpawnKind14)
 		If units.Count = 0 Then Return Me.SummonSeekerUnit()
 
 		Dim highestRank As Integer = 0
@@ -317,7 +317,7 @@ Friend NotInheritable Class HostileShip
 	End Function
 
 	Private Function HasRoomFor(kind As EmitterConfig, limit As Integer) As Boolean
-		Dim present As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetOfType(kind)
+		Dim present As System.Collections.Generic.IList(Of SpaceObject) = Me.GetSector()._occupants.GetOfKind(kind)
 		Return If(present.Count < limit, True, False)
 	End Function
 
@@ -468,7 +468,7 @@ Friend NotInheritable Class HostileShip
 	Private Function TryCastSpell(tier As Integer) As Boolean
 		' Spells are refused when the region already has more occupants in the sector than the
 		' sector's max count.
-		If Me.GetSector()._occupants.GetOfRegion(Me.GetCurrentRegion()).Count > Me.GetSector().GetMaxCount() Then Return False
+		If Me.GetSector()._occupants.GetByFaction(Me.GetCurrentRegion()).Count > Me.GetSector().GetMaxCount() Then Return False
 		If Me.World.SpellsEnabled = False Then Return False
 
 		Return Me.CastPreferredSpell(tier)
@@ -490,7 +490,7 @@ Friend NotInheritable Class HostileShip
 			' Candidates are sorted by ascending weight, so the lowest non-zero weight is rolled
 			' first, with chance weight divided by the candidate count. If the roll picks a kind
 			' not listed below, or its summon fails, the search ends with no spell.
-			If candidates(j).Weight > 0 AndAlso Me.World.Rng.NextDouble() <= candidates(j).Weight / candidates.Count Then
+			If candidates(j).Weight > 0 AndAlso Me.World.Random.NextDouble() <= candidates(j).Weight / candidates.Count Then
 				If candidates(j).Weapon Is SpawnData.SpawnKind08 AndAlso Me.TrySummonEscortTask() Then
 					Return True
 				ElseIf candidates(j).Weapon Is SpawnData.SpawnKind09 AndAlso Me.TrySummonOrbitalEffect() Then
@@ -534,7 +534,7 @@ Friend NotInheritable Class HostileShip
 		Me._summoned.SetLeash(Me)
 		summoned.SetHealth(CInt(Fix(Me._summoned.GetMaxHealth() * 0.1F)), StringResolver.Lookup(1016151298))
 		Me.AdjustHealth(-Me._summoned.GetHealth(), StringResolver.Lookup(1016151355))
-		ExceptionReporter.Game.Audio.PlayCue(StringResolver.Lookup(1016150751), Me.Emitter, 35000, New AudioParameter() {})
+		ExceptionReporter.Game.Audio.PlayCueNearListener(StringResolver.Lookup(1016150751), Me.Emitter, 35000, New AudioParameter() {})
 
 		Me._summonTimer = 0
 	End Sub

@@ -20,7 +20,7 @@ Friend NotInheritable Class Hunter
     ''' Returns Nothing when the object table is full, so callers must check the result.
     ''' </summary>
     Friend Shared Function TryCreate(ByVal gameWorld As World, ByVal position As Vector3, ByVal spawn As SpawnInfo) As Hunter
-        If gameWorld.Objects.IsFull() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New Hunter(gameWorld, position, spawn)
@@ -97,14 +97,14 @@ Friend NotInheritable Class Hunter
                         arcLength = CInt(Fix(Vector3.Distance(GetPosition(), _partner.GetPosition()) / 512.0F))
                     End If
                     Dim start As Vector3 = BoundingBoxHelper.RandomPointInside(World.Random, GetModelInstance().GetShape().GetWorldBox())
-                    World.Effects.AddLightning(start, VectorMath.Direction(GetPosition(), _partner.GetPosition()), 512.0F, ColorHelper.RandomColor(World.Random), True, arcLength)
+                    World.Particles.EmitWithDrift(start, VectorMath.Direction(GetPosition(), _partner.GetPosition()), 512.0F, ColorHelper.RandomColor(World.Random), True, arcLength)
                 End If
             Next
 
             _chargeTime += 1
             ' The sound plays 40 updates before the tether forms.
             If _chargeTime = 160 Then
-                ExceptionReporter.Game.Audio.Play3D(StringResolver.Lookup(1016151444), Emitter, New AudioParameter() {})
+                ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016151444), Emitter, New AudioParameter() {})
             End If
             If _chargeTime >= 200 Then
                 ' Strength is the pair's combined health as a fraction of twice the max health.
@@ -147,7 +147,7 @@ Friend NotInheritable Class Hunter
                 Return False
             End If
         Next
-        Dim hunters As IList(Of SpaceObject) = GetSector()._occupants.GetByKind(SpawnData.SpawnKind10)
+        Dim hunters As IList(Of SpaceObject) = GetSector()._occupants.GetOfKind(SpawnData.SpawnKind10)
         For index As Integer = 0 To hunters.Count - 1
             ' Every SpawnKind10 occupant is assumed to be a Hunter.
             If hunters(index) IsNot Me AndAlso DirectCast(hunters(index), Hunter)._partner IsNot Nothing Then
@@ -167,11 +167,11 @@ Friend NotInheritable Class Hunter
         Next
 
         Dim best As StarSystem = Nothing
-        For index As Integer = World.Systems.GetFirstIndex() To World.Systems.GetLastIndex()
-            If World.Systems.GetAt(index) IsNot Nothing AndAlso World.Systems.GetAt(index) IsNot GetSector() AndAlso IsInDirection(direction, World.Systems.GetAt(index).GetLevel()) Then
+        For index As Integer = World.StarSystems.GetFirstIndex() To World.StarSystems.GetLastIndex()
+            If World.StarSystems.GetAt(index) IsNot Nothing AndAlso World.StarSystems.GetAt(index) IsNot GetSector() AndAlso IsInDirection(direction, World.StarSystems.GetAt(index).GetLevel()) Then
                 ' The closest level wins, and on a tie the first one found is kept.
-                If best Is Nothing OrElse Math.Abs(World.Systems.GetAt(index).GetLevel() - GetSector().GetLevel()) < Math.Abs(GetSector().GetLevel() - best.GetLevel()) Then
-                    best = World.Systems.GetAt(index)
+                If best Is Nothing OrElse Math.Abs(World.StarSystems.GetAt(index).GetLevel() - GetSector().GetLevel()) < Math.Abs(GetSector().GetLevel() - best.GetLevel()) Then
+                    best = World.StarSystems.GetAt(index)
                 End If
             End If
         Next
@@ -179,7 +179,7 @@ Friend NotInheritable Class Hunter
             Return Nothing
         End If
 
-        Dim candidates As IList(Of SpaceObject) = best._occupants.GetByKind(SpawnData.SpawnKind10)
+        Dim candidates As IList(Of SpaceObject) = best._occupants.GetOfKind(SpawnData.SpawnKind10)
         For index As Integer = 0 To candidates.Count - 1
             Dim candidate As Hunter = DirectCast(candidates(index), Hunter)
             ' Returns the first candidate that can link, in occupant order.

@@ -3,7 +3,7 @@ Friend NotInheritable Class InfoPanel
 
     Friend Sub New(ByVal host As GameHost, ByVal context As DrawContext)
         ' Menu text uses two less than the host's menu scale.
-        MyBase.New(host, context, host.MenuFont, host.MenuScale - 2.0F)
+        MyBase.New(host, context, host.MenuFont, host.MenuFontSize - 2.0F)
         _title = StringResolver.Lookup(1016161013)
         For i As Integer = 0 To AchievementData.Achievements.Length - 1
             _options.Add(AchievementData.Achievements(i).GetName())

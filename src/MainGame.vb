@@ -22,7 +22,7 @@ Public NotInheritable Class MainGame
         ' Runs once, on the first update after the start panel has drawn. _started stops repeats.
         If (_startPanel.IsDrawn AndAlso _started = False) Then
             _started = True
-            Scene.dxs(Audio)
+            Scene.LoadGame(Audio)
             _startPanel.SetEnabled(False)
             Scene.SetEnabled(True)
         End If

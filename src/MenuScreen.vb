@@ -37,7 +37,7 @@ Friend Class MenuScreen
             _selectedIndex += 1
             If _selectedIndex >= _options.Count Then _selectedIndex = 0
         Else
-            If _input.IsConfirmPressed(False) Then OnSelect() : Exit Sub
+            If _input.IsPrimaryPressed(False) Then OnSelect() : Exit Sub
             If _input.IsBackPressed Then _input.GetSceneController.SetMode(SceneController.Mode.Root)
         End If
     End Sub
@@ -51,9 +51,9 @@ Friend Class MenuScreen
 
     Protected Sub DrawOption(ByVal s As String, ByRef p As Microsoft.Xna.Framework.Vector2, ByVal selected As Boolean)
         If selected Then
-            _hostScreen.GetTextRenderer.DrawText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Fuchsia, HorizontalAlign.Center)
+            _hostScreen.GetGame().DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Fuchsia, HorizontalAlign.Center)
         Else
-            _hostScreen.GetTextRenderer.DrawText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
+            _hostScreen.GetGame().DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
         End If
         ' p is ByRef, so each call moves the caller's cursor down one line plus 3 pixels.
         p.Y += _fontSize + 3
@@ -68,15 +68,15 @@ Friend Class MenuScreen
     Protected Sub DrawMenu()
         ' Multiplication binds before \, so this subtracts Count*10. Height 720 with 4 options
         ' starts at 180 + 288 - 40 = 428.
-        Dim p As New Microsoft.Xna.Framework.Vector2(_hostScreen.GetScreenWidth \ 2, _
-                                                     _hostScreen.GetScreenHeight \ 4 + _hostScreen.GetScreenHeight * 0.4F - _options.Count * 20 \ 2)
+        Dim p As New Microsoft.Xna.Framework.Vector2(_hostScreen.GetWidth() \ 2, _
+                                                     _hostScreen.GetHeight() \ 4 + _hostScreen.GetHeight() * 0.4F - _options.Count * 20 \ 2)
         DrawOptions(p)
     End Sub
 
     Protected Function DrawTitle(ByVal t As String) As Microsoft.Xna.Framework.Vector2
-        Dim tr As Microsoft.Xna.Framework.Rectangle = _hostScreen.GetTextRenderer.GetTitleArea
+        Dim tr As Microsoft.Xna.Framework.Rectangle = _hostScreen.GetGame().GetViewportBounds()
         Dim p As New Microsoft.Xna.Framework.Vector2(tr.Left + tr.Width \ 2, tr.Top)
-        _hostScreen.GetTextRenderer.DrawText(t, p, _hostScreen.TitleFont, 26, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
+        _hostScreen.GetGame().DrawAlignedOutlinedText(t, p, _hostScreen.HeadingFont, 26, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
         ' The returned point sits 50 pixels below the title's top, ready for content beneath it.
         p.Y += 50
         Return p

@@ -24,11 +24,11 @@ Friend NotInheritable Class OrbitalEffect
         Initialize(gameWorld, location, SpawnData.SpawnKind09, spawn)
         ' The offset is picked once at creation and scaled by 1000, so each effect keeps its own
         ' approach offset.
-        _leadOffset = VectorMath.RandomDirection(World.Randomizer) * 1000.0F
+        _leadOffset = VectorMath.RandomDirection(World.Random) * 1000.0F
     End Sub
 
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo) As OrbitalEffect
-        If gameWorld.Entities.IsLocked() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New OrbitalEffect(gameWorld, location, spawn)

@@ -20,7 +20,7 @@ Friend NotInheritable Class Orbiter
 
     Friend Shared Function Create(ByVal CreBall As World, ByVal Pos As Vector3, ByVal Desire As SpawnInfo) As Orbiter
         ' Clients never create this unit, so callers must handle a Nothing result.
-        If CreBall.Network.IsClient() Then Return Nothing
+        If CreBall.Entities.IsFull() Then Return Nothing
         Return New Orbiter(CreBall, Pos, Desire)
     End Function
 
@@ -60,7 +60,7 @@ Friend NotInheritable Class Orbiter
         If RotationAddition > 6.28F Then RotationAddition -= 6.28F
         ' 25% chance per update, only while the carrier shares this region and is below max
         ' health.
-        If GetCarrier() IsNot Nothing AndAlso GetCarrier().GetCurrentRegion() Is GetCurrentRegion() AndAlso GetCarrier().GetHealth() < GetCarrier().GetMaxHealth() AndAlso World.Rand.NextDouble < 0.25 Then
+        If GetCarrier() IsNot Nothing AndAlso GetCarrier().GetCurrentRegion() Is GetCurrentRegion() AndAlso GetCarrier().GetHealth() < GetCarrier().GetMaxHealth() AndAlso World.Random.NextDouble < 0.25 Then
             ApplyDamage(8, GetCarrier(), 0.0F, StringResolver.Lookup(1016161575))
         End If
         ' With no sector there is nothing to scan, and the base idle motion is skipped for this
@@ -72,7 +72,7 @@ Friend NotInheritable Class Orbiter
         If TargetEntity Is Nothing Then
             If IsCurrentWorldIndex() Then
                 Dim distanceToBeat As Single = Single.MaxValue
-                Dim allEntities As Generic.IList(Of SpaceObject) = GetSector()._occupants.GetEntities(GetCurrentRegion())
+                Dim allEntities As Generic.IList(Of SpaceObject) = GetSector()._occupants.GetByFaction(GetCurrentRegion())
                 For i As Integer = 0 To allEntities.Count - 1
                     ' A candidate is below half health, busy, unable to retreat, not SpawnKind15
                     ' or SpawnKind05, not fading, and slower than this unit's _range.
@@ -123,7 +123,7 @@ Friend NotInheritable Class Orbiter
                 SetThrustForward(0.0F)
                 SetOrientation(Quaternion.Lerp(GetOrientation(), RotationHelper.RotationBetween(GetPosition(), TargetEntity.GetPosition()), GetDefinitionData()._turnRate))
                 ' 50% chance per update while in range.
-                If World.Rand.NextDouble < 0.5 Then
+                If World.Random.NextDouble < 0.5 Then
                     ' Which side makes the call depends on whether both units are in the same
                     ' region.
                     If GetCurrentRegion() Is TargetEntity.GetCurrentRegion() Then
@@ -248,7 +248,7 @@ Friend NotInheritable Class Orbiter
                 MyRagdoll._orbiters.Add(Me)
 
                 ' Red and green fall between 0.5 and 1, blue between 0 and 0.5, and alpha is 1.
-                SetColor(New Color(New Vector4(CSng(MyRagdoll._owner.GetWorld().Rand.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Rand.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Rand.NextDouble) * 0.5F, 1.0F)))
+                SetColor(New Color(New Vector4(CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F, 1.0F)))
 
                 SetScale(128.0F)
             End Sub
@@ -269,7 +269,7 @@ Friend NotInheritable Class Orbiter
                 ' wrapping at 0 and 3.
                 If distanceTo < MyRagdoll._owner.GetModelInstance().GetBounds().GetRadius() * 0.1F Then
                     SetPosition(MyRagdoll._points(RagdollMirrors))
-                    If MyRagdoll._owner.GetWorld().Rand.NextDouble < 0.5 Then
+                    If MyRagdoll._owner.GetWorld().Random.NextDouble < 0.5 Then
                         RagdollMirrors += 1
                         If RagdollMirrors > 3 Then
                             RagdollMirrors = 0

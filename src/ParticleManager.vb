@@ -24,7 +24,7 @@ Friend NotInheritable Class ParticleManager
         Dim entry = _pool.Acquire()
 
         ' The slot index is handed to the particle so it stays tied to its pool slot.
-        entry.Value.AttachToTarget(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, target)
+        entry.Value.AttachToTarget(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.Random), radius, Nothing, ColorString, ParticleLifeSpan, target)
 
         Return entry.Value
     End Function
@@ -36,7 +36,7 @@ Friend NotInheritable Class ParticleManager
 
         Dim entry = _pool.Acquire()
 
-        entry.Value.Attach(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.fij), radius, Nothing, ColorString, ParticleLifeSpan, config)
+        entry.Value.Attach(_world, entry.GetIndex(), shapeRay, VectorMath.RandomDirection(_world.Random), radius, Nothing, ColorString, ParticleLifeSpan, config)
 
         Return entry.Value
     End Function

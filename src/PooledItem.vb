@@ -13,7 +13,8 @@ Friend Class PooledItem(Of T As New)
         Dim newlogic_ As T = _pool.Add()
 
         _invokeArgs(0) = parameters_
-        _activateMethod.Invoke(newlogic_, _invokeArgs)
+        ' The method is looked up by a hidden name; the one T writes is its Activated override.
+        DirectCast(CObj(newlogic_), PooledItem(Of T)).Activated(parameters_)
 
         Return newlogic_
     End Function

@@ -25,9 +25,9 @@ Friend NotInheritable Class Projectile
                                ByVal damage_ As Integer, ByVal penetration_ As Integer, ByVal speed_ As Single, _
                                ByVal anchorheight_ As Boolean, ByVal chargeratio_ As Single) As Projectile
 
-        ' Returns Nothing while the world's fhs.eut flag is set, so callers must allow for a
+        ' Returns Nothing while the world's fhs.IsFull flag is set, so callers must allow for a
         ' missing shot.
-        If (chealth_.fhs.eut) Then
+        If (chealth_.Entities.IsFull) Then
             Return Nothing
         End If
 
@@ -58,7 +58,7 @@ Friend NotInheritable Class Projectile
             Dim checkdist As Single = 0.2F
 
             Dim templist As IList(Of SpaceObject)
-            templist = ret.World.fhs.eva(ret.GetCurrentRegion)
+            templist = ret.World.Entities.GetOpponents(ret.GetCurrentRegion)
             Dim fo_ As SpaceObject
 
             For i As Integer = 0 To templist.Count - 1
@@ -89,7 +89,7 @@ Friend NotInheritable Class Projectile
         ret.SetPosition(ret.GetPosition + ret.GetForwardVector * ret.GetModelInstance().GetBounds().GetWorldRadius())
 
         ' Registered with the world last, after position, scale and homing target are final.
-        ret.World.fkj(ret)
+        ret.World.AddObject(ret)
 
         Return ret
     End Function

@@ -11,11 +11,11 @@ Friend NotInheritable Class Pursuer
     Private Sub New(ByVal owner As World, ByVal seg As Vector3, ByVal team As SpawnInfo, ByVal _target As SpaceObject)
         Initialize(owner, seg, SpawnData.SpawnKind27, team)
         Me._linkedEntity = _target
-        Me.mVelocity = VectorMath.RandomDirection(World.fij) * 2500.0F
+        Me.mVelocity = VectorMath.RandomDirection(World.Random) * 2500.0F
     End Sub
     Friend Shared Function Create(ByVal owner As World, ByVal seg As Vector3, ByVal team As SpawnInfo, ByVal _target As SpaceObject) As Pursuer
         ' Create can return Nothing, so callers must check the result.
-        If owner.fhs.eut() Then
+        If owner.Entities.IsFull() Then
             Return Nothing
         End If
         Return New Pursuer(owner, seg, team, _target)
@@ -41,13 +41,13 @@ Friend NotInheritable Class Pursuer
                     Me.SetPosition(Me._linkedEntity.GetPosition() + Vector3.Normalize(Me.mVelocity) * (combinedRadius * 0.9F))
                 End If
                 ' Each update in contact has a 50% chance to deal 3 damage.
-                If World.fij.NextDouble() < 0.5 Then
+                If World.Random.NextDouble() < 0.5 Then
                     Me._linkedEntity.ApplyDamage(3, Me, 320.0F, "NEW WRITER")
                 End If
             End If
             ' Splits only outside World.fid, above half of the health limit, and while fewer than
             ' 25 of this kind exist. With health 101, the new mist gets 50 and this one keeps 51.
-            If Not World.fid.ContainsPoint(Me.GetPosition()) AndAlso Me.GetHealth() > Me.GetHealthLimit() \ 2 AndAlso World.fhs.evc(SpawnData.SpawnKind27).Count < 25 Then
+            If Not World.Core.ContainsPoint(Me.GetPosition()) AndAlso Me.GetHealth() > Me.GetHealthLimit() \ 2 AndAlso World.Entities.GetOfKind(SpawnData.SpawnKind27).Count < 25 Then
                 Dim mist As Pursuer = Pursuer.Create(World, Me.GetPosition(), Me.GetCurrentRegion(), Nothing)
                 If mist IsNot Nothing Then
                     mist.SetHealth(Me.GetHealth() \ 2, "the mist is not strong enough to expand beyond this")

@@ -18,8 +18,8 @@ Friend NotInheritable Class Pursuer2
         ' (about 1 in 100,000 per call).
         If _target Is Nothing OrElse Not _target.IsAlive() OrElse gameWorld.Random.NextDouble() < 0.00001 Then
             _target = Nothing
-            If gameWorld.Objects.GetAll().Count > 0 Then
-                _target = gameWorld.Objects.GetAll()(gameWorld.Random.Next(0, gameWorld.Objects.GetAll().Count))
+            If gameWorld.Entities.GetAll().Count > 0 Then
+                _target = gameWorld.Entities.GetAll()(gameWorld.Random.Next(0, gameWorld.Entities.GetAll().Count))
             End If
         End If
 
@@ -31,7 +31,7 @@ Friend NotInheritable Class Pursuer2
                 _speed *= 0.99F
                 ' 16 is 4 squared, so the target is dropped once the camera is within four
                 ' bounding-sphere radii. A new one is picked on the next call.
-                If distanceSq <= _target.GetModelInstance().GetSphere().GetRadius() * _target.GetModelInstance().GetSphere().GetRadius() * 16.0F Then
+                If distanceSq <= _target.GetModelInstance().GetBounds().GetRadius() * _target.GetModelInstance().GetBounds().GetRadius() * 16.0F Then
                     _target = Nothing
                     Return
                 End If

@@ -9,6 +9,7 @@ Friend Module RandomNames
         ES_CONNECTED
         ES_GETSCOREPLAYER
         ES_GETSCORE
+        ES_ADDSCORE
     End Enum
 
     ''' <summary>

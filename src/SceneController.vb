@@ -194,7 +194,7 @@ Friend NotInheritable Class SceneController
     ''' </summary>
     Private Sub UpdateStateTargetChoice()
         If m_player.IsPrimaryPressed(False) Then
-            Dim targets As IList(Of SpaceObject) = m_game.Map.Objects.GetObjectsOfKind(SpawnData.SpawnKind29)
+            Dim targets As IList(Of SpaceObject) = m_game.Map.Entities.GetOfKind(SpawnData.SpawnKind29)
             If m_submenuCursor = 0 Then
                 Dim nearestDistance As Single = Single.MaxValue
                 Dim nearest As SpaceObject = Nothing
@@ -263,11 +263,11 @@ Friend NotInheritable Class SceneController
                     m_game.Map.StartGame(False)
                     SetMode(Mode.Closed)
                     ' The name is written to the ship's entry after StartGame has run.
-                    m_player.GetShip().Entry.Name = m_playersName
+                    m_player.GetShip().Record.Name = m_playersName
                 Case 1
                     m_game.Map.StartGame(True)
                     SetMode(Mode.Closed)
-                    m_player.GetShip().Entry.Name = m_playersName
+                    m_player.GetShip().Record.Name = m_playersName
                 Case 2
                     SetMode(Mode.Root)
             End Select
@@ -393,9 +393,9 @@ Friend NotInheritable Class SceneController
     Friend Sub Draw()
         ' Tint the background
         If State <> Mode.Closed Then
-            m_game.GetGame().SpriteBatch.Begin()
-            m_game.GetGame().SpriteBatch.Draw(m_game.BackgroundImage, New Rectangle(0, 0, m_game.GetWindowWidth(), m_game.GetWindowHeight()), Color.White)
-            m_game.GetGame().SpriteBatch.End()
+            m_game.GetGame().ShapeBatch.Begin()
+            m_game.GetGame().ShapeBatch.Draw(m_game.BackgroundImage, New Rectangle(0, 0, m_game.GetWidth(), m_game.GetHeight()), Color.White)
+            m_game.GetGame().ShapeBatch.End()
         End If
         ' Draw the appropriate screen
         Select Case State
@@ -492,14 +492,14 @@ Friend NotInheritable Class SceneController
     End Sub
 
     Private Sub DrawTargetChoiceMenu()
-        m_game.GetGame().GetTitleSafeArea()
+        m_game.GetGame().GetViewportBounds()
         Dim point As Vector2 = m_game.GetGame().GetTitleSafeTopLeft()
         DrawHeaderText(StringResolver.Lookup(1016164744))
 
         Dim stringPoint As New Vector2(point.X, point.Y)
         ' The lines passed False are information only, so just the last two lines can be selected,
         ' as cursor 0 and 1.
-        DrawMenuText(StringResolver.Lookup(1016164778) & m_player.GetShip().Entry.Score.ToString() & StringResolver.Lookup(1016164792), stringPoint, False)
+        DrawMenuText(StringResolver.Lookup(1016164778) & m_player.GetShip().Record.Score.ToString() & StringResolver.Lookup(1016164792), stringPoint, False)
         If HighScoreManager.GetHighScores().ScoreWorthAdding(m_player.GetEntry().Score) Then
             DrawMenuText(StringResolver.Lookup(1016164683), stringPoint, False)
         End If
@@ -523,9 +523,9 @@ Friend NotInheritable Class SceneController
 
     Private Sub DrawMenuText(text As String, ByRef point As Vector2, selected As Boolean)
         If selected Then
-            m_game.GetGame().DrawString(text, point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Fuchsia, HorizontalAlign.Center)
+            m_game.GetGame().DrawAlignedOutlinedText(text, point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Fuchsia, HorizontalAlign.Center)
         Else
-            m_game.GetGame().DrawString(text, point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
+            m_game.GetGame().DrawAlignedOutlinedText(text, point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
         End If
 
         ' Move down to the next line of text
@@ -538,7 +538,7 @@ Friend NotInheritable Class SceneController
     ''' next block from there.
     ''' </summary>
     Private Sub DrawHighScoresList(collection As CHighScores, ByRef point As Vector2)
-        Dim titleSafeArea As Rectangle = m_game.GetGame().GetTitleSafeArea()
+        Dim titleSafeArea As Rectangle = m_game.GetGame().GetViewportBounds()
         Dim top As Single = point.Y
 
         Dim foundMatchingIndex As Integer = -1 ' The index of the player's entry in the list
@@ -564,30 +564,30 @@ Friend NotInheritable Class SceneController
     End Sub
 
     Private Sub DrawInstructionsMenu()
-        Dim titleSafeArea As Rectangle = m_game.GetGame().GetTitleSafeArea()
+        Dim titleSafeArea As Rectangle = m_game.GetGame().GetViewportBounds()
         m_game.GetGame().GetTitleSafeTopLeft()
         DrawHeaderText(StringResolver.Lookup(1016164579))
 
-        m_game.GetGame().SpriteBatch.Begin()
-        Dim size As Dimensions = DimensionScaler.FitWidthTexture(m_game.HelpImage, m_game.GetWindowWidth() * 0.75F)
+        m_game.GetGame().ShapeBatch.Begin()
+        Dim size As Dimensions = DimensionScaler.FitWidthTexture(m_game.HelpImage, m_game.GetWidth() * 0.75F)
         Dim destination As Rectangle = size.CreateRectangleAt(0, titleSafeArea.Top + 80)
-        destination.X = m_game.GetWindowWidth() \ 2 - destination.Width \ 2
-        m_game.GetGame().SpriteBatch.Draw(m_game.HelpImage, destination, Color.White)
-        m_game.GetGame().SpriteBatch.End()
+        destination.X = m_game.GetWidth() \ 2 - destination.Width \ 2
+        m_game.GetGame().ShapeBatch.Draw(m_game.HelpImage, destination, Color.White)
+        m_game.GetGame().ShapeBatch.End()
     End Sub
 
     Private Sub DrawControlsMenu()
-        Dim titleSafeArea As Rectangle = m_game.GetGame().GetTitleSafeArea()
+        Dim titleSafeArea As Rectangle = m_game.GetGame().GetViewportBounds()
         Dim topLeftOfTitleSafeArea As Vector2 = m_game.GetGame().GetTitleSafeTopLeft()
 
         DrawHeaderText(StringResolver.Lookup(1016164427))
 
         Dim exitMessage As String = StringResolver.Lookup(1016168058)
-        m_game.GetGame().DrawString(exitMessage, New Vector2(topLeftOfTitleSafeArea.X, titleSafeArea.Top + 40), m_game.MenuFont, 14.0F, Color.White, Color.Black, HorizontalAlign.Center)
+        m_game.GetGame().DrawAlignedOutlinedText(exitMessage, New Vector2(topLeftOfTitleSafeArea.X, titleSafeArea.Top + 40), m_game.MenuFont, 14.0F, Color.White, Color.Black, HorizontalAlign.Center)
     End Sub
 
     Private Sub DrawWebsiteMenu()
-        m_game.GetGame().GetTitleSafeArea()
+        m_game.GetGame().GetViewportBounds()
         Dim point As Vector2 = m_game.GetGame().GetTitleSafeTopLeft()
 
         Dim stringPoint As Vector2 = point
@@ -600,7 +600,7 @@ Friend NotInheritable Class SceneController
 
     Private Sub DrawPostGameMenu()
         DrawHeaderText(StringResolver.Lookup(1016167134))
-        m_game.GetGame().GetTitleSafeArea()
+        m_game.GetGame().GetViewportBounds()
         Dim point As Vector2 = m_game.GetGame().GetTitleSafeTopLeft()
 
         Dim stringPoint As Vector2 = point
@@ -613,7 +613,7 @@ Friend NotInheritable Class SceneController
     End Sub
 
     Private Sub DrawResultsMenu()
-        Dim screenSize As Rectangle = m_game.GetGame().GetTitleSafeArea()
+        Dim screenSize As Rectangle = m_game.GetGame().GetViewportBounds()
         m_game.GetGame().GetTitleSafeTopLeft()
         Dim center As Vector2
 
@@ -622,29 +622,29 @@ Friend NotInheritable Class SceneController
                 ' The summary page puts two columns at one quarter and three quarters of the safe
                 ' area's width.
                 center = New Vector2(screenSize.Left + screenSize.Width \ 4, screenSize.Top)
-                m_game.GetGame().DrawString(StringResolver.Lookup(1016160913), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016160913), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
                 center.Y = center.Y + 50.0F
                 Dim resultsText As String = m_player.GetEntry().ToString()
-                m_game.GetGame().DrawString(resultsText, center, m_game.MenuFont, 18.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(resultsText, center, m_game.MenuFont, 18.0F, Color.White, Color.Black, HorizontalAlign.Center)
                 center = New Vector2(screenSize.Left + screenSize.Width * 0.75F, screenSize.Top)
-                m_game.GetGame().DrawString(StringResolver.Lookup(1016167392), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016167392), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
                 center.Y = center.Y + 50.0F
                 resultsText = HighScoreManager.GetPlayerEntry().ToString()
-                m_game.GetGame().DrawString(resultsText, center, m_game.MenuFont, 18.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(resultsText, center, m_game.MenuFont, 18.0F, Color.White, Color.Black, HorizontalAlign.Center)
             Case ResultPage.HighScores
                 center = New Vector2(screenSize.Left + screenSize.Width \ 2, screenSize.Top)
-                m_game.GetGame().DrawString(StringResolver.Lookup(1016167413), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016167413), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
                 center.Y = center.Y + 50.0F
                 DrawHighScoresList(HighScoreManager.GetHighScores(), center)
                 ' The second heading is placed 60 units below where the first list ended.
                 center = New Vector2(screenSize.Left + screenSize.Width \ 2, center.Y + 60.0F)
-                m_game.GetGame().DrawString(StringResolver.Lookup(1016167322), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
+                m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016167322), center, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
                 center.Y = center.Y + 50.0F
                 ' The second list may be Nothing, and a message is drawn instead in that case.
                 If HighScoreManager._currentHighScores IsNot Nothing Then
                     DrawHighScoresList(HighScoreManager._currentHighScores, center)
                 Else
-                    m_game.GetGame().DrawString(StringResolver.Lookup(1016167328), center, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
+                    m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016167328), center, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
                 End If
         End Select
     End Sub
@@ -654,7 +654,7 @@ Friend NotInheritable Class SceneController
 
         Dim point As Vector2 = m_game.GetGame().GetTitleSafeTopLeft()
 
-        m_game.GetGame().DrawString(StringResolver.Lookup(1016167268) & m_playersName & StringResolver.Lookup(1016160985), point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
+        m_game.GetGame().DrawAlignedOutlinedText(StringResolver.Lookup(1016167268) & m_playersName & StringResolver.Lookup(1016160985), point, m_game.MenuFont, m_game.MenuFontSize, Color.White, Color.Black, HorizontalAlign.Center)
     End Sub
 
     Private Sub DrawStartScreen()
@@ -666,11 +666,11 @@ Friend NotInheritable Class SceneController
     End Sub
 
     Private Function DrawHeaderText(title As String) As Vector2
-        Dim titleSafeArea As Rectangle = m_game.GetGame().GetTitleSafeArea()
+        Dim titleSafeArea As Rectangle = m_game.GetGame().GetViewportBounds()
         Dim topCenterOfTitle As New Vector2(titleSafeArea.Left + titleSafeArea.Width \ 2, titleSafeArea.Top) ' The beginning point of the title
 
         ' Draw the title at the top
-        m_game.GetGame().DrawString(title, topCenterOfTitle, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
+        m_game.GetGame().DrawAlignedOutlinedText(title, topCenterOfTitle, m_game.HeadingFont, 26.0F, Color.White, Color.Black, HorizontalAlign.Center)
 
         ' Move one line down and return the next point
         topCenterOfTitle.Y = topCenterOfTitle.Y + 50.0F

@@ -109,9 +109,9 @@ Friend NotInheritable Class Seeker
                     Dim dstnc As Single
 
                     If cEntity._mapField IsNot Nothing Then _
-                        Microsoft.Xna.Framework.Vector3.DistanceSquared(cEntity._mapField.cjb(), GetPosition())
+                        Microsoft.Xna.Framework.Vector3.DistanceSquared(cEntity._mapField.GetPosition(), GetPosition())
 
-                    Dim actors As IList(Of SpaceObject) = cEntity._occupants.euy()
+                    Dim actors As IList(Of SpaceObject) = cEntity._occupants.GetAll()
 
                     Dim i As Integer = 0
                     Dim t As Single
@@ -152,7 +152,7 @@ Friend NotInheritable Class Seeker
             End If
             ' Counts as a hit when the squared distance is within the squared speed, or within the
             ' value from the target's model if that is larger.
-            If Microsoft.Xna.Framework.Vector3.DistanceSquared(GetPosition(), cEntityDisplay.GetPosition()) <= Math.Max(ParticleSpeed() * ParticleSpeed(), cEntityDisplay.GetModelInstance().ckp().uf()) Then
+            If Microsoft.Xna.Framework.Vector3.DistanceSquared(GetPosition(), cEntityDisplay.GetPosition()) <= Math.Max(ParticleSpeed() * ParticleSpeed(), cEntityDisplay.GetModelInstance().GetBounds().GetWorldRadius()) Then
 
                 Dim abrt As String = StringResolver.Lookup(1016161618) & strength & StringResolver.Lookup(1016161635)
                 If cEntityAttacker IsNot Nothing Then
@@ -195,7 +195,7 @@ Friend NotInheritable Class Seeker
                                                       ), _
                   0.1F)
 
-            If World.fid.egn(GetPosition()) Then
+            If World.Core.ContainsPoint(GetPosition()) Then
                 PlayImpactSound()
                 Deactivate()
                 Return
@@ -226,16 +226,16 @@ Friend NotInheritable Class Seeker
     End Sub
     Friend Function GetPosition() As Microsoft.Xna.Framework.Vector3
 
-        Return World.fie.Vertices(index).Position
+        Return World.FragmentSprites.Vertices(index).Position
 
     End Function
     Friend Sub SetPosition(ByVal p As Microsoft.Xna.Framework.Vector3)
-        World.fie.Vertices(index).Position = p
+        World.FragmentSprites.Vertices(index).Position = p
 
         ' The audio emitter follows the projectile.
         vparticleemitter.Position = p
 
-        World.fjq(cEntity, p)
+        World.LocateSector(cEntity, p)
 
     End Sub
 
@@ -259,17 +259,17 @@ Friend NotInheritable Class Seeker
         strength = value
 
         ' The slot value is always 64 plus strength, so Deactivate resets it to 64.
-        World.fie.Vertices(index).SetSpriteSize(64 + strength)
+        World.FragmentSprites.Vertices(index).SetSpriteSize(64 + strength)
 
     End Sub
 
     Private Function GetColor() As Microsoft.Xna.Framework.Graphics.Color
-        Return World.fie.Vertices(index).Tint
+        Return World.FragmentSprites.Vertices(index).Tint
 
     End Function
 
     Private Sub SetColor(ByVal clr As Microsoft.Xna.Framework.Graphics.Color)
-        World.fie.Vertices(index).Tint = clr
+        World.FragmentSprites.Vertices(index).Tint = clr
     End Sub
 
     Friend Function IsActive() As Boolean
@@ -298,7 +298,7 @@ Friend NotInheritable Class Seeker
         em.Position = GetPosition()
 
 
-        ExceptionReporter.Game.Audio.cnz(StringResolver.Lookup(1016143956), em, 3000.0F, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.PlayCueNearListener(StringResolver.Lookup(1016143956), em, 3000.0F, New AudioParameter() {})
 
     End Sub
 

@@ -11,8 +11,8 @@ Friend NotInheritable Class SeekerSpell
     End Sub
 
     Friend Shared Function Create(ByVal owner As World, ByVal position As Vector3, ByVal info As SpawnInfo) As SeekerSpell
-        ' Creation is refused and Nothing returned when owner.fhs.eut() is true.
-        If owner.fhs.eut() Then
+        ' Creation is refused and Nothing returned when owner.fhs.IsFull() is true.
+        If owner.Entities.IsFull() Then
             Return Nothing
         End If
         Return New SeekerSpell(owner, position, info)
@@ -43,7 +43,7 @@ Friend NotInheritable Class SeekerSpell
         Dim damage As Integer = GetHealth() \ 10
         For i As Integer = 0 To 9
             Projectile.CreateHoming(World, Me, GetPosition(), _
-                Vector3.Normalize(VectorMath.RandomDirection(World.fij) + VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition())), _
+                Vector3.Normalize(VectorMath.RandomDirection(World.Random) + VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition())), _
                 damage, damage, 512.0F, False, 1.0F)
         Next
         ' Health is zeroed only after all ten shots exist.

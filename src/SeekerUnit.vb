@@ -25,7 +25,7 @@ Friend NotInheritable Class SeekerUnit
 
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo, ByVal health As Integer, ByVal rank As Integer) As SeekerUnit
         ' Returns Nothing while the entity list is locked, and callers must handle that.
-        If gameWorld.Entities.IsLocked() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New SeekerUnit(gameWorld, location, spawn, health, rank)
@@ -67,7 +67,7 @@ Friend NotInheritable Class SeekerUnit
             If systemCount <= 1 Then
                 isLeader = True
             Else
-                Dim peers As IList(Of SpaceObject) = World.EntitiesByDefinition.GetOfKind(GetDefinitionData())
+                Dim peers As IList(Of SpaceObject) = World.Entities.GetOfKind(GetDefinitionData())
                 Dim highestRank As Integer = 0
                 For p As Integer = 0 To peers.Count - 1
                     ' Every entity of this definition must be a SeekerUnit or the cast throws.
@@ -93,7 +93,7 @@ Friend NotInheritable Class SeekerUnit
                 ' On arrival the spot is looked up again, and founding goes ahead only if the same
                 ' position comes back. Nothing clears the target so a new one is acquired later,
                 ' and a different position becomes the next destination.
-                _targetSpot = World.FindFreeSpot(_targetSpot.GetSize(), _targetSpot.GetPosition(), Integer.MaxValue, 100, 3)
+                _targetSpot = World.CreateSpatial(_targetSpot.GetSize(), _targetSpot.GetPosition(), Integer.MaxValue, 100, 3)
                 If _targetSpot IsNot Nothing AndAlso _targetSpot.GetPosition() = previousPosition Then
                     ' The region's count is compared with the total slot count of the star system
                     ' list.
@@ -151,7 +151,7 @@ Friend NotInheritable Class SeekerUnit
 #End Region
 
     Friend Function AcquireTarget() As Boolean
-        _targetSpot = World.FindFreeSpot(New Vector3(SpawnData.RandomDistance(World.Randomizer), SpawnData.RandomDistance(World.Randomizer), SpawnData.RandomDistance(World.Randomizer)), GetPosition(), 1000, 100, 3)
+        _targetSpot = World.CreateSpatial(New Vector3(SpawnData.RandomDistance(World.Random), SpawnData.RandomDistance(World.Random), SpawnData.RandomDistance(World.Random)), GetPosition(), 1000, 100, 3)
         ' False leaves the target Nothing, so the next update tries again.
         Return Not (_targetSpot Is Nothing)
     End Function

@@ -32,7 +32,7 @@ Partial Friend NotInheritable Class Ship
         ' Must follow the emitter creation above, because SetPosition also moves the audio
         ' emitter.
         SetPosition(aPosition)
-        _engineSound = ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161349), _audioEmitter, New AudioParameter() {})
+        _engineSound = ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016161349), _audioEmitter, New AudioParameter() {})
         _radius = aRadius
         _speed = aSpeed
         _direction = aDirection
@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class Ship
             Return
         End If
         SpreadHealth(missing, aTarget)
-        ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161367), aTarget.GetEmitter(), New AudioParameter() {})
+        ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016161367), aTarget.GetEmitter(), New AudioParameter() {})
 
     End Sub
 
@@ -261,10 +261,10 @@ Partial Friend NotInheritable Class Ship
         End If
         ' A target is served at most once per 41 frames: one recorded at frame 100 is ignored
         ' through frame 140 and served again at 141.
-        If _hits.WasRecentlyHit(aTarget, _system.GetOwner().fke()) Then
+        If _hits.WasRecentlyHit(aTarget, _system.GetOwner().GetFrameCount()) Then
             Return
         End If
-        _hits.RecordHit(aTarget, _system.GetOwner().fke())
+        _hits.RecordHit(aTarget, _system.GetOwner().GetFrameCount())
         ' Heals only below 95 % of maximum: with a maximum of 200, health 189 qualifies and 190
         ' does not.
         If aTarget.GetHealth() < aTarget.GetMaxHealth() * 0.95F Then
@@ -296,7 +296,7 @@ Partial Friend NotInheritable Class Ship
                 End If
             Next
             aTarget.ApplyDamage(aTarget.GetHealth() - aTarget.GetMaxHealth(), weakest, 64.0F, StringResolver.Lookup(1016161384))
-            ExceptionReporter.Game.Audio.coa(StringResolver.Lookup(1016161392), aTarget.GetEmitter(), New AudioParameter() {})
+            ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016161392), aTarget.GetEmitter(), New AudioParameter() {})
         End If
 
     End Sub
@@ -323,7 +323,7 @@ Partial Friend NotInheritable Class Ship
     Private Function GetRandomPoint(ByVal aBox As OrientedBox) As Vector3
         ' Draws three values from the owner's shared random source in X, Y, Z order, so reordering
         ' changes every later draw.
-        Return New Vector3(CSng(_system.GetOwner().fij.NextDouble()) * (aBox.GetWorldMax().X - aBox.GetWorldMin().X) + aBox.GetWorldMin().X, CSng(_system.GetOwner().fij.NextDouble()) * (aBox.GetWorldMax().Y - aBox.GetWorldMin().Y) + aBox.GetWorldMin().Y, CSng(_system.GetOwner().fij.NextDouble()) * (aBox.GetWorldMax().Z - aBox.GetWorldMin().Z) + aBox.GetWorldMin().Z)
+        Return New Vector3(CSng(_system.GetOwner().Random.NextDouble()) * (aBox.GetWorldMax().X - aBox.GetWorldMin().X) + aBox.GetWorldMin().X, CSng(_system.GetOwner().Random.NextDouble()) * (aBox.GetWorldMax().Y - aBox.GetWorldMin().Y) + aBox.GetWorldMin().Y, CSng(_system.GetOwner().Random.NextDouble()) * (aBox.GetWorldMax().Z - aBox.GetWorldMin().Z) + aBox.GetWorldMin().Z)
 
     End Function
 
@@ -342,9 +342,9 @@ Partial Friend NotInheritable Class Ship
     ''' </summary>
     Friend Function GetChildren() As List(Of FadingObject)
         Dim result As New List(Of FadingObject)(4)
-        For i As Integer = 0 To GetWorld()._occupants.euy().Count - 1
-            If TypeOf GetWorld()._occupants.euy()(i) Is FadingObject Then
-                result.Add(DirectCast(GetWorld()._occupants.euy()(i), FadingObject))
+        For i As Integer = 0 To GetWorld()._occupants.GetAll().Count - 1
+            If TypeOf GetWorld()._occupants.GetAll()(i) Is FadingObject Then
+                result.Add(DirectCast(GetWorld()._occupants.GetAll()(i), FadingObject))
             End If
         Next
         Return result
@@ -378,8 +378,8 @@ Partial Friend NotInheritable Class Ship
         If GetWorld().IsDestroyed() Then
             Return False
         End If
-        For i As Integer = 0 To GetWorld()._occupants.euy().Count - 1
-            If TypeOf GetWorld()._occupants.euy()(i) Is FadingObject Then
+        For i As Integer = 0 To GetWorld()._occupants.GetAll().Count - 1
+            If TypeOf GetWorld()._occupants.GetAll()(i) Is FadingObject Then
                 Return True
             End If
         Next

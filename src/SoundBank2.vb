@@ -22,6 +22,15 @@ Partial Friend NotInheritable Class SoundBank2
         Friend Function IsLoaded() As Boolean
             Return _loaded
         End Function
+
+        ''' <summary>
+        ''' Plays the entry's cue as the bank's current sound and marks the entry loaded, so it
+        ''' plays once until InitializeSounds rebuilds the entries.
+        ''' </summary>
+        Friend Sub Play(ByVal world As World, ByRef current As SoundHandle)
+            current = ExceptionReporter.Game.Audio.PlayCue(_cueName, New AudioParameter() {})
+            _loaded = True
+        End Sub
     End Structure
     Private _entries() As SoundEntry
     Private _currentSound As SoundHandle

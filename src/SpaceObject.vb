@@ -114,7 +114,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       SetPosition(startPosition)
       SetScale(Vector3.One)
       UpdateSector(True)
-      If GetDefinitionData()._label IsNot Nothing AndAlso GetDefinitionData()._label.Length > 0 Then SoundCue = ExceptionReporter.Game.Audio.Play(GetDefinitionData()._label, Emitter)
+      If GetDefinitionData()._label IsNot Nothing AndAlso GetDefinitionData()._label.Length > 0 Then SoundCue = ExceptionReporter.Game.Audio.PlayCueAt(GetDefinitionData()._label, Emitter)
 
       ' Registration comes last, so SetCurrentRegion during setup does not call ChangeRegion on
       ' the entity list.
@@ -197,7 +197,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' The sound and OnDisabled fire only on the change from enabled to disabled.
       If Not IsDisabled Then
          If disabled Then
-            ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144056), Emitter)
+            ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016144056), Emitter)
             OnDisabled()
          End If
       End If
@@ -281,10 +281,10 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       DeathReason = reason
       World.DeathTracker.Register(Me) : SetShields(0)
       For burst As Integer = 0 To 8 - 1
-         World.Particles.Burst(GetPosition, 256, GetTintColor, False, 10)
+         World.Particles.Emit(GetPosition, 256, GetTintColor, False, 10)
       Next
 
-      ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016143956), Emitter)
+      ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016143956), Emitter)
       OnDeath()
       IsDestroyed = True
       OnRemoved()
@@ -445,13 +445,13 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          part += 1
       Loop
 
-      If Not (TypeOf Me Is Projectile) AndAlso Not GetCurrentRegion() Is GetWorld().PlayerRegion Then
+      If Not (TypeOf Me Is Projectile) AndAlso Not GetCurrentRegion() Is GetWorld().PlayerSpawn Then
          culler.QueueSphere(ModelInstance.GetBounds.ToBoundingSphere, SelectionModel.InstancingEffect, Matrix.CreateScale(5) * GetWorldTransform(), GetCurrentRegion().GetColor, False, HasPath())
       End If
 
       If GetShields() > 0 Then
          Dim pulse As Single = 1
-         Dim framesSinceHit As Integer = World.GetFrame() - LastHitFrame
+         Dim framesSinceHit As Integer = World.GetFrameCount() - LastHitFrame
          ' For 40 frames after a hit, the shield size swings by up to 0.5 either way, with the
          ' swing shrinking linearly; at frame 20 it is halved.
          If framesSinceHit > 0 AndAlso framesSinceHit <= 40 Then
@@ -477,9 +477,9 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' fading over 40 frames after a hit.
       If Shields > 0 Then Return Matrix.Identity
       Dim offset As Matrix = Matrix.Identity
-      Dim framesSinceHit As Integer = World.GetFrame() - LastHitFrame
+      Dim framesSinceHit As Integer = World.GetFrameCount() - LastHitFrame
       If framesSinceHit > 0 AndAlso framesSinceHit <= 40 Then
-         Dim strength As Single = 1 - ((World.GetFrame() - LastHitFrame) / 40.0F)
+         Dim strength As Single = 1 - ((World.GetFrameCount() - LastHitFrame) / 40.0F)
 
          offset = Matrix.CreateTranslation(VectorMath.RandomDirection(World.Random) * (strength * ModelInstance.GetBounds.GetRadius * 0.1F))
       End If
@@ -608,7 +608,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    End Sub
    Friend Sub Thrust(ByVal direction As Vector3, ByVal amount As Single)
       SetPosition(GetPosition() + direction * amount)
-      If amount > 0 AndAlso CurrentPath Is Nothing AndAlso CanShowThrust() Then World.Particles.Trail(GetPosition, Vector3.Normalize(direction * -3 + VectorMath.RandomDirection(World.Random)), amount, GetTintColor, False, 4)
+      If amount > 0 AndAlso CurrentPath Is Nothing AndAlso CanShowThrust() Then World.Particles.EmitDirected(GetPosition, Vector3.Normalize(direction * -3 + VectorMath.RandomDirection(World.Random)), amount, GetTintColor, False, 4)
    End Sub
    Protected Overridable Function CanShowThrust() As Boolean
       Return True
@@ -633,7 +633,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    Friend Sub Update()
       If Not IsAlive() Then Die(DeathReason)
 
-      If LastUpdateFrame = World.GetFrame() Then Return
+      If LastUpdateFrame = World.GetFrameCount() Then Return
       Dim startTicks As Integer = Environment.TickCount
 
       Emitter.Position = GetPosition()
@@ -689,11 +689,11 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          If distanceSq <= World.Core.GetRadius * World.Core.GetRadius Then
             Dim closeness As Single = 1 - (distanceSq / (World.Core.GetRadius * World.Core.GetRadius))
             AdjustHealth(100 + CInt(Fix(400 * closeness)), StringResolver.Lookup(1016144369))
-            World.Particles.Burst(GetPosition, 256, GetTintColor, True, 20)
+            World.Particles.Emit(GetPosition, 256, GetTintColor, True, 20)
             If Not IsAlive() Then Exit Sub
          End If
 
-         For Each activeVortex As Vortex In World.Vortices.GetAll
+         For Each activeVortex As Vortex In World.Vortices.GetValues
             activeVortex.ApplyToTarget(Me)
             If Not IsAlive() Then Exit Sub
          Next
@@ -732,7 +732,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          If IsCurrentWorldIndex() AndAlso GetCarrier() Is Nothing AndAlso Not IsChasing() AndAlso GetSector() IsNot Nothing Then
             Dim closestDistance As Single = Single.MaxValue
             Dim closest As SpaceObject = Nothing
-            Dim allies As IList(Of SpaceObject) = GetSector._occupants.GetMembers(GetCurrentRegion)
+            Dim allies As IList(Of SpaceObject) = GetSector._occupants.GetByFaction(GetCurrentRegion)
             Dim index As Integer = 0
             Do While index < allies.Count
                If allies(index).GetDefinitionData Is SpawnData.SpawnKind05 AndAlso Not allies(index) Is Me Then
@@ -780,7 +780,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          If Knockback.LengthSquared < 0.001F Then Knockback = Vector3.Zero
       End If
 
-      LastUpdateFrame = World.GetFrame()
+      LastUpdateFrame = World.GetFrameCount()
 
       ' The elapsed milliseconds of this update are passed to the definition's RecordScore.
       GetDefinitionData.RecordScore(Environment.TickCount - startTicks)
@@ -799,13 +799,13 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       End If
    End Sub
    Protected Function GetFramesSinceUpdate() As Integer
-      Return World.GetFrame() - LastUpdateFrame
+      Return World.GetFrameCount() - LastUpdateFrame
    End Function
    Protected Sub EmitIdleSparks()
-      World.Particles.Spray(GetPosition, VectorMath.RandomDirection(World.Random), 512, GetCurrentRegion.GetColor, False, 5)
+      World.Particles.EmitDirected(GetPosition, VectorMath.RandomDirection(World.Random), 512, GetCurrentRegion.GetColor, False, 5)
    End Sub
    Protected Sub EmitSparks(ByVal sparkColor As Graphics.Color)
-      World.Particles.Spray(GetPosition, VectorMath.RandomDirection(World.Random), 512, sparkColor, False, 5)
+      World.Particles.EmitDirected(GetPosition, VectorMath.RandomDirection(World.Random), 512, sparkColor, False, 5)
    End Sub
    Protected Function TryEngage() As Boolean
       Dim opponents As IList(Of SpaceObject)
@@ -934,8 +934,8 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
          DirectCast(other.GetCarrier(), PlayerShip).Record.AddUseCarryingAsShield()
       End If
 
-      LastHitTime = Environment.TickCount : LastHitFrame = World.GetFrame()
-      other.LastHitTime = Environment.TickCount : other.LastHitFrame = World.GetFrame()
+      LastHitTime = Environment.TickCount : LastHitFrame = World.GetFrameCount()
+      other.LastHitTime = Environment.TickCount : other.LastHitFrame = World.GetFrameCount()
 
       ' Both amounts are computed before either is applied. The order below only decides which
       ' object takes damage, and may die, first, not how much.
@@ -1087,10 +1087,10 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       If GetSector() IsNot Nothing Then Return True
       Dim closestDistance As Single = Single.MaxValue
       Dim closest As StarSystem = Nothing
-      For index As Integer = World.Sectors.GetFirstIndex To World.Sectors.GetLastIndex
-         If World.Sectors.GetAt(index) IsNot Nothing Then
-            Dim distance As Single = Vector3.DistanceSquared(GetPosition, World.Sectors.GetAt(index).GetPosition)
-            If distance < closestDistance Then closestDistance = distance : closest = World.Sectors.GetAt(index)
+      For index As Integer = World.StarSystems.GetFirstIndex To World.StarSystems.GetLastIndex
+         If World.StarSystems.GetAt(index) IsNot Nothing Then
+            Dim distance As Single = Vector3.DistanceSquared(GetPosition, World.StarSystems.GetAt(index).GetPosition)
+            If distance < closestDistance Then closestDistance = distance : closest = World.StarSystems.GetAt(index)
          End If
       Next
 
@@ -1256,20 +1256,20 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       AdjustHealth(-amount, reason)
       For piece As Integer = 0 To pieces - 2
          If attacker Is Nothing Then
-            World.Fragments.Spawn(GetPosition, spread, GetDefinitionData._tint, pieceSize, Me)
+            World.Fragments.AddParticle(GetPosition, spread, GetDefinitionData._tint, pieceSize, Me)
          Else
-            World.Fragments.SpawnHoming(GetPosition, VectorMath.RandomDirection(World.Random), spread, attacker, GetDefinitionData._tint, pieceSize, Me)
+            World.Fragments.AddTrail(GetPosition, VectorMath.RandomDirection(World.Random), spread, attacker, GetDefinitionData._tint, pieceSize, Me)
          End If
       Next
       If attacker Is Nothing Then
-         World.Fragments.Spawn(GetPosition, spread, GetDefinitionData._tint, pieceSize + (amount Mod pieceSize), Me)
+         World.Fragments.AddParticle(GetPosition, spread, GetDefinitionData._tint, pieceSize + (amount Mod pieceSize), Me)
       Else
-         World.Fragments.SpawnHoming(GetPosition, VectorMath.RandomDirection(World.Random), spread, attacker, GetDefinitionData._tint, pieceSize + (amount Mod pieceSize), Me)
+         World.Fragments.AddTrail(GetPosition, VectorMath.RandomDirection(World.Random), spread, attacker, GetDefinitionData._tint, pieceSize + (amount Mod pieceSize), Me)
       End If
       ' Only breakups of four or more pieces play this sound, through the limited player with
       ' 5000.
       If pieces >= 4 Then
-         ExceptionReporter.Game.Audio.PlayLimited(StringResolver.Lookup(1016144230), Emitter, 5000)
+         ExceptionReporter.Game.Audio.PlayCueNearListener(StringResolver.Lookup(1016144230), Emitter, 5000)
       End If
    End Sub
    Friend Function GetThrustForward() As Single
@@ -1321,7 +1321,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       ' Advancing at once makes the next waypoint the first target, so the object faces along the
       ' path rather than at its own anchor.
       AdvanceWaypoint() : Dim heading As Vector3 = VectorMath.Direction(GetPosition(), CurrentPath.GetTether.Waypoints(_waypointIndex).Position) : SetOrientation(RotationHelper.RotationToward(heading)) : OnPathHeading(heading)
-      World.Particles.Ring(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144240), Emitter)
+      World.Particles.EmitMany(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016144240), Emitter)
       OnPathStarted()
       ' A towed object is released and attached to the same anchor, so it travels the path on its
       ' own.
@@ -1338,13 +1338,13 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
 
    End Sub
    Protected Sub DetachFromPath()
-      World.Particles.Ring(32, GetPosition, 256, GetPathDefinition.GetShade, False, 10)
+      World.Particles.EmitMany(32, GetPosition, 256, GetPathDefinition.GetShade, False, 10)
       Dim route As Tether.Anchor = CurrentPath
       ' CurrentPath is cleared before SetPosition so that UpdateSector puts the object back into a
       ' sector. It is set down two radii past the final waypoint along its facing.
       CurrentPath = Nothing
       SetPosition(route.GetTether.Waypoints(_waypointIndex).Position + GetForwardVector() * (GetModelInstance.GetBounds.GetWorldRadius * 2))
-      ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144240), Emitter)
+      ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016144240), Emitter)
       ' During the 200-frame shield cooldown, collisions push instead of dealing damage. The
       ' 40-frame path cooldown keeps TryLockNearest from locking on again at once.
       If GetDefinitionData IsNot SpawnData.SpawnKind11 Then ShieldCooldown = 200
@@ -1353,7 +1353,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    Friend Sub LeavePath()
       If GetPathDefinition() Is Nothing Then Exit Sub
       ' Unlike DetachFromPath, this sets no cooldowns and does not move the object.
-      World.Particles.Ring(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : CurrentPath = Nothing
+      World.Particles.EmitMany(32, GetPosition(), 256, GetPathDefinition.GetShade, False, 10) : CurrentPath = Nothing
    End Sub
    Protected Sub SnapToPathTarget()
       MoveToward(GetPathDefinition.Waypoints(_waypointIndex).Position)
@@ -1416,7 +1416,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
       If other.GetCarrier Is Nothing Then
          _tethered = other : other._carrier = Me : other.GetPosition()
 
-         ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144156), Emitter)
+         ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016144156), Emitter)
 
          Return True
       Else
@@ -1426,7 +1426,7 @@ Partial Friend Class SpaceObject : Implements IComparable(Of SpaceObject)
    Friend Sub Release(ByVal dropHere As Boolean)
       _tethered.ClearBonds()
       If _tethered Is Nothing Then
-         ExceptionReporter.Game.Audio.Play(StringResolver.Lookup(1016144145), Emitter)
+         ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016144145), Emitter)
       End If
       _tethered._carrier = Nothing
 

@@ -47,7 +47,7 @@ Friend NotInheritable Class Spark
 
 		bZMotionOn = z
 
-		vPrimaryVelocity = VectorMath.RandomVector(World.fij, 0.2F, 1.0F)
+		vPrimaryVelocity = VectorMath.RandomVector(World.Random, 0.2F, 1.0F)
 
 		vForward = v
 		fPSpeed = f
@@ -79,7 +79,7 @@ Friend NotInheritable Class Spark
 
 		bZMotionOn = z
 
-		vPrimaryVelocity = VectorMath.RandomVector(World.fij, 0.2F, 1.0F)
+		vPrimaryVelocity = VectorMath.RandomVector(World.Random, 0.2F, 1.0F)
 
 		vForward = v
 		fPSpeed = f
@@ -116,7 +116,7 @@ Friend NotInheritable Class Spark
 
 			If Microsoft.Xna.Framework.Vector3.DistanceSquared(vSecondaryVelocity, vPrimaryVelocity) < 0.0001F Then
 				vSecondaryVelocity = vPrimaryVelocity
-				vPrimaryVelocity = VectorMath.RandomVector(World.fij, 0.2F, 1.0F)
+				vPrimaryVelocity = VectorMath.RandomVector(World.Random, 0.2F, 1.0F)
 			End If
 		End If
 
@@ -132,13 +132,13 @@ Friend NotInheritable Class Spark
 
 				If pParent Is Nothing Then
 					' The spawn chance falls with age: 0.9 at full life, 0.4 near the end.
-					If World.fij.NextDouble() < CSng(iStartLife) / CSng(iLife) * 0.5F + 0.4F Then _
+					If World.Random.NextDouble() < CSng(iStartLife) / CSng(iLife) * 0.5F + 0.4F Then _
 						SpawnProjectileParticle()
 				Else
 					' Attracted sparks spawn only in the first half of their life. After the first
 					' spawn, each later one has at most a 3% chance per update.
 					If pParent.IsFull() = False AndAlso iStartLife > iLife \ 2 Then
-						If bImpactBounce = False OrElse World.fij.NextDouble() < CSng(iStartLife) / CSng(iLife) * 0.03F Then
+						If bImpactBounce = False OrElse World.Random.NextDouble() < CSng(iStartLife) / CSng(iLife) * 0.03F Then
 							SpawnProjectileParticle()
 						End If
 					End If
@@ -154,10 +154,10 @@ Friend NotInheritable Class Spark
 		Dim v As Microsoft.Xna.Framework.Vector3
 
 		If pParent Is Nothing Then
-			v = Microsoft.Xna.Framework.Vector3.Normalize(vForward + VectorMath.RandomVector(World.fij, -0.4F, 0.4F))
+			v = Microsoft.Xna.Framework.Vector3.Normalize(vForward + VectorMath.RandomVector(World.Random, -0.4F, 0.4F))
 			' Children start at the streak's tip and get half the life, so each generation is
 			' shorter, e.g. 40, 20, 10.
-			World.fig.EmitWithDrift(GetPosition() + vForward * fParticleRadius, v, fPSpeed, New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, iLife \ 2)
+			World.Particles.EmitWithDrift(GetPosition() + vForward * fParticleRadius, v, fPSpeed, New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, iLife \ 2)
 		Else
 			Dim d As Single = Microsoft.Xna.Framework.Vector3.DistanceSquared(GetPosition(), pParent.GetPosition())
 			' Within two radii of the parent, the child is aimed at the parent, with speed equal
@@ -165,14 +165,14 @@ Friend NotInheritable Class Spark
 			If d < fParticleRadius * fParticleRadius * 4 Then
 				'we're already pretty close to the parent
 				pParent.AbsorbSpark()
-				World.fig.EmitWithOptions(GetPosition() + vForward * fParticleRadius, VectorMath.Direction(GetPosition(), pParent.GetPosition()), CSng(Math.Sqrt(d)), New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, 3, pParent)
+				World.Particles.EmitWithOptions(GetPosition() + vForward * fParticleRadius, VectorMath.Direction(GetPosition(), pParent.GetPosition()), CSng(Math.Sqrt(d)), New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, 3, pParent)
 			Else
 				'we're NOT pretty close to the parent
 				'seek inward!
-				v = Microsoft.Xna.Framework.Vector3.Normalize(vForward + 5.0F * VectorMath.Direction(GetPosition(), pParent.GetPosition()) + VectorMath.RandomVector(World.fij, -1.0F, 1.0F))
+				v = Microsoft.Xna.Framework.Vector3.Normalize(vForward + 5.0F * VectorMath.Direction(GetPosition(), pParent.GetPosition()) + VectorMath.RandomVector(World.Random, -1.0F, 1.0F))
 				' Otherwise the heading is pulled hard toward the parent with some jitter. The
 				' child keeps 90% of the life, rounded up, so 10 becomes 9.
-				World.fig.EmitWithOptions(GetPosition() + vForward * fParticleRadius, v, fPSpeed, New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, CInt(Math.Ceiling(iLife * 0.9F)), pParent)
+				World.Particles.EmitWithOptions(GetPosition() + vForward * fParticleRadius, v, fPSpeed, New Microsoft.Xna.Framework.Graphics.Color(vSecondaryVelocity), bZMotionOn, CInt(Math.Ceiling(iLife * 0.9F)), pParent)
 			End If
 		End If
 

@@ -42,17 +42,17 @@ Friend NotInheritable Class SparkEmitter
 
     Friend Sub Update()
         If (_spawnedCount < 500) Then
-            _world.fif.Spawn(Of SparkParticle)(Texture, Vector3.Zero, New Object() {Me})
+            _world.SpriteRenderer.Spawn(Of SparkParticle)(Texture, Vector3.Zero, New Object() {Me})
             _spawnedCount += 1
         End If
 
         ' About 5% of updates fire a burst from the origin along a random direction in the XY
         ' plane, length a third of range_. 6.28 covers about one full turn about Z.
-        If (_world.fij.NextDouble < 0.05) Then
+        If (_world.Random.NextDouble < 0.05) Then
             ' Next(0, 255) excludes 255, so burst channels span 0 to 254. Sparks use Next(256) and
             ' reach 255.
-            Dim drawcolor_ As Color = New Color(CByte(_world.fij.Next(0, 255)), CByte(_world.fij.Next(0, 255)), CByte(_world.fij.Next(0, 255)))
-            _world.fig.EmitWithDrift(Vector3.Zero, Vector3.TransformNormal(Vector3.Up, Matrix.CreateRotationZ(6.28F * CSng(_world.fij.NextDouble))), _
+            Dim drawcolor_ As Color = New Color(CByte(_world.Random.Next(0, 255)), CByte(_world.Random.Next(0, 255)), CByte(_world.Random.Next(0, 255)))
+            _world.Particles.EmitWithDrift(Vector3.Zero, Vector3.TransformNormal(Vector3.Up, Matrix.CreateRotationZ(6.28F * CSng(_world.Random.NextDouble))), _
                         _range * 0.33F, drawcolor_, False, 20)
             ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016165343), _emitter)
         End If

@@ -22,7 +22,7 @@ Friend NotInheritable Class SpinningShooter
         ' from this shooter's, so spawning stops once health reaches the threshold.
         For i As Integer = 0 To 8
             If GetHealth() > SpawnData.SpawnKind26._maxHealth Then
-                Dim AC As ChaserUnit = ChaserUnit.Create(World, GetPosition() + VectorMath.RandomDirection(World.fij) * 64.0F, GetCurrentRegion(), Me)
+                Dim AC As ChaserUnit = ChaserUnit.Create(World, GetPosition() + VectorMath.RandomDirection(World.Random) * 64.0F, GetCurrentRegion(), Me)
                 AdjustHealth(-AC.GetHealth(), StringResolver.Lookup(1016150197))
             End If
         Next
@@ -45,7 +45,7 @@ Friend NotInheritable Class SpinningShooter
             SpawnOne()
             _spawnTimer = 200
             Dim ChaserList As New List(Of ChaserUnit)
-            Dim X As IList(Of SpaceObject) = World.fhs.evc(SpawnData.SpawnKind26)
+            Dim X As IList(Of SpaceObject) = World.Entities.GetOfKind(SpawnData.SpawnKind26)
             For i As Integer = 0 To X.Count - 1
                 ' The cast assumes every object listed for SpawnKind26 is a ChaserUnit.
                 Dim DA As ChaserUnit = CType(X(i), ChaserUnit)

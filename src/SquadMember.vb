@@ -15,7 +15,7 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
     Friend Shared Function Create(ByVal world As World, ByVal position As Vector3, ByVal info As SpawnInfo) As SquadMember
         ' Returns Nothing instead of spawning when this world check holds; callers must handle a
         ' null result.
-        If world.fhs.eut() Then Return Nothing
+        If world.Entities.IsFull() Then Return Nothing
 
         Return New SquadMember(world, position, info)
     End Function
@@ -41,7 +41,7 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
             ' Only an unlinked ship joins a chain, and only at a tail with fewer than five
             ' members, so chains never exceed five.
             If GetChainLength() <= 1 Then
-                Dim candidates As IList(Of SpaceObject) = GetSector()._occupants.euz(GetCurrentRegion())
+                Dim candidates As IList(Of SpaceObject) = GetSector()._occupants.GetByFaction(GetCurrentRegion())
                 For i As Integer = 0 To candidates.Count - 1
                     If TypeOf candidates(i) Is SquadMember AndAlso candidates(i) IsNot Me Then
                         Dim other As SquadMember = CType(candidates(i), SquadMember)

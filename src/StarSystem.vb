@@ -98,13 +98,13 @@ Friend NotInheritable Class StarSystem
         Dim shieldRes As New Ship(Me, maxHitpoints, GetPosition(), Math.Max(GetMinSize() / 12, 1024), Microsoft.Xna.Framework.Vector3.Up, 0, elementType)
 
         '--Initialise static material colour
-        If elementType.HasTint Then
-            _tint = elementType.GetTint
+        If elementType.HasColor Then
+            _tint = elementType.GetColor
         Else
             ' Random.Next has an exclusive upper bound, so each channel falls in 128 to 199.
-            _tint = New Microsoft.Xna.Framework.Graphics.Color(CByte(_world.Rng.Next(128, 200)), _
-                                      CByte(_world.Rng.Next(128, 200)), _
-                                      CByte(_world.Rng.Next(128, 200)))
+            _tint = New Microsoft.Xna.Framework.Graphics.Color(CByte(_world.Random.Next(128, 200)), _
+                                      CByte(_world.Random.Next(128, 200)), _
+                                      CByte(_world.Random.Next(128, 200)))
             ' Depth shading. Z = -52500 gives s = 0.25, a quarter of the way toward white. Z =
             ' 210000 is capped to 1 and halved, so half way toward black.
             Dim s As Single = GetPosition.Z / 105000
@@ -176,7 +176,7 @@ Friend NotInheritable Class StarSystem
     Friend Function FindFreeSlot() As Nullable(Of AnchoredPart.AnchorFace)
         ' Recomputed from scratch on every call, so the result reflects current occupants only.
         For n As Integer = 0 To _freeSlots.Length - 1 : _freeSlots(n) = True : Next
-        Dim q As IList(Of AnchoredPart) = _occupants.GetByDefinition(Of AnchoredPart)(SpawnData.SpawnKind07)
+        Dim q As IList(Of AnchoredPart) = _occupants.GetByKind(Of AnchoredPart)(SpawnData.SpawnKind07)
         For n As Integer = 0 To q.Count - 1
             If q(n).GetAnchor Is Me Then
                 ' Parts without a face hold no slot.
@@ -194,7 +194,7 @@ Friend NotInheritable Class StarSystem
 
     Private Sub UpdateSlotState()
         For n As Integer = 0 To _freeSlots.Length - 1 : _freeSlots(n) = True : Next
-        Dim q As IList(Of AnchoredPart) = _occupants.GetByDefinition(Of AnchoredPart)(SpawnData.SpawnKind07)
+        Dim q As IList(Of AnchoredPart) = _occupants.GetByKind(Of AnchoredPart)(SpawnData.SpawnKind07)
         For n As Integer = 0 To q.Count - 1
             If q(n).GetAnchor Is Me Then
                 If q(n).IsAligned Then
@@ -255,7 +255,7 @@ Friend NotInheritable Class StarSystem
     End Function
 
     Private Function RandomBetween(ByVal mn As Single, ByVal mx As Single) As Single
-        Return CSng(_world.Rng.NextDouble()) * (mx - mn) + mn
+        Return CSng(_world.Random.NextDouble()) * (mx - mn) + mn
     End Function
 
     Friend Function GetMinCorner() As Microsoft.Xna.Framework.Vector3
@@ -269,7 +269,7 @@ Friend NotInheritable Class StarSystem
     Friend Sub Destroy()
         ' A second destroy is treated as an error rather than ignored.
         If IsDestroyed() Then Throw New Exception(StringResolver.Lookup(1016150876))
-        ExceptionReporter.Game.Audio.Play3D(StringResolver.Lookup(1016150793), _emitter, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016150793), _emitter, New AudioParameter() {})
 
         ' Occupants are copied before Unregister, so the kill loop works on a fixed set even if
         ' the index changes as health drops to zero.
@@ -293,7 +293,7 @@ Friend NotInheritable Class StarSystem
                 End If
             End If
         End If
-        ExceptionReporter.Game.Audio.Play3D(StringResolver.Lookup(1016150793), _emitter, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.PlayCueAt(StringResolver.Lookup(1016150793), _emitter, New AudioParameter() {})
         Unregister()
     End Sub
 

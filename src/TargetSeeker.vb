@@ -7,10 +7,10 @@ Friend NotInheritable Class TargetSeeker
     End Sub
     ''' <summary>
     ''' Constructor is private, so this is the only way in. It returns Nothing while the world's
-    ''' fhs.eut flag is set.
+    ''' fhs.IsFull flag is set.
     ''' </summary>
     Friend Shared Function Create(ByVal chealth_ As World, ByVal pos_ As Vector3, ByVal selfreference_ As SpawnInfo) As TargetSeeker
-        If (chealth_.fhs.eut) Then
+        If (chealth_.Entities.IsFull) Then
             Return Nothing
         End If
         Return New TargetSeeker(chealth_, pos_, selfreference_)
@@ -47,8 +47,8 @@ Friend NotInheritable Class TargetSeeker
                 ' about 5% of ticks try FindTarget. The seeker patrols only when both give
                 ' nothing.
                 If (IsCurrentWorldIndex AndAlso _
-                    ((World.fhz.Count <= 0 OrElse ClaimNearestOrder() = False) AndAlso _
-                    (World.fij.NextDouble > 0.05 OrElse FindTarget() = False))) Then
+                    ((World.PendingOrders.Count <= 0 OrElse ClaimNearestOrder() = False) AndAlso _
+                    (World.Random.NextDouble > 0.05 OrElse FindTarget() = False))) Then
                     Patrol()
                 End If
             Else
@@ -92,7 +92,7 @@ Friend NotInheritable Class TargetSeeker
                         ReleaseOrder()
                     End If
                 Else
-                    MoveToward(GetSector.zo)
+                    MoveToward(GetSector.GetPosition())
                 End If
             End If
         End If
@@ -107,22 +107,22 @@ Friend NotInheritable Class TargetSeeker
     Private Function ClaimNearestOrder() As Boolean
         Dim bestdistsq_ As Single = Single.MaxValue
 
-        For i As Integer = 0 To World.fhz.Count - 1
+        For i As Integer = 0 To World.PendingOrders.Count - 1
 
             'which are on our team...
-            If (World.fhz(i).Owner.GetSector Is GetSector AndAlso World.fhz(i).Owner.GetTether IsNot Me) Then
-                Dim distsq_ As Single = Vector3.DistanceSquared(GetPosition, World.fhz(i).Owner.GetPosition)
+            If (World.PendingOrders(i).Owner.GetSector Is GetSector AndAlso World.PendingOrders(i).Owner.GetTether IsNot Me) Then
+                Dim distsq_ As Single = Vector3.DistanceSquared(GetPosition, World.PendingOrders(i).Owner.GetPosition)
                 'the closest of them becomes a new candidate teammate
                 If (distsq_ < bestdistsq_) Then
                     bestdistsq_ = distsq_
-                    _order = World.fhz(i)
+                    _order = World.PendingOrders(i)
                 End If
             End If
         Next
 
         If (_order IsNot Nothing) Then
-            World.fhz.Remove(_order)
-            World.fia.Add(_order)
+            World.PendingOrders.Remove(_order)
+            World.ActiveOrders.Add(_order)
 
             Return True
         End If
@@ -135,7 +135,7 @@ Friend NotInheritable Class TargetSeeker
     ''' Player ships with a score of zero or less are passed over.
     ''' </summary>
     Private Function FindTarget() As Boolean
-        Dim candidates_ As Collections.Generic.IList(Of SpaceObject) = GetSector.asz.eva(GetCurrentRegion)
+        Dim candidates_ As Collections.Generic.IList(Of SpaceObject) = GetSector._occupants.GetOpponents(GetCurrentRegion)
         For i As Integer = 0 To candidates_.Count - 1
             If (candidates_(i).GetPathDefinition Is Nothing) Then
                 _target = candidates_(i)
@@ -153,7 +153,7 @@ Friend NotInheritable Class TargetSeeker
     ''' Requires _order to be set.
     ''' </summary>
     Private Sub ReleaseOrder()
-        World.fia.Remove(_order)
+        World.ActiveOrders.Remove(_order)
         If (_order.IsFree = False) Then _order.Release()
         _order = Nothing
     End Sub

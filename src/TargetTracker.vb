@@ -10,7 +10,7 @@ Friend NotInheritable Class TargetTracker
     Private _cameraDistance As Single = 512
 
     Friend Sub New(ByVal host As GameHost, ByVal context As DrawContext)
-        MyBase.New(host, context, host.dwo, host.dwp)
+        MyBase.New(host, context, host.MenuFont, host.MenuFontSize)
         _title = StringResolver.Lookup(1016147446)
     End Sub
 
@@ -20,7 +20,7 @@ Friend NotInheritable Class TargetTracker
 
     ''' <summary>
     ''' The first six entries must keep this order, because FindTarget maps their text to cases 0 to
-    ''' 5. Entity types with dbm above zero follow, and the last entry is always the one added last.
+    ''' 5. Entity types with GetItemTotal above zero follow, and the last entry is always the one added last.
     ''' </summary>
     Friend Sub PopulateTargetNames()
         _options.Clear()
@@ -31,10 +31,10 @@ Friend NotInheritable Class TargetTracker
         _options.Add(StringResolver.Lookup(1016147292))
         _options.Add(StringResolver.Lookup(1016147283))
         _options.Add(StringResolver.Lookup(1016147298))
-        If _hostScreen.dxd.fjr() IsNot Nothing Then
+        If _hostScreen.Map.GetPlayer() IsNot Nothing Then
             For typeIndex As Integer = 0 To SpawnData.EntityTypes.Length - 1
-                If _hostScreen.dxd.fjr().dbm(SpawnData.EntityTypes(typeIndex)) > 0.0F Then
-                    _options.Add(SpawnData.EntityTypes(typeIndex).asc())
+                If _hostScreen.Map.GetPlayer().GetItemTotal(SpawnData.EntityTypes(typeIndex)) > 0.0F Then
+                    _options.Add(SpawnData.EntityTypes(typeIndex).GetName())
                 End If
             Next
         End If
@@ -45,14 +45,14 @@ Friend NotInheritable Class TargetTracker
         MyBase.OnSelect()
         ' The last option always returns to the menu mode.
         If ClampSelectedIndex() = _options.Count - 1 Then
-            _input.bbx().SetMode(SceneController.Mode.Root)
+            _input.GetSceneController().SetMode(SceneController.Mode.Root)
         End If
     End Sub
 
     Friend Function GetLeadPosition() As Vector3
         ' Orbits the target at 0.5 radians per second of real time, one full turn about every 12.6
         ' seconds, at _cameraDistance from it.
-        Return FindTarget() - Vector3.TransformNormal(Vector3.Forward, Matrix.CreateRotationY(CSng(_hostScreen.els().eee().TotalRealTime.TotalSeconds) * 0.5F)) * _cameraDistance
+        Return FindTarget() - Vector3.TransformNormal(Vector3.Forward, Matrix.CreateRotationY(CSng(_hostScreen.GetGame().GetDrawTime().TotalRealTime.TotalSeconds) * 0.5F)) * _cameraDistance
     End Function
 
     Friend Function FindTarget() As Vector3
@@ -82,8 +82,8 @@ Friend NotInheritable Class TargetTracker
                         _cameraDistance = 1024
                         ' With no entries this returns Vector3.Zero without a target and skips the
                         ' fallback below.
-                        If _hostScreen.dxd.fhx.GetActiveCount() > 0 Then
-                            For Each mobile As Seeker In _hostScreen.dxd.fhx.GetParticles()
+                        If _hostScreen.Map.Fragments.GetActiveCount() > 0 Then
+                            For Each mobile As Seeker In _hostScreen.Map.Fragments.GetParticles()
                                 _hasTarget = True
                                 Return mobile.GetPosition()
                             Next
@@ -91,31 +91,31 @@ Friend NotInheritable Class TargetTracker
                             Return Vector3.Zero
                         End If
                     Case 2
-                        _cameraDistance = _hostScreen.dxd.fid.egl() * 4
+                        _cameraDistance = _hostScreen.Map.Core.GetRadius() * 4
                         _hasTarget = True
                         Return Vector3.Zero
                     Case 3, 4
                         ' Cases 3 and 4 share the first non-empty area; the selected option's text
                         ' only changes the distance.
-                        For area As Integer = _hostScreen.dxd.fib.GetFirstIndex() To _hostScreen.dxd.fib.GetLastIndex()
-                            If _hostScreen.dxd.fib.GetAt(area) IsNot Nothing Then
+                        For area As Integer = _hostScreen.Map.StarSystems.GetFirstIndex() To _hostScreen.Map.StarSystems.GetLastIndex()
+                            If _hostScreen.Map.StarSystems.GetAt(area) IsNot Nothing Then
                                 If GetSelectedOption() = StringResolver.Lookup(1016147273) Then
-                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).att() * 2.5F
+                                    _cameraDistance = _hostScreen.Map.StarSystems.GetAt(area).GetAverageSize() * 2.5F
                                 Else
-                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).asx.cje() * 4
+                                    _cameraDistance = _hostScreen.Map.StarSystems.GetAt(area)._mapField.GetRadius() * 4
                                 End If
                                 _hasTarget = True
-                                Return _hostScreen.dxd.fib.GetAt(area).zo()
+                                Return _hostScreen.Map.StarSystems.GetAt(area).GetPosition()
                             End If
                         Next
                     Case 5
-                        For area As Integer = _hostScreen.dxd.fib.GetFirstIndex() To _hostScreen.dxd.fib.GetLastIndex()
-                            If _hostScreen.dxd.fib.GetAt(area) IsNot Nothing Then
+                        For area As Integer = _hostScreen.Map.StarSystems.GetFirstIndex() To _hostScreen.Map.StarSystems.GetLastIndex()
+                            If _hostScreen.Map.StarSystems.GetAt(area) IsNot Nothing Then
                                 ' Uses the first collision entry of the first non-empty area.
-                                For collision As Integer = _hostScreen.dxd.fib.GetAt(area).asy.GetFirstIndex() To _hostScreen.dxd.fib.GetAt(area).asy.GetLastIndex()
-                                    _cameraDistance = _hostScreen.dxd.fib.GetAt(area).asy.GetAt(collision).abw().zv * 5
+                                For collision As Integer = _hostScreen.Map.StarSystems.GetAt(area)._components.GetFirstIndex() To _hostScreen.Map.StarSystems.GetAt(area)._components.GetLastIndex()
+                                    _cameraDistance = _hostScreen.Map.StarSystems.GetAt(area)._components.GetAt(collision).GetTether().Radius * 5
                                     _hasTarget = True
-                                    Return _hostScreen.dxd.fib.GetAt(area).asy.GetAt(collision).abx()
+                                    Return _hostScreen.Map.StarSystems.GetAt(area)._components.GetAt(collision).GetPosition()
                                 Next
                             End If
                         Next
@@ -124,10 +124,10 @@ Friend NotInheritable Class TargetTracker
                 ' Options not in the dictionary are matched against entity type names, and the
                 ' camera looks at the first entity of that type.
                 For typeIndex As Integer = 0 To SpawnData.EntityTypes.Length - 1
-                    If GetSelectedOption() = SpawnData.EntityTypes(typeIndex).asc() Then
-                        Dim entityList As IList(Of SpaceObject) = _hostScreen.dxd.fhs.evc(SpawnData.EntityTypes(typeIndex))
+                    If GetSelectedOption() = SpawnData.EntityTypes(typeIndex).GetName() Then
+                        Dim entityList As IList(Of SpaceObject) = _hostScreen.Map.Entities.GetOfKind(SpawnData.EntityTypes(typeIndex))
                         If entityList.Count > 0 Then
-                            _cameraDistance = entityList(0).GetModelInstance().ckp().uf() * 2
+                            _cameraDistance = entityList(0).GetModelInstance().GetBounds().GetWorldRadius() * 2
                             _hasTarget = True
                             Return entityList(0).GetPosition()
                         End If
@@ -135,13 +135,13 @@ Friend NotInheritable Class TargetTracker
                 Next
             End If
         End If
-        ' Fallback when nothing matched: follows _input.bav() if present, but _hasTarget stays
+        ' Fallback when nothing matched: follows _input.GetShip() if present, but _hasTarget stays
         ' False.
-        If _input.bav() IsNot Nothing Then
-            _cameraDistance = _input.bav().GetModelInstance().ckp().uf() * 2
-            Return _input.bav().GetPosition()
+        If _input.GetShip() IsNot Nothing Then
+            _cameraDistance = _input.GetShip().GetModelInstance().GetBounds().GetWorldRadius() * 2
+            Return _input.GetShip().GetPosition()
         End If
-        _cameraDistance = _hostScreen.dxd.fid.egl() * 2
+        _cameraDistance = _hostScreen.Map.Core.GetRadius() * 2
         Return Vector3.Zero
     End Function
 

@@ -37,7 +37,7 @@ Friend NotInheritable Class TaskSequence
         _currentIndex = index
         ' The handler is attached before Start, so a task that finishes inside Start is still
         ' followed.
-        Me.Tasks.Item(_currentIndex).AddTick(New RepeatingTexture.TickHandler(AddressOf OnTaskFinished))
+        AddHandler Me.Tasks.Item(_currentIndex).Tick, New RepeatingTexture.TickHandler(AddressOf OnTaskFinished)
 
         _activeTask = Me.Tasks.Item(_currentIndex)
         Me.Tasks.Item(_currentIndex).Start()
@@ -49,7 +49,7 @@ Friend NotInheritable Class TaskSequence
         If _activeTask Is Nothing Then
             Return
         End If
-        _activeTask.RemoveTick(New RepeatingTexture.TickHandler(AddressOf OnTaskFinished))
+        RemoveHandler _activeTask.Tick, New RepeatingTexture.TickHandler(AddressOf OnTaskFinished)
     End Sub
 
     Private Sub OnTaskFinished()

@@ -87,7 +87,7 @@ Partial Friend NotInheritable Class Tether
 
         If IsActive() Then
             If _spawnCountdown <= 0 Then
-                GetMap().Couriers.Launch(Me)
+                GetMap().Couriers.Add(Me)
                 ' Launches come faster while the scale is high: at scale 50 the gap is Fix(3.5) =
                 ' 3 calls, at scale 1 it is 175 calls.
                 _spawnCountdown = CInt(Fix(175.0F * (1.0F / _scale)))
@@ -294,7 +294,7 @@ Partial Friend NotInheritable Class Tether
     End Function
 
     Friend Sub Remove()
-        For Each obj As SpaceObject In GetMap().Objects.GetAll()
+        For Each obj As SpaceObject In GetMap().Entities.GetAll()
             If obj.GetPathDefinition() Is Me Then
                 obj.LeavePath()
             End If

@@ -15,7 +15,7 @@ Friend NotInheritable Class Turret2
     End Sub
 
     Public Shared Function Create(ByVal gameWorld As World, ByVal position As Vector3, ByVal spawn As SpawnInfo) As Turret2
-        If gameWorld.Objects.IsFull() Then
+        If gameWorld.Entities.IsFull() Then
             Return Nothing
         End If
         Return New Turret2(gameWorld, position, spawn)

@@ -49,7 +49,7 @@ Friend NotInheritable Class TutorialScene
     Private Function AddLinkedSystem(index As Integer) As StarSystem
         ' Places a system named by index at a random direction 100000 units out and tethers it to
         ' the system named index-1.
-        Dim added As StarSystem = Me.AddEntity(index.ToString(), 25000, VectorMath.RandomDirection(Me.GetWorld().Rng) * 100000.0F, 1500000, Me.GetWorld().HostSpawn, True, index)
+        Dim added As StarSystem = Me.AddEntity(index.ToString(), 25000, VectorMath.RandomDirection(Me.GetWorld().Random) * 100000.0F, 1500000, Me.GetWorld().HostSpawn, True, index)
 
         Dim link As New Tether(Me.GetEntity((index - 1).ToString()), added, Microsoft.Xna.Framework.Graphics.Color.White, 1024, 0)
 
@@ -119,7 +119,7 @@ Friend NotInheritable Class TutorialScene
                 ' On the first run the player starts at max\21 health (integer division, so max
                 ' 2100 gives 100). This is just under the max\20 threshold the wait below uses.
                 Me.GetScene().GetWorld().GetPlayer().SetHealth(Me.GetScene().GetWorld().GetPlayer().GetMaxHealth() \ 21, StringResolver.Lookup(1016166603))
-                Dim nests As System.Collections.Generic.IList(Of SpaceObject) = firstSystem._occupants.GetOfType(SpawnData.SpawnKind13)
+                Dim nests As System.Collections.Generic.IList(Of SpaceObject) = firstSystem._occupants.GetOfKind(SpawnData.SpawnKind13)
                 Dim j As Integer
                 ' Runs backwards so the indices still to visit stay valid if a nest with zero
                 ' health leaves the list.
@@ -201,7 +201,7 @@ Friend NotInheritable Class TutorialScene
                 ' scaled to half the viewport width and centred.
                 If context.GetView().GetIndex() = 0 Then
                     game.ShapeBatch.Begin()
-                    bounds = DimensionScaler.FitWidthTexture(Me._splashTexture, game.GraphicsDevice.Viewport.Width \ 2).GetBounds()
+                    bounds = DimensionScaler.FitWidthTexture(Me._splashTexture, game.GraphicsDevice.Viewport.Width \ 2).ToRectangle()
                     bounds.X = game.GraphicsDevice.Viewport.Width \ 2 - bounds.Width \ 2
                     bounds.Y = game.GraphicsDevice.Viewport.Height \ 2 - bounds.Height \ 2
                     game.ShapeBatch.Draw(Me._splashTexture, bounds, Microsoft.Xna.Framework.Graphics.Color.White)
@@ -385,7 +385,7 @@ Friend NotInheritable Class TutorialScene
                             ' On wave 10, once the sector holds no SpawnKind05 and no SpawnKind13
                             ' occupants, the SpawnKind13 item effects are applied if no gates were
                             ' assigned, and the last hint is queued.
-                            If _wave = 10 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfType(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfType(SpawnData.SpawnKind13).Count = 0 Then
+                            If _wave = 10 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind13).Count = 0 Then
                                 If Me.GetScene().GetWorld2().HasAssignedGates() = False Then Me.GetScene().GetWorld2().ApplyItemEffects(SpawnData.SpawnKind13)
                                 SpawnData.Catalog.ClearUnitCommands()
                                 If HighScoreManager._gameOptions.tutorials Then SpawnData.Catalog.QueueAbility(AbilityController.HintId.LastRival)
@@ -421,7 +421,7 @@ Friend NotInheritable Class TutorialScene
         Inherits StepBase
         Friend Overrides Sub OnEnter()
             SpawnData.Catalog.ClearUnitCommands()
-            Dim units As System.Collections.Generic.IList(Of SpaceObject) = Me.GetScene().GetWorld().Registry.GetOfType(SpawnData.SpawnKind14)
+            Dim units As System.Collections.Generic.IList(Of SpaceObject) = Me.GetScene().GetWorld().Entities.GetOfKind(SpawnData.SpawnKind14)
             Dim rank As Integer
             ' Makes sure one host-region SeekerUnit of each rank 9, 10 and 11 exists. If the inner
             ' For finishes without Exit For, index ends equal to units.Count, and the next line

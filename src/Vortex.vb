@@ -24,7 +24,7 @@ Friend NotInheritable Class Vortex
                           ByVal powratio As Integer, _
                           ByVal att As SpaceObject) As Vortex
         ' Returns Nothing when mgr.fhy.ffv() is 10 or more, so callers must allow for no vortex.
-        If mgr.fhy.ffv() >= 10 Then Return Nothing
+        If mgr.Vortices.Count() >= 10 Then Return Nothing
         Dim vt As Vortex = PoolableObject.Create(Of Vortex)(New Object() {})
         vt.man = mgr
         vt.Aloc = loc
@@ -32,14 +32,14 @@ Friend NotInheritable Class Vortex
         vt.apow_ratio = powratio
         vt.Emitter = New AudioEmitter
         vt.Emitter.Position = loc
-        ExceptionReporter.Game.Audio.coa("vortex", vt.Emitter, New AudioParameter() {})
+        ExceptionReporter.Game.Audio.PlayCueAt("vortex", vt.Emitter, New AudioParameter() {})
         vt.Attacker = att
-        mgr.fhy.ffu(vt)
+        mgr.Vortices.Add(vt)
         Return vt
     End Function
 
     Friend Function IsInsideBounds() As Boolean
-        Return man.fid.egn(GetPosition())
+        Return man.Core.ContainsPoint(GetPosition())
     End Function
 
     Friend Function IsActive() As Boolean
@@ -72,8 +72,8 @@ Friend NotInheritable Class Vortex
         ' including SetStrength(0) on a vortex that is already spent.
         If apow <= 0 Then
             apow = 0
-            man.fig.EmitMany(32, Aloc, 256.0F, New Color(VectorMath.RandomVector(man.fij, 0.0F, 1.0F)), True, 40)
-            man.fhy.fgc(Me)
+            man.Particles.EmitMany(32, Aloc, 256.0F, New Color(VectorMath.RandomVector(man.Random, 0.0F, 1.0F)), True, 40)
+            man.Vortices.Remove(Me)
         End If
     End Sub
 
@@ -108,8 +108,8 @@ Friend NotInheritable Class Vortex
             Else
                 ShakesToShot -= 1
             End If
-            If man.fij.NextDouble < 0.025 Then
-                ExceptionReporter.Game.Audio.coa("vortex", Emitter, New AudioParameter() {})
+            If man.Random.NextDouble < 0.025 Then
+                ExceptionReporter.Game.Audio.PlayCueAt("vortex", Emitter, New AudioParameter() {})
             End If
             ' Inside bounds strength rises 1000 per update. Outside it falls 10, and SetStrength
             ' clamps or retires the vortex.
@@ -122,17 +122,17 @@ Friend NotInheritable Class Vortex
     End Sub
 
     Private Sub Shoot(ByVal target As SpaceObject)
-        Dim X2 As Color = New Color(VectorMath.RandomVector(man.fij, 0.0F, 1.0F))
+        Dim X2 As Color = New Color(VectorMath.RandomVector(man.Random, 0.0F, 1.0F))
         Dim len As Single = GetRadius()
         Dim blen As Single = len / 5.0F
         For i As Integer = 0 To 2
             Dim loc As Vector3
             If target Is Nothing Then
-                loc = GetPosition() + Vector3.Multiply(VectorMath.RandomDirection(man.fij), len)
-                man.fig.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, X2, True, CInt(Fix(len / blen)))
+                loc = GetPosition() + Vector3.Multiply(VectorMath.RandomDirection(man.Random), len)
+                man.Particles.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, X2, True, CInt(Fix(len / blen)))
             Else
-                loc = BoundingBoxHelper.RandomPointInside(man.fij, target.GetModelInstance().GetShape().GetWorldBox())
-                man.fig.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, target.GetTintColor(), False, _
+                loc = BoundingBoxHelper.RandomPointInside(man.Random, target.GetModelInstance().GetShape().GetWorldBox())
+                man.Particles.EmitDirected(loc, VectorMath.Direction(loc, GetPosition()), blen, target.GetTintColor(), False, _
                             CInt(Fix(Vector3.Distance(loc, GetPosition()) / blen)))
             End If
         Next i
@@ -158,7 +158,7 @@ Friend NotInheritable Class Vortex
             ElseIf TypeOf e Is ChaseBehavior Then
                 ' 5% chance to collapse the vortex. Otherwise the vortex loses the target's health
                 ' as strength and kills it. Neither branch pulls.
-                If man.fij.NextDouble < 0.05000000074505806 Then
+                If man.Random.NextDouble < 0.05000000074505806 Then
                     SetStrength(0)
                 Else
                     SetStrength(GetStrength() - e.GetHealth())

@@ -13,13 +13,13 @@ Friend NotInheritable Class Wisp
     Private Sub New(ByVal w As World, ByVal s As Vector3, ByVal f As SpawnInfo)
         Initialize(w, s, SpawnData.SpawnKind19, f)
         '*
-        _offset = VectorMath.RandomDirection(World.MainRand) * 2000.0F
+        _offset = VectorMath.RandomDirection(World.Random) * 2000.0F
     End Sub
 
     '* Create
     Friend Overloads Shared Function Create(ByVal W As World, ByVal S As Vector3, ByVal F As SpawnInfo) As Wisp
         ' Returns Nothing when the battalion is full.
-        If W.myBattalion.IsFull() Then Return Nothing
+        If W.Entities.IsFull() Then Return Nothing
         Return New Wisp(W, S, F)
     End Function
 
@@ -33,7 +33,7 @@ Friend NotInheritable Class Wisp
             '*
             SeekWithLead(_linkedEntity.GetPosition(), _offset)
             '* Chance of Attack
-            If World.MainRand.NextDouble() <= 0.1 Then
+            If World.Random.NextDouble() <= 0.1 Then
                 '* If Within Range, Attack
                 If Vector3.DistanceSquared(GetPosition(), _linkedEntity.GetPosition()) <= 2.5E+07F Then
                     _linkedEntity.ApplyDamage(1, Me, 64.0F, StringResolver.Lookup(1016164899))
@@ -61,7 +61,7 @@ Friend NotInheritable Class Wisp
             If GetHealth() >= GetMaxHealth() Then
                 ' Healing at full health may add a shield. With max health 100 and r 10, the
                 ' chance is 10/50 = 20%.
-                If World.MainRand.NextDouble() < r / (GetMaxHealth() / 2.0F) Then
+                If World.Random.NextDouble() < r / (GetMaxHealth() / 2.0F) Then
                     '* Level Up!
                     SetShields(GetShields() + 1)
                     ' Scale grows by 1/500 per shield: 1 shield gives 1.0, 501 gives 2.0.

@@ -14,10 +14,13 @@ Friend MustInherit Class CEntry
     Protected myDateTimeReceived As Date
 #End Region
 
-    Public ReadOnly Property Name() As String
+    Public Property Name() As String
         Get
             Return myName
         End Get
+        Set(ByVal value As String)
+            myName = value
+        End Set
     End Property
 
     ''' <summary>

@@ -86,6 +86,13 @@ Namespace Microsoft.Xna.Framework.Audio
             Finish()
         End Sub
 
+        ''' <summary>Stores the value of a named cue variable (silent: nothing reads it).</summary>
+        Public Sub SetVariable(name As String, value As Single)
+            Variables(name) = value
+        End Sub
+
+        Friend ReadOnly Variables As New Dictionary(Of String, Single)
+
         Public Sub Apply3D(listener As AudioListener, emitter As AudioEmitter)
             Me.Listener = listener
             Me.Emitter = emitter

@@ -8,6 +8,9 @@ Namespace Microsoft.Xna.Framework.Input
         DPadDown = 2
         DPadLeft = 4
         DPadRight = 8
+        Back = 32
+        A = 4096
+        B = 8192
         LeftThumbstickLeft = 2097152
         LeftThumbstickUp = 268435456
         LeftThumbstickDown = 536870912

@@ -4,7 +4,13 @@ Namespace Microsoft.Xna.Framework.Input
 
     Public Enum Keys
         Back = 8
+        Enter = 13
+        Escape = 27
         Space = 32
+        Left = 37
+        Up = 38
+        Right = 39
+        Down = 40
         D0 = 48
         D1 = 49
         D2 = 50

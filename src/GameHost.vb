@@ -1,0 +1,142 @@
+Imports Microsoft.Xna.Framework
+Imports Microsoft.Xna.Framework.Graphics
+
+''' <summary>
+''' The in-game screen: it owns the World, the menu and HUD art, one DrawContext per player and the
+''' hint callout. Nothing is loaded until LoadGame, which MainGame calls once the loading panel has
+''' drawn, and the panel is enabled only after that, so OnUpdate and OnDrawn always find it loaded.
+''' </summary>
+Friend NotInheritable Class GameHost
+    Inherits UiPanel
+
+    ' The XACT project files. The XACT stand-in needs none of them.
+    Private Const AudioSettingsFile As String = "Content\Audio\Audio.xgs"
+    Private Const WaveBankFile As String = "Content\Audio\Wave Bank.xwb"
+    Private Const SoundBankFile As String = "Content\Audio\Sound Bank.xsb"
+
+    Friend DestroyMarker As Texture2D
+    Friend GoToMarker As Texture2D
+    Friend CloseRangeMarker As Texture2D
+    Friend StealEnergyMarker As Texture2D
+    Friend MenuFont As SpriteFont
+    ''' <summary>
+    ''' The character height, in pixels, of menu entries.
+    ''' </summary>
+    Friend MenuFontSize As Single = 22.0F
+    Friend HeadingFont As SpriteFont
+    Friend BackgroundImage As Texture2D
+    Friend HelpImage As Texture2D
+    Friend Map As World
+    Friend Controllers As New List(Of DrawContext)
+    Private _callout As Callout
+
+    Friend Sub New(ByVal game As MainGame)
+        MyBase.New(game)
+    End Sub
+
+    Friend Function GetGame() As MainGame
+        Return DirectCast(GetHost(), MainGame)
+    End Function
+
+    ''' <summary>
+    ''' The heavy loading, run once. The audio comes first because entities play sounds as they are
+    ''' created, the fonts before the DrawContexts because each one's menu pages read them when they
+    ''' are built, and the entity kinds before the hints, which register with their kinds. audio is
+    ''' MainGame.Audio, which nothing else assigns.
+    ''' </summary>
+    Friend Sub LoadGame(ByRef audio As AudioManager)
+        audio = New AudioManager()
+        audio.Initialize(AudioSettingsFile, WaveBankFile, SoundBankFile)
+
+        Dim assets As Microsoft.Xna.Framework.Content.ContentManager = GetGame().Content
+        MenuFont = assets.Load(Of SpriteFont)("Fonts\Menu")
+        HeadingFont = assets.Load(Of SpriteFont)("Fonts\Heading")
+        BackgroundImage = assets.Load(Of Texture2D)("Textures\MenuBackground")
+        HelpImage = assets.Load(Of Texture2D)("Textures\Instructions")
+        DestroyMarker = assets.Load(Of Texture2D)("Textures\Markers\Destroy")
+        GoToMarker = assets.Load(Of Texture2D)("Textures\Markers\GoTo")
+        CloseRangeMarker = assets.Load(Of Texture2D)("Textures\Markers\CloseRange")
+        StealEnergyMarker = assets.Load(Of Texture2D)("Textures\Markers\StealEnergy")
+        _callout = New Callout(assets.Load(Of Texture2D)("Textures\Callout\Background"), assets.Load(Of Texture2D)("Textures\Callout\Edge"), assets.Load(Of Texture2D)("Textures\Callout\Corner"), MenuFont)
+
+        ' The entity kinds come before the World, whose opening scene already builds star systems.
+        SpawnData.LoadEntityTypes(assets)
+        Map = New World(GetGame())
+        SpawnData.Catalog = New AbilityController(Me, _callout)
+        SpawnData.Catalog.LoadAbilities()
+
+        ' One player, on the keyboard and mouse (and the first game pad).
+        Controllers.Add(New DrawContext(Me, 0))
+    End Sub
+
+    ''' <summary>
+    ''' While a player's menu is open only that menu runs, and the World stands still. Otherwise each
+    ''' player's controls run and then the World advances one step. The back key leaves play for the
+    ''' menu; the end of the session opens the results, with the score to be saved.
+    ''' </summary>
+    Protected Overrides Sub OnUpdate()
+        For Each context As DrawContext In Controllers
+            If context.GetSceneController().GetMode() <> SceneController.Mode.Closed Then
+                context.GetSceneController().Update()
+                Return
+            End If
+        Next
+
+        For Each context As DrawContext In Controllers
+            If context.IsBackPressed() Then
+                context.GetSceneController().SetMode(SceneController.Mode.Root)
+                Return
+            End If
+            context.UpdateControls()
+        Next
+        Map.Advance()
+
+        If Map.Session.IsEnded() Then
+            For Each context As DrawContext In Controllers
+                context.GetSceneController()._saveScore = True
+                context.GetSceneController().SetMode(SceneController.Mode.Results)
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Each player's view: the World seen from that player's camera, the session's overlay, the HUD
+    ''' while in play, and the menu on top.
+    ''' </summary>
+    Protected Overrides Sub OnDrawn()
+        For Each context As DrawContext In Controllers
+            Dim camera As FreeCamera = context.UpdateCamera()
+            camera.ApplyViewport()
+            Map.Draw(camera)
+            Map.Session.LoadContent(context)
+            If context.GetSceneController().GetMode() = SceneController.Mode.Closed Then DrawHud(camera)
+            context.GetSceneController().Draw()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The hint callout and the unit-command markers. The markers are screen positions of this
+    ''' frame, so they are cleared and offered again for every object on each draw; the callout
+    ''' follows its target the same way.
+    ''' </summary>
+    Private Sub DrawHud(ByVal camera As Camera2)
+        Dim area As Rectangle = camera.ViewportRectangle()
+        SpawnData.Catalog.ClearPointCommands()
+        For Each target As SpaceObject In Map.Entities.GetAll()
+            SpawnData.Catalog.TryCastOnTarget(Map.GetFrameCount(), area, camera, target)
+        Next
+        SpawnData.Catalog.DrawPointCommands()
+
+        GetGame().ShapeBatch.Begin()
+        SpawnData.Catalog.DrawCastCursor(area, camera, GetGame().ShapeBatch)
+        GetGame().ShapeBatch.End()
+    End Sub
+
+    ''' <summary>
+    ''' Darkens a column down the middle of the title-safe area, behind the centred menu entries.
+    ''' </summary>
+    Friend Sub DrawMenuBackground()
+        Dim area As Rectangle = GetGame().GetViewportBounds()
+        GetGame().FillRectangle(New Rectangle(area.Left + area.Width \ 4, area.Top, area.Width \ 2, area.Height), New Color(CByte(0), CByte(0), CByte(0), CByte(128)))
+    End Sub
+End Class
