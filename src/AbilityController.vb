@@ -527,8 +527,9 @@ Partial Friend NotInheritable Class AbilityController
     ''' the only slots owned by the kinds the tutorial suggests with them (SpawnKind15, 07 and 13).
     ''' SpendEnergy and CaptureSystem are queued together on every update, and tiers 2 and 3 show
     ''' them in that order. The other slots are a choice among the Manual tier -1 slots, because the
-    ''' slot texts are hidden: owned by SpawnKind05 for the unit hints, ownerless for the wave 10
-    ''' hints and owned by SpawnKind02 otherwise.
+    ''' slot texts are hidden: owned by SpawnKind05 for the unit hints and by SpawnKind02 otherwise.
+    ''' None is an ownerless slot (20 to 22): a queued ownerless hint shows with no target, and
+    ''' ResolveCast and DrawCastCursor need one.
     ''' </summary>
     Friend Enum HintId
         HealAcrossTethers = 1
@@ -536,9 +537,9 @@ Partial Friend NotInheritable Class AbilityController
         UnitsReady = 6
         BuyFirstUnit = 7
         SpendEnergy = 8
-        NestLimit = 20
-        RivalWarning = 21
-        LastRival = 22
+        NestLimit = 9
+        RivalWarning = 10
+        LastRival = 11
         DestroyNest = 24
         AnchoredParts = 27
         CaptureSystem = 31

@@ -107,8 +107,11 @@ Friend NotInheritable Class GameHost
         For Each context As DrawContext In Controllers
             Dim camera As FreeCamera = context.UpdateCamera()
             camera.ApplyViewport()
+            ' Sounds are heard from the camera, as the attract camera (Pursuer2) places the listener.
+            Map.Listener.Position = camera.Position2
             Map.Draw(camera)
             Map.Session.LoadContent(context)
+            DrawCombatText()
             If context.GetSceneController().GetMode() = SceneController.Mode.Closed Then DrawHud(camera)
             context.GetSceneController().Draw()
         Next
@@ -130,6 +133,17 @@ Friend NotInheritable Class GameHost
         GetGame().ShapeBatch.Begin()
         SpawnData.Catalog.DrawCastCursor(area, camera, GetGame().ShapeBatch)
         GetGame().ShapeBatch.End()
+    End Sub
+
+    ''' <summary>
+    ''' The message at the head of the World's combat text (the scene's ShowText), in its colour,
+    ''' centred a third of the way down the view, over the scene's overlay.
+    ''' </summary>
+    Private Sub DrawCombatText()
+        If Map.CombatText.GetCount() = 0 Then Return
+        Dim entry As TextQueue.TextEntry = Map.CombatText(0)
+        Dim area As Rectangle = GetGame().GetViewportBounds()
+        GetGame().DrawAlignedOutlinedText(entry.Text, New Vector2(area.Left + area.Width \ 2, area.Top + area.Height \ 3), MenuFont, MenuFontSize, entry.Color, Color.Black, HorizontalAlign.Center)
     End Sub
 
     ''' <summary>

@@ -134,6 +134,9 @@ Friend Class PlayerShip
         ' Each update is one tick of play time in the record.
         _record.AddTicks(1)
         If GetSpeed() = 0 Then _stillTicks += 1 Else _stillTicks = 0
+        ' The player enters a tether by flying into its anchor (the AI heads for one through
+        ' TryHeadToSector instead).
+        TryLockNearest()
         MyBase.OnPostUpdate()
     End Sub
 

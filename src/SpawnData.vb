@@ -65,11 +65,18 @@ Friend Module SpawnData
     End Sub
 
     ''' <summary>
-    ''' The game's table of per-kind values is not in the source, so every kind gets the values that
-    ''' EmitterConfig's field initializers name (at most 1 per faction and system, 1 shield, speed
-    ''' gain 1 and top speed 10, tier C, oriented, never idles out, 1000 health, weight 1), white,
-    ''' level 0, a turn rate of 0.1 (Turn needs one above 0) and no sound. The number of models is
-    ''' the number of parts the kind's class draws; their assets are named after the kind.
+    ''' The game's table of per-kind values is not in the source; these are the plainest values with
+    ''' which each kind's own code does what it is written to do. Columns: the lowest system level
+    ''' the kind spawns at (for the hostile ships' spells, their tier: 1 to 11 in kind order), at
+    ''' most this many per faction and system (six faces; a squad of five), max health (a shot's is
+    ''' its damage and its cost), no health limit (the boss and the seeker units, which sit in the
+    ''' Core and carry over a million), heads back to its system's shield when low or overfull,
+    ''' solid (the player and the face parts push apart instead of trading damage), top speed and
+    ''' arrival distance, speed gained per update, and the part of a turn taken per update (0.5
+    ''' brings a mover onto its target instead of circling it). The rest are EmitterConfig's
+    ''' defaults: white, one shield, weight 1, box collisions, never idles out, oriented, no sound.
+    ''' The number of models is the number of parts the kind's class draws; their assets are named
+    ''' after the kind.
     ''' </summary>
     Private Function LoadEntityType(ByVal content As ContentManager, ByVal typeIndex As Integer) As EmitterConfig
         Dim kindNumber As Integer = typeIndex + 1
@@ -82,7 +89,40 @@ Friend Module SpawnData
         For part As Integer = 0 To partCount - 1
             names(part) = "Models\Kind" & kindNumber.ToString("00") & "_" & part.ToString()
         Next
-        Return New EmitterConfig(typeIndex, LoadModels(content, names), Graphics.Color.White, 0, 1, 1, 1000, False, False, 1.0F, False, False, -1, 10.0F, 1.0F, 0.1F, True, False, EmitterConfig.Tier.C, 0, Nothing)
+        Dim models As List(Of CEntityModel) = LoadModels(content, names)
+        Select Case kindNumber
+            '                             level, max, health, no limit, returns, solid, speed, gain, turn
+            Case 1 : Return Kind(typeIndex, models, 1, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' HomingProjectile
+            Case 2 : Return Kind(typeIndex, models, 0, 1, 2100, False, False, True, 100.0F, 2.0F, 0.5F)      ' PlayerShip
+            Case 3 : Return Kind(typeIndex, models, 2, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' Beam
+            Case 4 : Return Kind(typeIndex, models, 3, 5, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' SquadMember
+            Case 5 : Return Kind(typeIndex, models, 0, 2, 3000, False, True, False, 100.0F, 5.0F, 0.5F)      ' HostileShip
+            Case 6 : Return Kind(typeIndex, models, 4, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' ChaseBehaviour
+            Case 7 : Return Kind(typeIndex, models, 0, 6, 1000, False, False, True, 100.0F, 5.0F, 0.5F)      ' AnchoredPart
+            Case 8 : Return Kind(typeIndex, models, 5, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' EscortTask
+            Case 9 : Return Kind(typeIndex, models, 6, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)      ' OrbitalEffect
+            Case 10 : Return Kind(typeIndex, models, 0, 1, 1000, False, False, False, 100.0F, 5.0F, 0.5F)    ' Hunter
+            Case 11 : Return Kind(typeIndex, models, 0, 1, 25, False, False, False, 4096.0F, 1.0F, 0.1F)     ' Projectile
+            Case 12 : Return Kind(typeIndex, models, 0, 1, 200, False, False, False, 100.0F, 5.0F, 0.5F)     ' ChaseBehavior
+            Case 13 : Return Kind(typeIndex, models, 0, 2, 1000, False, False, False, 100.0F, 5.0F, 0.5F)    ' TargetSeeker
+            Case 14 : Return Kind(typeIndex, models, 0, 1, 1000, True, False, False, 200.0F, 5.0F, 0.5F)     ' SeekerUnit
+            Case 15 : Return Kind(typeIndex, models, 0, 1, 1000, False, False, False, 100.0F, 5.0F, 0.5F)    ' Orbiter
+            Case 16 : Return Kind(typeIndex, models, 7, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)     ' Turret2
+            Case 17 : Return Kind(typeIndex, models, 8, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)     ' BurstWeapon
+            Case 18 : Return Kind(typeIndex, models, 9, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)     ' CombatAiBehaviour
+            Case 19 : Return Kind(typeIndex, models, 10, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)    ' Wisp
+            Case 20 : Return Kind(typeIndex, models, 11, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)    ' SeekerSpell
+            Case 21 : Return Kind(typeIndex, models, 0, 1, 10000, True, False, False, 100.0F, 5.0F, 0.5F)   ' BossController
+            Case 26 : Return Kind(typeIndex, models, 0, 1, 500, False, False, False, 100.0F, 5.0F, 0.5F)     ' ChaserUnit
+            Case 27 : Return Kind(typeIndex, models, 0, 1, 300, False, False, False, 100.0F, 5.0F, 0.5F)     ' Pursuer
+            ' 22 to 25 and 28 (the shield's FadingObjects, whose health the shield gives) and 29
+            ' (MarkerEntity).
+            Case Else : Return Kind(typeIndex, models, 0, 1, 1000, False, False, False, 100.0F, 5.0F, 0.5F)
+        End Select
+    End Function
+
+    Private Function Kind(ByVal typeIndex As Integer, ByVal models As List(Of CEntityModel), ByVal minLevel As Integer, ByVal maxCount As Integer, ByVal maxHealth As Integer, ByVal noLimit As Boolean, ByVal returns As Boolean, ByVal solid As Boolean, ByVal topSpeed As Single, ByVal speedGain As Single, ByVal turnRate As Single) As EmitterConfig
+        Return New EmitterConfig(typeIndex, models, Graphics.Color.White, minLevel, maxCount, 1, maxHealth, noLimit, returns, 1.0F, False, solid, -1, topSpeed, speedGain, turnRate, True, False, EmitterConfig.Tier.C, 0, Nothing)
     End Function
 
     Private Function LoadModels(ByVal content As ContentManager, ByVal names As String()) As List(Of CEntityModel)

@@ -100,6 +100,8 @@ Friend NotInheritable Class World
 
         Random = New Random()
         Listener = New AudioListener()
+        ' The cues played at an emitter are heard from here; GameHost keeps it at the camera.
+        ExceptionReporter.Game.Audio.GetListeners().Add(Listener)
         HostSpawn = New SpawnInfo()
         PlayerSpawn = New SpawnInfo(Color.Cyan)
 

@@ -30,39 +30,15 @@ Namespace Microsoft.Xna.Framework.Content
             SyncLock ReadersByTarget
                 Dim found As ContentTypeReader = Nothing
                 If ReadersByTarget.TryGetValue(targetType, found) Then Return found
-                For Each loaded As Assembly In AppDomain.CurrentDomain.GetAssemblies()
-                    For Each candidate As Type In LoadableTypes(loaded)
-                        If candidate Is Nothing OrElse Not candidate.IsClass OrElse candidate.IsAbstract OrElse candidate.ContainsGenericParameters Then Continue For
-                        If ReadType(candidate) Is targetType Then
-                            found = DirectCast(Activator.CreateInstance(candidate, nonPublic:=True), ContentTypeReader)
-                            Exit For
-                        End If
-                    Next
-                    If found IsNot Nothing Then Exit For
+                For Each candidate As Type In ProjectTypes.ConcreteClasses()
+                    If ProjectTypes.GenericArgumentOf(candidate, GetType(ContentTypeReader(Of ))) Is targetType Then
+                        found = DirectCast(Activator.CreateInstance(candidate, nonPublic:=True), ContentTypeReader)
+                        Exit For
+                    End If
                 Next
                 ReadersByTarget.Add(targetType, found)
                 Return found
             End SyncLock
-        End Function
-
-        ''' <summary>X for a class inheriting ContentTypeReader(Of X), else Nothing.</summary>
-        Private Shared Function ReadType(candidate As Type) As Type
-            Dim current As Type = candidate.BaseType
-            While current IsNot Nothing
-                If current.IsGenericType AndAlso current.GetGenericTypeDefinition() Is GetType(ContentTypeReader(Of )) Then
-                    Return current.GetGenericArguments()(0)
-                End If
-                current = current.BaseType
-            End While
-            Return Nothing
-        End Function
-
-        Private Shared Function LoadableTypes(loaded As Assembly) As Type()
-            Try
-                Return loaded.GetTypes()
-            Catch ex As ReflectionTypeLoadException
-                Return ex.Types
-            End Try
         End Function
     End Class
 

@@ -220,6 +220,11 @@ Namespace Microsoft.Xna.Framework
             Dim sz As Double = System.Math.Sqrt(CDbl(M31) * M31 + CDbl(M32) * M32 + CDbl(M33) * M33)
             ' A mirrored matrix (negative determinant) keeps a proper rotation by flipping the X scale.
             If Vector3.Dot(Vector3.Cross(r1, r2), r3) < 0 Then sx = -sx
+            ' An axis whose length is 1 but for the rounding of Single arithmetic (a rotation built up step by step) is
+            ' unscaled.
+            If System.Math.Abs(sx - 1) < 0.00001 Then sx = 1
+            If System.Math.Abs(sy - 1) < 0.00001 Then sy = 1
+            If System.Math.Abs(sz - 1) < 0.00001 Then sz = 1
             scale = New Vector3(CSng(sx), CSng(sy), CSng(sz))
             rotation = Quaternion.Identity
             Const tiny As Double = 0.0000001
