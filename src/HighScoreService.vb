@@ -1,6 +1,13 @@
 Friend NotInheritable Class HighScoreService
 	Private m_Query As SocketClient = New SocketClient()
 	''' <summary>
+	''' The app's config may point the client at another server, such as the stand-in under
+	''' stubs/HighScoreServer: appSettings HighScoreHost (and HighScorePort). Without them the
+	''' game's own host and port 2025 are used.
+	''' </summary>
+	Private m_HostSetting As String = System.Configuration.ConfigurationManager.AppSettings("HighScoreHost")
+	Private m_PortSetting As String = System.Configuration.ConfigurationManager.AppSettings("HighScorePort")
+	''' <summary>
 	''' Each reply handler sets busy, which stamps the arrival time. The waiting loops clear busy
 	''' before sending and pump until it is set again.
 	''' </summary>
@@ -69,7 +76,7 @@ Friend NotInheritable Class HighScoreService
 			Return True
 		End If
 
-		If Not m_Query.ConnectToHost(StringResolver.Lookup(1016182789), 2025) Then
+		If Not m_Query.ConnectToHost(If(m_HostSetting, StringResolver.Lookup(1016182789)), If(m_PortSetting Is Nothing, 2025, CInt(m_PortSetting))) Then
 			Return False
 		End If
 
