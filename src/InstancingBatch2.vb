@@ -286,14 +286,15 @@ Friend NotInheritable Class InstancingBatch2
     End Sub
 
     ''' <summary>
-    ''' Reads the buffer as VertexPositionNormalTexture and uses only the first copy's vertices.
+    ''' Takes the first three floats of each of the first copy's vertices as its position, stepping by the
+    ''' stride (which shader instancing has widened by 4), so position must lead the vertex format.
     ''' </summary>
     Friend Function CalculateBounds() As BoundingBox
-        Dim data(mWriteVertexCount - 1) As VertexPositionNormalTexture
-        mVertexBuffer.GetData(Of VertexPositionNormalTexture)(data, 0, mWriteVertexCount)
+        Dim data(mWriteVertexCount * mWriteVertexStride - 1) As Byte
+        mVertexBuffer.GetData(Of Byte)(data, 0, data.Length)
         Dim points(mWriteVertexCount - 1) As Vector3
-        For i As Integer = 0 To data.Length - 1
-            points(i) = data(i).Position
+        For i As Integer = 0 To mWriteVertexCount - 1
+            points(i) = New Vector3(BitConverter.ToSingle(data, i * mWriteVertexStride), BitConverter.ToSingle(data, i * mWriteVertexStride + 4), BitConverter.ToSingle(data, i * mWriteVertexStride + 8))
         Next i
         Return BoundingBox.CreateFromPoints(points)
     End Function

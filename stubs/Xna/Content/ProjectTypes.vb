@@ -1,5 +1,6 @@
 ' Part of the stand-in for the XNA Framework 3.1 (which does not run here): how the stand-in finds the project's own
-' content readers and writers by reflection (ContentTypeReader.FindReader, ContentWriter.FindWriter).
+' content readers and writers by reflection (ContentTypeReader.FindReader, ContentWriter.FindWriter), the reader a
+' piece of content names, and the fields of a project object that has no writer of its own.
 Imports System.Reflection
 
 Namespace Microsoft.Xna.Framework.Content
@@ -20,6 +21,28 @@ Namespace Microsoft.Xna.Framework.Content
                     Yield candidate
                 Next
             Next
+        End Function
+
+        ''' <summary>
+        ''' The concrete class whose full name is the part of name before any comma (the assembly part is not checked: the
+        ''' game's own build named its assembly otherwise than this build does); Nothing when there is none.
+        ''' </summary>
+        Friend Function ClassNamed(name As String) As Type
+            Dim fullName As String = name.Split(","c)(0).Trim()
+            If fullName.Length = 0 Then Return Nothing
+            Return ConcreteClasses().FirstOrDefault(Function(candidate) candidate.FullName = fullName)
+        End Function
+
+        ''' <summary>A project type serialized field by field (as XNA serializes a type that has no writer of its own):
+        ''' a class, neither the framework's nor this stand-in's.</summary>
+        Friend Function IsSerializedByFields(type As Type) As Boolean
+            Return type.IsClass AndAlso type.Assembly IsNot GetType(Object).Assembly AndAlso type.Assembly IsNot GetType(ContentManager).Assembly
+        End Function
+
+        ''' <summary>The type's own instance fields, public or not, in declaration order: what is written of an object
+        ''' that has no writer of its own.</summary>
+        Friend Function SerializedFields(type As Type) As IEnumerable(Of FieldInfo)
+            Return type.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly).OrderBy(Function(field) field.MetadataToken)
         End Function
 
         ''' <summary>X for a class inheriting genericBase(Of X) (e.g. ContentTypeReader(Of X)), else Nothing.</summary>

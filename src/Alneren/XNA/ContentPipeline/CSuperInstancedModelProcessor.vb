@@ -54,7 +54,7 @@ Friend NotInheritable Class CSuperInstancedModelTagContentWriter
 
       Public Overrides Function GetRuntimeReader(ByVal targetPlatform As TargetPlatform) As String
             ' Must match the runtime reader's full type name.
-            Return "Alneren.XNA.ContentPipeline.CSuperInstancedModelTagContentReader"
+            Return "Alneren.XNA.Graphics.CSuperInstancedModelTagReader, Coniclysm"
       End Function
 End Class
 End Namespace

@@ -83,7 +83,7 @@ Friend NotInheritable Class CModelTagContentWriter
 		Me.GetType()
 		' Must name the runtime reader class exactly. The name is stored in the built content and
 		' resolved when the content is loaded.
-		Return "Alneren.XNA.ContentPipeline.CModelTagContentReader"
+		Return "Alneren.XNA.Graphics.CModelTagReader, Coniclysm"
 	End Function
 End Class
 
