@@ -32,8 +32,6 @@ Friend NotInheritable Class DrawContext
     Private _index As Integer
     Private _sceneController As SceneController
     Private _camera As FreeCamera
-    Private _fieldOfView As Single = 5.0F
-    Private _autosave As Boolean
     Private _target As SpaceObject
     Private _entry As New CEntryData()
     Private _fireCooldown As Integer
@@ -84,19 +82,19 @@ Friend NotInheritable Class DrawContext
     End Function
 
     Friend Function GetFieldOfView() As Single
-        Return _fieldOfView
+        Return HighScoreManager._gameOptions.fieldOfView
     End Function
 
     Friend Sub SetFieldOfView(ByVal value As Single)
-        _fieldOfView = value
+        HighScoreManager._gameOptions.fieldOfView = value
     End Sub
 
     Friend Function GetAutosave() As Boolean
-        Return _autosave
+        Return HighScoreManager._gameOptions.autosave
     End Function
 
     Friend Sub SetAutosave(ByVal value As Boolean)
-        _autosave = value
+        HighScoreManager._gameOptions.autosave = value
     End Sub
 
     Friend Sub SetTarget(ByVal target As MarkerEntity)
@@ -313,7 +311,7 @@ Friend NotInheritable Class DrawContext
             _camera.Position2 = _sceneController._startScreen.GetLeadPosition()
             _camera.LookAt(_sceneController._startScreen.FindTarget(), Vector3.Up)
         ElseIf ship IsNot Nothing Then
-            Dim distance As Single = ship.GetModelInstance().GetBounds().GetWorldRadius() * (2.0F + _fieldOfView)
+            Dim distance As Single = ship.GetModelInstance().GetBounds().GetWorldRadius() * (2.0F + GetFieldOfView())
             _camera.Position2 = ship.GetPosition() - ship.GetForwardVector() * distance + ship.GetUpVector() * (distance * 0.25F)
             _camera.LookAt(ship.GetPosition() + ship.GetForwardVector() * distance, ship.GetUpVector())
         Else

@@ -2,9 +2,10 @@ Imports Microsoft.Xna.Framework
 Imports Microsoft.Xna.Framework.Graphics
 
 ''' <summary>
-''' The in-game screen: it owns the World, the menu and HUD art, one DrawContext per player and the
-''' hint callout. Nothing is loaded until LoadGame, which MainGame calls once the loading panel has
-''' drawn, and the panel is enabled only after that, so OnUpdate and OnDrawn always find it loaded.
+''' The in-game screen: it owns the World, the menu and HUD art, one DrawContext per player, the
+''' hint callout and the post-processing. Nothing is loaded until LoadGame, which MainGame calls
+''' once the loading panel has drawn, and the panel is enabled only after that, so OnUpdate and
+''' OnDrawn always find it loaded.
 ''' </summary>
 Friend NotInheritable Class GameHost
     Inherits UiPanel
@@ -29,6 +30,8 @@ Friend NotInheritable Class GameHost
     Friend Map As World
     Friend Controllers As New List(Of DrawContext)
     Private _callout As Callout
+    Private _postProcessor As PostProcessor
+    Private _bloom As BlurRenderer
 
     Friend Sub New(ByVal game As MainGame)
         MyBase.New(game)
@@ -62,6 +65,9 @@ Friend NotInheritable Class GameHost
         ' The entity kinds come before the World, whose opening scene already builds star systems.
         SpawnData.LoadEntityTypes(assets)
         Map = New World(GetGame())
+        ' The post-processing targets are half the back buffer, as the World's distortion target is.
+        _postProcessor = New PostProcessor(GetGame(), 0.5F)
+        _bloom = New BlurRenderer(GetGame(), _postProcessor)
         SpawnData.Catalog = New AbilityController(Me, _callout)
         SpawnData.Catalog.LoadAbilities()
 
@@ -90,9 +96,13 @@ Friend NotInheritable Class GameHost
             context.UpdateControls()
         Next
         Map.Advance()
+        AnnounceAchievements()
 
         If Map.Session.IsEnded() Then
             For Each context As DrawContext In Controllers
+                ' The game's figures go into the personal best (the file's best entry) before
+                ' Results shows the game against it.
+                HighScoreManager.StorePlayerBest(context.GetEntry())
                 context.GetSceneController()._saveScore = True
                 context.GetSceneController().SetMode(SceneController.Mode.Results)
             Next
@@ -100,8 +110,21 @@ Friend NotInheritable Class GameHost
     End Sub
 
     ''' <summary>
-    ''' Each player's view: the World seen from that player's camera, the session's overlay, the HUD
-    ''' while in play, and the menu on top.
+    ''' Each achievement that a player's record earned in this step is shown once, by its name, in
+    ''' the combat text; the record's list of recent achievements is then emptied.
+    ''' </summary>
+    Private Sub AnnounceAchievements()
+        For Each context As DrawContext In Controllers
+            For Each earned As LevelRef In context.GetEntry().RecentAchievements
+                Map.Session.ShowText(earned.GetLevel().GetName(), Color.White)
+            Next
+            context.GetEntry().RecentAchievements.Clear()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Each player's view: the World seen from that player's camera and post-processed, the
+    ''' session's overlay, the HUD while in play, and the menu on top.
     ''' </summary>
     Protected Overrides Sub OnDrawn()
         For Each context As DrawContext In Controllers
@@ -110,11 +133,25 @@ Friend NotInheritable Class GameHost
             ' Sounds are heard from the camera, as the attract camera (Pursuer2) places the listener.
             Map.Listener.Position = camera.Position2
             Map.Draw(camera)
+            DrawPostProcessing(camera)
             Map.Session.LoadContent(context)
             DrawCombatText()
             If context.GetSceneController().GetMode() = SceneController.Mode.Closed Then DrawHud(camera)
             context.GetSceneController().Draw()
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The 3D scene just drawn, before anything 2D goes over it: the back buffer is resolved as the
+    ''' source of the World's distortion, which draws it again bent by this frame's vortex ripples,
+    ''' and then the bloom resolves that and adds its blurred bright parts. Both passes end on the
+    ''' whole back buffer, so the view's viewport is set again for the overlay.
+    ''' </summary>
+    Private Sub DrawPostProcessing(ByVal camera As Camera2)
+        Map.Distortion.SetSourceTexture(_postProcessor.ResolveBackBuffer())
+        Map.Distortion.Draw(GetGame().GetDrawTime())
+        _bloom.ApplyBlur()
+        camera.ApplyViewport()
     End Sub
 
     ''' <summary>

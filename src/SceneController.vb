@@ -315,6 +315,8 @@ Friend NotInheritable Class SceneController
                     m_player.SetAutosave(Not m_player.GetAutosave())
                 Case 3 ' Music
                     HighScoreManager._gameOptions.music = Not HighScoreManager._gameOptions.music
+                    ' Takes effect at once: off stops the current track, on starts the next one.
+                    m_game.Map.Music.Update()
                 Case 4 ' Display mode
                     HighScoreManager._gameOptions.DisplayModeIndex += 1
                 Case Else ' Go back
@@ -434,6 +436,8 @@ Friend NotInheritable Class SceneController
         ' Setting the current mode again does nothing, so the cursor keeps its position.
         If State = newMode Then Return
 
+        ' The game's sounds pause while a menu is open and resume when play does.
+        If State = Mode.Closed Then m_game.GetGame().Audio.PauseAll()
         State = newMode
 
         ' Each new mode starts with its cursor at 0. For Root with the session ended,
@@ -445,6 +449,7 @@ Friend NotInheritable Class SceneController
                 ' The mouse is centered in the window when the menu closes; for example, an
                 ' 800×600 client area puts it at (400, 300).
                 Mouse.SetPosition(m_game.GetGame().Window.ClientBounds.Width \ 2, m_game.GetGame().Window.ClientBounds.Height \ 2)
+                m_game.GetGame().Audio.ResumeAll()
             Case Mode.Results
                 ' Scores are refreshed on entering Results so that both result pages show current
                 ' data.

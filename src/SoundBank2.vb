@@ -78,6 +78,26 @@ Partial Friend NotInheritable Class SoundBank2
         _entries(14) = New SoundEntry(StringResolver.Lookup(1016151117), StringResolver.Lookup(1016151162))
     End Sub
 
+    ''' <summary>
+    ''' The World's music, run once per step of play and when the music option changes. With the
+    ''' option off the current track stops at once. With it on, once no track is playing the first
+    ''' entry not yet played starts; after the last one InitializeSounds starts the bank over.
+    ''' </summary>
+    Friend Sub Update()
+        If Not HighScoreManager._gameOptions.music Then
+            StopCurrentSound()
+            Return
+        End If
+        If (_currentSound IsNot Nothing AndAlso _currentSound.IsPlaying) Then Return
+
+        Dim nextEntry As Integer = Array.FindIndex(_entries, Function(entry) Not entry.IsLoaded())
+        If nextEntry < 0 Then
+            InitializeSounds()
+            nextEntry = 0
+        End If
+        PlaySound(nextEntry)
+    End Sub
+
     'FUNCTIONALITY
     Private Sub StopCurrentSound()
         ' Cuts the cue off immediately, with no fade-out.

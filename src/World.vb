@@ -51,6 +51,10 @@ Friend NotInheritable Class World
     Friend Distortion As DistortionRenderer
     Friend Random As Random
     Friend Listener As AudioListener
+    ''' <summary>
+    ''' The music's tracks, played one after another while the music option is on (SoundBank2.Update).
+    ''' </summary>
+    Friend Music As SoundBank2
     Friend Session As GameState
 
     Friend AiEnabled As Boolean = True
@@ -102,6 +106,7 @@ Friend NotInheritable Class World
         Listener = New AudioListener()
         ' The cues played at an emitter are heard from here; GameHost keeps it at the camera.
         ExceptionReporter.Game.Audio.GetListeners().Add(Listener)
+        Music = New SoundBank2(Me)
         HostSpawn = New SpawnInfo()
         PlayerSpawn = New SpawnInfo(Color.Cyan)
 
@@ -175,7 +180,7 @@ Friend NotInheritable Class World
     ''' <summary>
     ''' One fixed step of everything, in this order: the frame counter and the round-robin index,
     ''' every entity, every star system (its tethers and shield), the couriers, the sparks, the
-    ''' fragments, the sprites, the vortices, the Core, the combat text, then the Session.
+    ''' fragments, the sprites, the vortices and their ripples, the Core, the combat text, the music, then the Session.
     ''' </summary>
     Friend Sub Advance()
         _frameCount += 1
@@ -211,8 +216,10 @@ Friend NotInheritable Class World
         For Each vortex As Vortex In Vortices.GetValues()
             vortex.Update()
         Next
+        Distortion.Update(_game.GetUpdateTime())
         Core.Update()
         CombatText.Tick()
+        Music.Update()
 
         Session.OnUpdate()
     End Sub

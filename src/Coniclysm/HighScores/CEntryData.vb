@@ -660,6 +660,15 @@ Namespace Coniclysm.HighScores
                                              End Get
                               End Property
 
+                              ''' <summary>
+                              ''' The summary that the Results page draws for this game and for the
+                              ''' personal best, one figure a line: name, score, score per second,
+                              ''' achievement points and play time.
+                              ''' </summary>
+                              Public Overrides Function ToString() As String
+                                             Return myName & vbLf & "Score: " & Score & vbLf & "Score Per Second: " & ScorePerSecond & vbLf & "Achievement Points: " & AchievementPoints & vbLf & PlayTimeAsString
+                              End Function
+
 #Region "Comparers"
                               Public NotInheritable Class ScorePerSecondComparer
                                              Implements IComparer(Of CEntryData)

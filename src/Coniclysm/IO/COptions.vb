@@ -13,6 +13,11 @@ Friend Class COptions
   Friend invertY As Boolean
   Friend music As Boolean
   Friend sensitivity As Single
+  ''' <summary>
+  ''' The player's view settings on the options page, which DrawContext reads and sets.
+  ''' </summary>
+  Friend fieldOfView As Single
+  Friend autosave As Boolean
   Private myResolutionIndex As Integer
 #End Region
 
@@ -84,6 +89,8 @@ Friend Class COptions
     invertY = False
     music = True
     sensitivity = 5
+    fieldOfView = 5
+    autosave = False
     myResolutionIndex = -1
   End Sub
 
