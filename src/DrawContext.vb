@@ -282,9 +282,10 @@ Friend NotInheritable Class DrawContext
         Else
             Dim nearest As Single = Single.MaxValue
             For Each candidate As SpaceObject In _screen.Map.Entities.GetAll()
-                If IsInReach(ship, candidate) AndAlso Vector3.DistanceSquared(ship.GetPosition(), candidate.GetPosition()) < nearest Then
+                Dim distance As Single = Vector3.DistanceSquared(ship.GetPosition(), candidate.GetPosition())
+                If distance < nearest AndAlso IsInReach(ship, candidate) Then
                     cargo = candidate
-                    nearest = Vector3.DistanceSquared(ship.GetPosition(), candidate.GetPosition())
+                    nearest = distance
                 End If
             Next
         End If

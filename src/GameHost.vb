@@ -62,8 +62,7 @@ Friend NotInheritable Class GameHost
         StealEnergyMarker = assets.Load(Of Texture2D)("Textures\Markers\StealEnergy")
         _callout = New Callout(assets.Load(Of Texture2D)("Textures\Callout\Background"), assets.Load(Of Texture2D)("Textures\Callout\Edge"), assets.Load(Of Texture2D)("Textures\Callout\Corner"), MenuFont)
 
-        ' The entity kinds come before the World, whose opening scene already builds star systems.
-        SpawnData.LoadEntityTypes(assets)
+        ' The World loads the entity kinds first: its opening scene already builds star systems.
         Map = New World(GetGame())
         ' The post-processing targets are half the back buffer, as the World's distortion target is.
         _postProcessor = New PostProcessor(GetGame(), 0.5F)
