@@ -290,13 +290,7 @@ Friend NotInheritable Class InstancingBatch2
     ''' stride (which shader instancing has widened by 4), so position must lead the vertex format.
     ''' </summary>
     Friend Function CalculateBounds() As BoundingBox
-        Dim data(mWriteVertexCount * mWriteVertexStride - 1) As Byte
-        mVertexBuffer.GetData(Of Byte)(data, 0, data.Length)
-        Dim points(mWriteVertexCount - 1) As Vector3
-        For i As Integer = 0 To mWriteVertexCount - 1
-            points(i) = New Vector3(BitConverter.ToSingle(data, i * mWriteVertexStride), BitConverter.ToSingle(data, i * mWriteVertexStride + 4), BitConverter.ToSingle(data, i * mWriteVertexStride + 8))
-        Next i
-        Return BoundingBox.CreateFromPoints(points)
+        Return BoundingBoxHelper.CreateFromVertexPositions(mVertexBuffer, mWriteVertexCount, mWriteVertexStride)
     End Function
 
     ''' <summary>
