@@ -19,7 +19,8 @@ Public Class StartTests
     <Fact>
     Public Sub NewGameFromTheMenuPlaysUntilTheMenuQuits()
         Dim framesAtStart As Integer
-        Dim startPosition As Vector3
+        Dim startPosition, forward As Vector3
+        Dim startSystem As StarSystem = Nothing
         Dim run As New GameRun()
         run.WaitFor(Function(g) ModeOf(g) = SceneController.Mode.Root) _
            .Act(Sub(g) Assert.True(g.Scene.Map.Session.IsEnded())) _
@@ -34,12 +35,17 @@ Public Class StartTests
                     Assert.False(g.Scene.Map.Session.IsEnded())
                     framesAtStart = g.Scene.Map.GetFrameCount()
                     startPosition = Player(g).GetShip().GetPosition()
+                    forward = Player(g).GetShip().GetForwardVector()
+                    startSystem = Player(g).GetShip().GetSector()
+                    Assert.NotNull(startSystem)
                 End Sub) _
            .Hold(Keys.W, 40) _
            .Act(Sub(g)
                     Assert.True(g.Scene.Map.GetFrameCount() > framesAtStart + 40)
                     Assert.True(Player(g).GetShip().GetSpeed() > 0)
-                    Assert.NotEqual(startPosition, Player(g).GetShip().GetPosition())
+                    Dim moved As Vector3 = Player(g).GetShip().GetPosition() - startPosition
+                    Assert.True(Vector3.Dot(moved, forward) > 0, "W moves the ship forward")
+                    Assert.Same(startSystem, Player(g).GetShip().GetSector())
                 End Sub) _
            .Tap(Keys.Escape) _
            .WaitFor(Function(g) ModeOf(g) = SceneController.Mode.Root) _

@@ -1,7 +1,7 @@
 ' Part of the stand-in for the XNA Framework 3.1 (which does not run here): ContentManager. Load reads
 ' <RootDirectory>/<asset>.xnb with the stand-in's ContentReader when such a file (written by the stand-in's
 ' ContentWriter) exists; otherwise it makes a blank placeholder: a blank texture, a fixed-width font, an effect whose
-' parameters exist when asked for, a unit-cube model, or a project object built by its own reader from blank content.
+' parameters exist when asked for, a plate model, or a project object built by its own reader from blank content.
 Imports System.IO
 Imports Microsoft.Xna.Framework.Graphics
 
@@ -108,7 +108,7 @@ Namespace Microsoft.Xna.Framework.Content
             If assetType Is GetType(SpriteFont) Then Return New SpriteFont(8, 16)
             If assetType Is GetType(BasicEffect) Then Return New BasicEffect(device, Nothing)
             If assetType Is GetType(Effect) Then Return New Effect(device)
-            If assetType Is GetType(Model) Then Return PlaceholderContent.MakeCubeModel(device)
+            If assetType Is GetType(Model) Then Return PlaceholderContent.MakePlateModel(device)
             If assetType.Assembly Is GetType(ContentManager).Assembly Then
                 Throw New NotSupportedException("The stand-in ContentManager has no placeholder for " & assetType.FullName & ".")
             End If
