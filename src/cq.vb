@@ -308,7 +308,8 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
                                 ' new arrays and replaced lists need.
                                 Dim fieldValue = fields(i).GetValue(instance)
                                 SerializeValue(fields(i).FieldType, fieldValue)
-                                fields(i).SetValue(instance, fieldValue)
+                                ' A boxed value type goes in as ValueType: as Object, Visual Basic copies it.
+                                If TypeOf instance Is ValueType Then fields(i).SetValue(DirectCast(instance, ValueType), fieldValue) Else fields(i).SetValue(instance, fieldValue)
                             End If
                             _contextStack.Pop()
                         End If

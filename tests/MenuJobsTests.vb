@@ -186,7 +186,7 @@ Public Class MenuJobsTests
 
     ''' <summary>
     ''' Game over opens Results with the score to save; confirming its summary adds the score to the local table and
-    ''' writes the file, which the next start's LoadScores reads back with the personal best.
+    ''' writes the file, which the next start's LoadScores reads back with the personal best and its achievements.
     ''' </summary>
     <Fact>
     Public Sub AScoreSavedFromResultsIsInTheTableAfterLoadScores()
@@ -194,6 +194,7 @@ Public Class MenuJobsTests
         IO.File.Delete(ScoreFile())
         HighScoreManager.LoadScores()
         Dim score As Integer
+        Dim earned As New List(Of HighScoreCategory)
         Dim run As New GameRun()
         StartNamedGame(run) _
            .Act(Sub(g)
@@ -202,7 +203,10 @@ Public Class MenuJobsTests
                     Player(g).GetShip().Die()
                 End Sub) _
            .WaitFor(Function(g) ModeOf(g) = SceneController.Mode.Results) _
-           .Act(Sub(g) Assert.True(Player(g).GetSceneController()._saveScore)) _
+           .Act(Sub(g)
+                    Assert.True(Player(g).GetSceneController()._saveScore)
+                    earned.AddRange(Player(g).GetEntry().Achievements.Select(Function(a) a.GetLevel()))
+                End Sub) _
            .Tap(Keys.Enter) _
            .Act(Sub(g) g.Exit())
         run.Run()
@@ -213,6 +217,9 @@ Public Class MenuJobsTests
         Assert.True(score > 0)
         Assert.Equal(score, HighScoreManager.GetHighScores()(0).Score)
         Assert.Equal(score, HighScoreManager.GetPlayerEntry().Score)
+        Assert.True(earned.Distinct().Count() >= 2)
+        Assert.Equal(earned, HighScoreManager.GetPlayerEntry().Achievements.Select(Function(a) a.GetLevel()))
+        Assert.Equal(earned.Sum(Function(a) a.GetThreshold()), HighScoreManager.GetPlayerEntry().AchievementPoints)
     End Sub
 
     <Fact>
