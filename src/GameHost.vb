@@ -21,9 +21,11 @@ Friend NotInheritable Class GameHost
     Friend StealEnergyMarker As Texture2D
     Friend MenuFont As SpriteFont
     ''' <summary>
-    ''' The character height, in pixels, of menu entries.
+    ''' The character height, in pixels, of menu entries: 0.6 of the menu font's 16-pixel line height, the height at
+    ''' which DebugDrawGame draws the font at its own size, so that an entry fits the row SceneController moves down by
+    ''' (the font's line height and a tenth).
     ''' </summary>
-    Friend MenuFontSize As Single = 22.0F
+    Friend MenuFontSize As Single = 9.6F
     Friend HeadingFont As SpriteFont
     Friend BackgroundImage As Texture2D
     Friend HelpImage As Texture2D

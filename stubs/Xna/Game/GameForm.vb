@@ -28,6 +28,12 @@ Namespace Microsoft.Xna.Framework
             ClientSize = New System.Drawing.Size(width, height)
         End Sub
 
+        ''' <summary>Full screen: no border, at the top left of the screen the window is on.</summary>
+        Friend Sub SetFullScreen(fullScreen As Boolean)
+            FormBorderStyle = If(fullScreen, WinForms.FormBorderStyle.None, WinForms.FormBorderStyle.FixedSingle)
+            If fullScreen Then Location = WinForms.Screen.FromControl(Me).Bounds.Location
+        End Sub
+
         Friend Sub ShowFrame(frame As System.Drawing.Bitmap)
             _frame = frame
             Using g As System.Drawing.Graphics = CreateGraphics()

@@ -44,6 +44,10 @@ Namespace Microsoft.Xna.Framework
             If IsOpen Then _form.SetClientArea(width, height)
         End Sub
 
+        Friend Sub SetFullScreen(fullScreen As Boolean)
+            If IsOpen Then _form.SetFullScreen(fullScreen)
+        End Sub
+
         ''' <summary>Shows a finished frame.</summary>
         Friend Sub ShowFrame(frame As System.Drawing.Bitmap)
             If IsOpen Then _form.ShowFrame(frame)

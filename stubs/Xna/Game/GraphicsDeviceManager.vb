@@ -37,9 +37,10 @@ Namespace Microsoft.Xna.Framework
             _game.Window.SetClientSize(PreferredBackBufferWidth, PreferredBackBufferHeight)
         End Sub
 
-        ''' <summary>Only flips the full-screen flag: the window stays as it is here.</summary>
+        ''' <summary>Flips the full-screen flag; the open window then covers the screen, or is a bordered window again.</summary>
         Public Sub ToggleFullScreen()
             _isFullScreen = Not _isFullScreen
+            _game.Window.SetFullScreen(_isFullScreen)
         End Sub
     End Class
 
