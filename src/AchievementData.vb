@@ -53,12 +53,7 @@ Friend Module AchievementData
         ' Arguments are two looked-up strings, the reward value and the conditions. Entries keep
         ' the order they are added in, so inserting one shifts the index of every later entry in
         ' Achievements.
-        ' The condition kinds are the names that IsMatch tests. Certain from the counts: Won and
-        ' GameOver (flags given 1), PlayTimeAtMost and PlayTimeAtLeast (seconds, 20 to 3600),
-        ' ScoreAtLeast and ScoreBelow (the score ladder). Not certain: BossDefeated and
-        ' AllEntitiesEncountered (the flags that ignore the count), and the other counters, which
-        ' follow the order of IsMatch as the counts allow; Active, Idle and Total likewise follow
-        ' that order for the old Collected, Spent and Upgraded.
+        ' The condition kinds are the names that IsMatch tests.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179448), StringResolver.Lookup(1016179357), 10, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.Won, 1)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179369), StringResolver.Lookup(1016179380), 10, New ScoreFilter() { _

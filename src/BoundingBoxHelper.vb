@@ -84,20 +84,6 @@ Friend Module BoundingBoxHelper
         bBox.Max += aggrandizement
         bBox.Min -= aggrandizement
     End Sub
-    ''' <summary>
-    ''' The box around the first vertexCount vertices of buffer, taking the first three floats of
-    ''' each vertex (stride bytes apart) as its position, so position must lead the vertex format.
-    ''' </summary>
-    Public Function CreateFromVertexPositions(ByVal buffer As Graphics.VertexBuffer, ByVal vertexCount As Integer, ByVal stride As Integer) As BoundingBox
-        Dim data(vertexCount * stride - 1) As Byte
-        buffer.GetData(Of Byte)(data, 0, data.Length)
-        Dim points(vertexCount - 1) As Vector3
-        For i As Integer = 0 To vertexCount - 1
-            Dim offset As Integer = i * stride
-            points(i) = New Vector3(BitConverter.ToSingle(data, offset), BitConverter.ToSingle(data, offset + 4), BitConverter.ToSingle(data, offset + 8))
-        Next
-        Return BoundingBox.CreateFromPoints(points)
-    End Function
 #End Region
 
 #Region "Vector Helpers"

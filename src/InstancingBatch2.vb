@@ -286,11 +286,16 @@ Friend NotInheritable Class InstancingBatch2
     End Sub
 
     ''' <summary>
-    ''' Takes the first three floats of each of the first copy's vertices as its position, stepping by the
-    ''' stride (which shader instancing has widened by 4), so position must lead the vertex format.
+    ''' Reads the buffer as VertexPositionNormalTexture and uses only the first copy's vertices.
     ''' </summary>
     Friend Function CalculateBounds() As BoundingBox
-        Return BoundingBoxHelper.CreateFromVertexPositions(mVertexBuffer, mWriteVertexCount, mWriteVertexStride)
+        Dim data(mWriteVertexCount - 1) As VertexPositionNormalTexture
+        mVertexBuffer.GetData(Of VertexPositionNormalTexture)(0, data, 0, mWriteVertexCount, mWriteVertexStride)
+        Dim points(mWriteVertexCount - 1) As Vector3
+        For i As Integer = 0 To data.Length - 1
+            points(i) = data(i).Position
+        Next i
+        Return BoundingBox.CreateFromPoints(points)
     End Function
 
     ''' <summary>

@@ -208,7 +208,14 @@ Friend NotInheritable Class Part
     ''' buffer, since the first copy comes first.
     ''' </summary>
     Friend Function CalculateBounds() As BoundingBox
-        Return BoundingBoxHelper.CreateFromVertexPositions(_vertexBuffer, _vertexCount, _vertexStride)
+        Dim data(_vertexCount * _vertexStride - 1) As Byte
+        _vertexBuffer.GetData(Of Byte)(data, 0, data.Length)
+        Dim points(_vertexCount - 1) As Vector3
+        For i As Integer = 0 To _vertexCount - 1
+            Dim offset As Integer = i * _vertexStride
+            points(i) = New Vector3(BitConverter.ToSingle(data, offset), BitConverter.ToSingle(data, offset + 4), BitConverter.ToSingle(data, offset + 8))
+        Next
+        Return BoundingBox.CreateFromPoints(points)
     End Function
 
     ''' <summary>

@@ -264,7 +264,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
                                 Dim obj = GetOrCreateItem(listValue, i)
                                 ' The element type is the first generic argument, so the list type
                                 ' must be generic.
-                                SerializeValue(t.GetGenericArguments()(0), obj)
+                                SerializeValue(t.GetGenericArguments(0), obj)
                                 listValue.Add(obj) ' will this work? We assume that "Clear" worked
                                 _contextStack.Pop()
                             Next
@@ -384,7 +384,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
             Case CollectionKind.Array
                 Return item_type.GetElementType
             Case CollectionKind.UserList
-                Return item_type.GetGenericArguments()(0)
+                Return item_type.GetGenericArguments(0)
             Case Else
                 Throw New ArgumentException(New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException7") & item_type.ToString & New System.Resources.ResourceManager("Coniclysm.LOCStrings", GetType(LocalizedText).Assembly).GetString("XmlLoadException10"))
         End Select

@@ -40,6 +40,13 @@ Namespace Microsoft.Xna.Framework.Graphics
         Public Sub GetData(Of T As Structure)(data As T(), startIndex As Integer, elementCount As Integer)
             BufferBytes.Read(_data, 0, data, startIndex, elementCount)
         End Sub
+
+        ''' <summary>Reads elementCount elements into data from startIndex on, the i-th from offsetInBytes + i * vertexStride.</summary>
+        Public Sub GetData(Of T As Structure)(offsetInBytes As Integer, data As T(), startIndex As Integer, elementCount As Integer, vertexStride As Integer)
+            For i As Integer = 0 To elementCount - 1
+                BufferBytes.Read(_data, offsetInBytes + i * vertexStride, data, startIndex + i, 1)
+            Next
+        End Sub
     End Class
 
     Public Class DynamicVertexBuffer
