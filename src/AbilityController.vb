@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class AbilityController
     '==========================================================================================
 
     Friend Sub LoadAbilities()
-        ' Each constructor call also appends the ability to its EmitterConfig's Abilities list, unless
+        ' Each constructor call also appends the ability to its EmitterConfig's arr list, unless
         ' that config is Nothing. Running this twice would register every ability twice. Entries
         ' with tier -1 pass the tier check in CanUse at any progress.
         _abilities(45) = New Ability(AbilityType.Manual, -1,
@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class AbilityController
 
             If Not IsOnScreen(bdy, camera, _target) Then HideAbility()
         End If
-        ' An empty Abilities list means no Ability was constructed with this config as its owner.
+        ' An empty arr means no Ability was constructed with this config as its owner.
         If target.GetDefinitionData().Abilities.Count = 0 Then Return False
 
         If _queuedAbilities.Count > 0 Then
@@ -526,8 +526,8 @@ Partial Friend NotInheritable Class AbilityController
     ''' The slot of each tutorial hint in _abilities. Orbiters, AnchoredParts and DestroyNest take
     ''' the only slots owned by the kinds the tutorial suggests with them (SpawnKind15, 07 and 13).
     ''' SpendEnergy and CaptureSystem are queued together on every update, and tiers 2 and 3 show
-    ''' them in that order. The other slots are a choice among the Manual tier -1 slots, because the
-    ''' slot texts are hidden: owned by SpawnKind05 for the unit hints and by SpawnKind02 otherwise.
+    ''' them in that order. The other slots are Manual tier -1 slots, owned by SpawnKind05 for the unit
+    ''' hints and by SpawnKind02 otherwise.
     ''' None is an ownerless slot (20 to 22): a queued ownerless hint shows with no target, and
     ''' ResolveCast and DrawCastCursor need one.
     ''' </summary>

@@ -58,7 +58,7 @@ Friend Module AchievementData
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.Won, 1)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179369), StringResolver.Lookup(1016179380), 10, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.BossDefeated, 1)}))
-        ' Four Active conditions, each with a count of 1. The lookup keys are the first
+        ' Four Collected conditions, each with a count of 1. The lookup keys are the first
         ' arguments of Resources(19), (24), (21) and (22). Each index is found by label at build
         ' time, so reordering Resources does not change which resource is meant.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179295), StringResolver.Lookup(1016179301), 5, New ScoreFilter() { _
@@ -66,15 +66,15 @@ Friend Module AchievementData
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016180395)), 1), _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016177430)), 1), _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016176747)), 1)}))
-        ' Key 1016178176 is the first argument of Resources(16). Its entries are: active 15
-        ' pays 5, active 30 pays 10, idle 5 pays 5, and idle 10 further down pays 25.
+        ' Key 1016178176 is the first argument of Resources(16). Its entries are: collected 15
+        ' pays 5, collected 30 pays 10, spent 5 pays 5, and spent 10 further down pays 25.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179220), StringResolver.Lookup(1016179236), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016178176)), 15)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179659), StringResolver.Lookup(1016179674), 10, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016178176)), 30)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179681), StringResolver.Lookup(1016179599), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016178176)), 5)}))
-        ' Resources(17) entries: active 5 pays 5, active 10 pays 10, idle 5 pays 5.
+        ' Resources(17) entries: collected 5 pays 5, collected 10 pays 10, spent 5 pays 5.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179643), StringResolver.Lookup(1016179522), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016177917)), 5)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179563), StringResolver.Lookup(1016179573), 10, New ScoreFilter() { _
@@ -82,11 +82,11 @@ Friend Module AchievementData
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016179483), StringResolver.Lookup(1016178899), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016177917)), 5)}))
 
-        ' Resources(5) entries: active 500 here, total 10 and 50 below, and idle 5 near the
+        ' Resources(5) entries: collected 500 here, upgraded 10 and 50 below, and spent 5 near the
         ' end of the list.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016178846), StringResolver.Lookup(1016178862), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Active, FindResourceIndex(StringResolver.Lookup(1016158112)), 500)}))
-        ' Resources(13) entries: idle 10 here, active 10 and active 100 next.
+        ' Resources(13) entries: spent 10 here, collected 10 and collected 100 next.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016178869), StringResolver.Lookup(1016178774), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016158887)), 10)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016178701), StringResolver.Lookup(1016178713), 5, New ScoreFilter() { _
@@ -101,7 +101,7 @@ Friend Module AchievementData
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Total, FindResourceIndex(StringResolver.Lookup(1016158112)), 50)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016178948), StringResolver.Lookup(1016178986), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016157706)), 50)}))
-        ' Resources(27) entries: total 5 pays 5, total 10 pays 10.
+        ' Resources(27) entries: upgraded 5 pays 5, upgraded 10 pays 10.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016182477), StringResolver.Lookup(1016182492), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Total, FindResourceIndex(StringResolver.Lookup(1016179770)), 5)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016182523), StringResolver.Lookup(1016182429), 10, New ScoreFilter() { _
@@ -111,7 +111,7 @@ Friend Module AchievementData
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016182285), StringResolver.Lookup(1016182316), 10, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.GatesBuilt, 5)}))
         ' Each of these two entries has two conditions. The reward does not rise with the
-        ' PlayTimeAtMost count: 2700 pays 15, while 1800 below pays 30.
+        ' manaCoreFrail count: 2700 pays 15, while 1800 below pays 30.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016182744), StringResolver.Lookup(1016182755), 15, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.Won, 1), _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.PlayTimeAtMost, 2700)}))
@@ -160,7 +160,7 @@ Friend Module AchievementData
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.EntitiesDestroyedByRamming, 100)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016180939), StringResolver.Lookup(1016180985), 15, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.EntitiesDestroyedByRamming, 500)}))
-        ' EntitiesDestroyedByVortexes counts 1000 and 5000 pay 30 and 50, the largest single-condition rewards in
+        ' oldBlueGem counts 1000 and 5000 pay 30 and 50, the largest single-condition rewards in
         ' the list.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016180911), StringResolver.Lookup(1016180925), 30, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.EntitiesDestroyedByVortexes, 1000)}))
@@ -190,14 +190,14 @@ Friend Module AchievementData
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.WormholesEntered, 5)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016184796), StringResolver.Lookup(1016184709), 10, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.WormholesEntered, 25)}))
-        ' The first step of the GameOver ladder has no ScoreAtLeast condition and needs ScoreBelow
+        ' The first step of the longEars ladder has no beakCore condition and needs oldRedGem
         ' 10000 for a reward of 5.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016184746), StringResolver.Lookup(1016184755), 5, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.GameOver, 1), _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.ScoreBelow, 10000)}))
-        ' From here each step adds 5 to the reward, 10 through 50. Each step's ScoreAtLeast count
-        ' equals the previous step's ScoreBelow count. For example, this step needs ScoreBelow
-        ' 50000, and the next needs ScoreAtLeast 50000 with ScoreBelow 250000.
+        ' From here each step adds 5 to the reward, 10 through 50. Each step's beakCore count
+        ' equals the previous step's oldRedGem count. For example, this step needs oldRedGem
+        ' 50000, and the next needs beakCore 50000 with oldRedGem 250000.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016184676), StringResolver.Lookup(1016184699), 10, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.GameOver, 1), _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.ScoreAtLeast, 10000), _
@@ -237,8 +237,8 @@ Friend Module AchievementData
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.ScoreAtLeast, 50000000), _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.ScoreBelow, 100000000)}))
 
-        ' Same two-condition shape as the entries above, with counts of 900 PlayTimeAtMost and 3600
-        ' PlayTimeAtLeast paying 5 and 50.
+        ' Same two-condition shape as the entries above, with counts of 900 frail and 3600
+        ' severant paying 5 and 50.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016184122), StringResolver.Lookup(1016183495), 5, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.GameOver, 1), _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.PlayTimeAtMost, 900)}))
@@ -248,8 +248,8 @@ Friend Module AchievementData
 
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183445), StringResolver.Lookup(1016183457), 5, New ScoreFilter() { _
             New HighScoreCondition(HighScoreCondition.GlobalRequirementKind.VortexesBuilt, 15)}))
-        ' Resources(6) entries: idle 5 pays 5, idle 10 pays 10. The entries that follow each
-        ' hold one Idle condition.
+        ' Resources(6) entries: spent 5 pays 5, spent 10 pays 10. The entries that follow each
+        ' hold one Spent condition.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183361), StringResolver.Lookup(1016183396), 5, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016158004)), 5)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183297), StringResolver.Lookup(1016183359), 10, New ScoreFilter() { _
@@ -258,10 +258,10 @@ Friend Module AchievementData
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016154472)), 5)}))
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183704), StringResolver.Lookup(1016183728), 10, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016157115)), 5)}))
-        ' Idle 20 of Resources(7) pays 25.
+        ' Spending 20 of Resources(7) pays 25.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183661), StringResolver.Lookup(1016183554), 25, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016157538)), 20)}))
-        ' Second Idle tier for Resources(16). Idle 10 pays 25, against 5 for idle 5
+        ' Second Spent tier for Resources(16). Spending 10 pays 25, against 5 for spending 5
         ' earlier.
         recipes.Add(New HighScoreCategory(StringResolver.Lookup(1016183611), StringResolver.Lookup(1016182989), 25, New ScoreFilter() { _
             New EntityCounterCondition(EntityCounterCondition.ResourceRequirementKind.Idle, FindResourceIndex(StringResolver.Lookup(1016178176)), 10)}))

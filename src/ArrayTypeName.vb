@@ -50,7 +50,7 @@ Friend NotInheritable Class ArrayTypeName
         ' The suffix is written only for a positive length, so a length of -1 prints the bare
         ' name.
         If _length > 0 Then
-            Return String.Concat(_name, StringResolver.Lookup(1016152953), _length.ToString(), StringResolver.Lookup(1016152945))
+            Return String.Concat(_name, StringResolver.Lookup(1016152953), _length, StringResolver.Lookup(1016152945))
         End If
         Return _name
     End Function

@@ -14,7 +14,7 @@ Friend NotInheritable Class BurstWeapon
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing when gameWorld.fhs.IsFull() is true, so callers must check the result.
+    ''' Returns Nothing when gameWorld.fhs.eut() is true, so callers must check the result.
     ''' </summary>
     Friend Shared Function Create(ByVal gameWorld As World, ByVal location As Vector3, ByVal spawn As SpawnInfo) As BurstWeapon
         If gameWorld.Entities.IsFull() Then Return Nothing
@@ -42,7 +42,7 @@ Friend NotInheritable Class BurstWeapon
         End If
         SetThrustForward(0.0F)
         Turn(_linkedEntity.GetPosition())
-        ' Each shot fired costs SpawnKind11._maxHealth health, but only more than one shot's cost is
+        ' Each shot fired costs SpawnKind11.ark health, but only more than one shot's cost is
         ' required to start a burst.
         If _fireCooldown <= 0 AndAlso GetHealth() > SpawnData.SpawnKind11._maxHealth Then
             FireBurst()

@@ -210,7 +210,7 @@ Partial Public NotInheritable Class Callout
     End Function
 
     ''' <summary>
-    ''' Picks the client corner with the smallest PointMath.Distance against the target. On a tie
+    ''' Picks the client corner with the smallest PointMath.dqr value against the target. On a tie
     ''' the earlier corner wins, in the order top-left, top-right, bottom-right, bottom-left.
     ''' </summary>
     Private Sub ComputeClosestPosition()

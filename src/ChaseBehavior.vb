@@ -23,7 +23,7 @@ Friend NotInheritable Class ChaseBehavior
     Call SetHealth(typeId, StringResolver.Lookup(1016147012))
   End Sub
   Friend Shared Function TryCreate(ByVal world As World, ByVal center As Vector3, ByVal facing As Vector3, ByVal archetype As SpawnInfo, ByVal cobe As SpaceObject, ByVal radius As Integer, ByVal typeId As Integer) As ChaseBehavior
-    ' Returns Nothing when world.fhs.IsFull() is true, so callers must check the result.
+    ' Returns Nothing when world.fhs.eut() is true, so callers must check the result.
     If world.Entities.IsFull() Then
       Return Nothing
     Else

@@ -14,7 +14,7 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
     Friend Shared Function TryCreate(ByVal gameWorld As World,
                                        ByVal position As Vector3,
                                        ByVal _owner As SpawnInfo) As ChaseBehaviour
-        ' Returns Nothing when gameWorld.fhs.IsFull() is true, so callers must check the result.
+        ' Returns Nothing when gameWorld.fhs.eut() is true, so callers must check the result.
         If gameWorld.Entities.IsFull() Then Return Nothing
         Return New ChaseBehaviour(gameWorld, position, _owner)
     End Function
@@ -39,7 +39,7 @@ Friend NotInheritable Class ChaseBehaviour : Inherits LinkedEntity
             End If
             Select Case TrackTarget(_linkedEntity, False)
                 Case SpaceObject.MoveResult.TargetValid
-                    ' Inside a sphere of 1.25 times the gate's radius around it, the bot just thrusts
+                    ' Inside a sphere of 1.25 times cje() around cjb(), the bot just thrusts
                     ' forward. Outside it, the bot chases.
                     Dim ball As New BoundingSphere(GetSector()._mapField.GetPosition(), GetSector()._mapField.GetRadius() * 1.25F)
                     If ball.Contains(GetPosition()) = ContainmentType.Contains Then ThrustForward = 1.0F Else Chase()

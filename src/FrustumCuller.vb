@@ -120,7 +120,7 @@ Friend NotInheritable Class FrustumCuller
         If preserveOrder Then
             For i = 0 To opaqueCommands.Count - 1
                 renderDevice.Enqueue(opaqueCommands(i).Instances, opaqueCommands(i).World, opaqueCommands(i).Tint)
-                ' Release runs only after this record's fields have been handed to Enqueue.
+                ' Release runs only after this record's fields have been handed to Render.
                 opaqueCommands(i).Release()
             Next i
             opaqueCommands.Clear()

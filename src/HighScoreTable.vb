@@ -24,7 +24,7 @@ Friend NotInheritable Class HighScoreTable
         End If
         ' The timestamp uses local time and the current culture's format.
         ret = ret & "<BR><FONT SIZE=1>Updated: " & DateTime.Now.ToString() & "</FONT>"
-        ' Three tables of the same entries, sorted by achievement points, score, and score per second.
+        ' Three tables of the same entries, sorted by levels, score, and modes.
         ret = ret & CHighScores.HTMLTable(entries, CHighScores.ESort.achievementPoints, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.Score, True) & "</FONT>" & CHighScores.HTMLTable(entries, CHighScores.ESort.scorePerSecond, True)
         Return ret
     End Function

@@ -13,9 +13,9 @@ Friend NotInheritable Class HomingProjectile
 
         'Projectiles aim at an offset around the target.
         If Me.GetSector() IsNot Nothing AndAlso Me.GetSector()._mapField IsNot Nothing Then
-            ' The random direction is scaled by the gate's radius, then Z is replaced
-            ' with 0.75 of that radius. The parity of the next random number picks the sign.
-            Me.targetOffset = VectorMath.RandomDirection(World.Random) * GetSector()._mapField.GetRadius()
+            ' The random direction is scaled by the bounds' shortest length, then Z is replaced
+            ' with 0.75 of that length. The parity of the next random number picks the sign.
+            Me.targetOffset = VectorMath.randomDirection(World.Random) * GetSector()._mapField.GetRadius()
             If World.Random.Next() Mod 2 = 0 Then
                 Me.targetOffset.Z = GetSector()._mapField.GetRadius() * 0.75F
             Else
@@ -23,8 +23,8 @@ Friend NotInheritable Class HomingProjectile
             End If
 
         Else
-            ' Without a gate the offset radius is a fixed 1024.
-            Me.targetOffset = VectorMath.RandomDirection(World.Random) * 1024
+            ' Without sector bounds the offset radius is a fixed 1024.
+            Me.targetOffset = VectorMath.randomDirection(World.Random) * 1024
         End If
 	End Sub
 	Friend Shared Function Create(owner As World, pos As Vector3, info As SpawnInfo) As HomingProjectile

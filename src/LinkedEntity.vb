@@ -10,7 +10,7 @@ Friend Class LinkedEntity
     End Function
 
     ''' <summary>
-    ''' Passing Nothing clears the link without calling ValidateTarget.
+    ''' Passing Nothing clears the link without calling aoz.
     ''' </summary>
     Friend Sub SetLinkedEntity(ByVal Entity As SpaceObject)
         If Entity IsNot Nothing Then

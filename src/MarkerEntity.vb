@@ -8,7 +8,7 @@ Friend NotInheritable Class MarkerEntity
         _owner = Owner
     End Sub
     ''' <summary>
-    ''' Returns Nothing when world.fhs.IsFull() is true, so callers must handle a missing marker.
+    ''' Returns Nothing when world.fhs.eut() is true, so callers must handle a missing marker.
     ''' </summary>
     Friend Shared Function CreateIfAllowed(ByVal world As World, ByVal Location As Vector3, ByVal Spawn As SpawnInfo, ByVal Owner As PlayerShip.Inventory2) As MarkerEntity
         If world.Entities.IsFull() Then Return Nothing

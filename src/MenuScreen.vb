@@ -51,9 +51,9 @@ Friend Class MenuScreen
 
     Protected Sub DrawOption(ByVal s As String, ByRef p As Microsoft.Xna.Framework.Vector2, ByVal selected As Boolean)
         If selected Then
-            _hostScreen.GetGame().DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Fuchsia, HorizontalAlign.Center)
+            _hostScreen.GetGame.DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Fuchsia, HorizontalAlign.Center)
         Else
-            _hostScreen.GetGame().DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
+            _hostScreen.GetGame.DrawAlignedOutlinedText(s, p, _font, _fontSize, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
         End If
         ' p is ByRef, so each call moves the caller's cursor down one line plus 3 pixels.
         p.Y += _fontSize + 3
@@ -68,15 +68,15 @@ Friend Class MenuScreen
     Protected Sub DrawMenu()
         ' Multiplication binds before \, so this subtracts Count*10. Height 720 with 4 options
         ' starts at 180 + 288 - 40 = 428.
-        Dim p As New Microsoft.Xna.Framework.Vector2(_hostScreen.GetWidth() \ 2, _
-                                                     _hostScreen.GetHeight() \ 4 + _hostScreen.GetHeight() * 0.4F - _options.Count * 20 \ 2)
+        Dim p As New Microsoft.Xna.Framework.Vector2(_hostScreen.GetWidth \ 2, _
+                                                     _hostScreen.GetHeight \ 4 + _hostScreen.GetHeight * 0.4F - _options.Count * 20 \ 2)
         DrawOptions(p)
     End Sub
 
     Protected Function DrawTitle(ByVal t As String) As Microsoft.Xna.Framework.Vector2
-        Dim tr As Microsoft.Xna.Framework.Rectangle = _hostScreen.GetGame().GetViewportBounds()
+        Dim tr As Microsoft.Xna.Framework.Rectangle = _hostScreen.GetGame.GetViewportBounds
         Dim p As New Microsoft.Xna.Framework.Vector2(tr.Left + tr.Width \ 2, tr.Top)
-        _hostScreen.GetGame().DrawAlignedOutlinedText(t, p, _hostScreen.HeadingFont, 26, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
+        _hostScreen.GetGame.DrawAlignedOutlinedText(t, p, _hostScreen.HeadingFont, 26, Microsoft.Xna.Framework.Graphics.Color.White, Microsoft.Xna.Framework.Graphics.Color.Black, HorizontalAlign.Center)
         ' The returned point sits 50 pixels below the title's top, ready for content beneath it.
         p.Y += 50
         Return p

@@ -39,7 +39,7 @@ Friend NotInheritable Class OrbitalEffect
 #Region "SpaceObject Overrides"
 
     Protected Overrides Sub UpdateIdleMotion()
-        ' Seeking happens only while the target reports TargetValid, and the spin continues either
+        ' Seeking happens only while the target reports Tracking, and the spin continues either
         ' way.
         If TrackTarget(_linkedEntity, False) = MoveResult.TargetValid Then
             SeekWithLead(_linkedEntity.GetPosition(), _leadOffset)

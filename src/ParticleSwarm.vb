@@ -4,7 +4,7 @@ Imports Microsoft.Xna.Framework.Content
 
 
 ''' <summary>
-''' Cloud of point sprites kept inside the ship's radius and drawn with additive blending.
+''' Cloud of point sprites kept inside the spawn emitter's radius and drawn with additive blending.
 ''' </summary>
 Friend NotInheritable Class ParticleSwarm
     Private vertField As VertexDeclaration

@@ -10,10 +10,10 @@ Friend Class PooledItem(Of T As New)
     'Better performance
     Private Shared _invokeArgs(0) As Object
     Public Shared Function Obtain(ByVal ParamArray parameters_() As Object) As T
-        Dim newlogic_ As T = _pool.Add()
+        Dim newlogic_ As T = _pool.Add
 
         _invokeArgs(0) = parameters_
-        ' The method is looked up by a hidden name; the one T writes is its Activated override.
+        ' Calls the Activated override that T writes.
         DirectCast(CObj(newlogic_), PooledItem(Of T)).Activated(parameters_)
 
         Return newlogic_
@@ -29,7 +29,7 @@ Friend Class PooledItem(Of T As New)
     Public Sub ReturnToPool()
         ' Searches the pool for this instance and calls Deactivated before removal. An instance
         ' that is not found raises an exception.
-        For i As Integer = 0 To _pool.Count() - 1
+        For i As Integer = 0 To _pool.Count - 1
             If (_pool.Item(i).Equals(Me)) Then
                 Deactivated()
                 _pool.RemoveAt(i)

@@ -13,7 +13,7 @@ Friend NotInheritable Class Projectile
     End Sub
     Private Shared _pool As New ObjectPool2(Of Projectile)
     ''' <summary>
-    ''' A plain shot uses the same SpawnKind11._maxHealth value for damage and for penetration, which
+    ''' A plain shot uses the same SpawnKind11.ark value for damage and for penetration, which
     ''' GetMaxHealth returns.
     ''' </summary>
     Friend Shared Function Create(ByVal chealth_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
@@ -25,13 +25,13 @@ Friend NotInheritable Class Projectile
                                ByVal damage_ As Integer, ByVal penetration_ As Integer, ByVal speed_ As Single, _
                                ByVal anchorheight_ As Boolean, ByVal chargeratio_ As Single) As Projectile
 
-        ' Returns Nothing while the world's fhs.IsFull flag is set, so callers must allow for a
+        ' Returns Nothing while the world's fhs.eut flag is set, so callers must allow for a
         ' missing shot.
         If (chealth_.Entities.IsFull) Then
             Return Nothing
         End If
 
-        Dim ret As Projectile = _pool.Add()
+        Dim ret As Projectile = _pool.Add
 
         ret.Initialize(chealth_, pos_, SpawnData.SpawnKind11, shooter_.GetCurrentRegion)
         ret._penetration = penetration_

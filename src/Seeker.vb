@@ -1,5 +1,5 @@
 ''' <summary>
-''' A homing projectile whose position and color live in the World.fie.Vertices(index) slot. World and
+''' A homing projectile whose position and color live in the World.fie.ehh(index) slot. World and
 ''' index must be set before any getter or setter is used.
 ''' </summary>
 Friend NotInheritable Class Seeker
@@ -138,7 +138,7 @@ Friend NotInheritable Class Seeker
 
 
         Else
-            ' The heading eases 10% per update toward VectorMath.Direction from here to the target. The
+            ' The heading eases 10% per update toward VectorMath.ccu from here to the target. The
             ' color drifts 0.1% per update toward the target's tint.
             acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.Direction( _
                                                      GetPosition(), cEntityDisplay.GetPosition()), _

@@ -11,7 +11,7 @@ Friend NotInheritable Class SeekerSpell
     End Sub
 
     Friend Shared Function Create(ByVal owner As World, ByVal position As Vector3, ByVal info As SpawnInfo) As SeekerSpell
-        ' Creation is refused and Nothing returned when owner.fhs.IsFull() is true.
+        ' Creation is refused and Nothing returned when owner.fhs.eut() is true.
         If owner.Entities.IsFull() Then
             Return Nothing
         End If

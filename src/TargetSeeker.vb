@@ -7,7 +7,7 @@ Friend NotInheritable Class TargetSeeker
     End Sub
     ''' <summary>
     ''' Constructor is private, so this is the only way in. It returns Nothing while the world's
-    ''' fhs.IsFull flag is set.
+    ''' fhs.eut flag is set.
     ''' </summary>
     Friend Shared Function Create(ByVal chealth_ As World, ByVal pos_ As Vector3, ByVal selfreference_ As SpawnInfo) As TargetSeeker
         If (chealth_.Entities.IsFull) Then

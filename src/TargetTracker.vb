@@ -20,7 +20,7 @@ Friend NotInheritable Class TargetTracker
 
     ''' <summary>
     ''' The first six entries must keep this order, because FindTarget maps their text to cases 0 to
-    ''' 5. Entity types with GetItemTotal above zero follow, and the last entry is always the one added last.
+    ''' 5. Entity types with dbm above zero follow, and the last entry is always the one added last.
     ''' </summary>
     Friend Sub PopulateTargetNames()
         _options.Clear()
@@ -135,7 +135,7 @@ Friend NotInheritable Class TargetTracker
                 Next
             End If
         End If
-        ' Fallback when nothing matched: follows _input.GetShip() if present, but _hasTarget stays
+        ' Fallback when nothing matched: follows _input.bav() if present, but _hasTarget stays
         ' False.
         If _input.GetShip() IsNot Nothing Then
             _cameraDistance = _input.GetShip().GetModelInstance().GetBounds().GetWorldRadius() * 2

@@ -302,8 +302,8 @@ Friend NotInheritable Class TerrainChunk
         Implements IComparer(Of GridCell)
 
         ''' <summary>
-        ''' Orders by the hash code of GetTileTexture(), so different objects with equal hash codes
-        ''' compare as equal.
+        ''' Orders by the hash code of dol(), so different objects with equal hash codes compare as
+        ''' equal.
         ''' </summary>
         Private Function Compare(ByVal aFirst As GridCell, ByVal aSecond As GridCell) As Integer Implements IComparer(Of GridCell).Compare
             Return aFirst.GetTileTexture().GetHashCode().CompareTo(aSecond.GetTileTexture().GetHashCode())

@@ -127,8 +127,8 @@ Friend NotInheritable Class TileMap
 	End Function
 
 	Public Function GetColumnCount() As Short
-		' Counts are one less than the layout's GetWidth()/GetDepth(), while GetWidth/GetHeight use
-		' those values unreduced.
+		' Counts are one less than dym()/dyn(), while GetWidth/GetHeight use those values
+		' unreduced.
 		Return CShort(Me._scene.GetLayout().GetWidth() - 1)
 	End Function
 

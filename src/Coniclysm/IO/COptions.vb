@@ -59,7 +59,7 @@ Friend Class COptions
   End Property
 
   ''' <summary>
-  ''' -1 means full screen. Other values index ExceptionReporter.Game.GetSupportedResolutions.
+  ''' -1 means full screen. Other values index ExceptionReporter.Game.ScreenResolutions.
   ''' </summary>
   Friend Property DisplayModeIndex() As Integer
     Get
