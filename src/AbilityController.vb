@@ -349,7 +349,7 @@ Partial Friend NotInheritable Class AbilityController
 
         ' When the target dies, the ability ends without being marked exhausted, so it can be
         ' shown again.
-        If Not _target.IsAlive() Then
+        If _target IsNot Nothing AndAlso Not _target.IsAlive() Then
             HideAbility()
             Exit Sub
         End If
@@ -393,7 +393,7 @@ Partial Friend NotInheritable Class AbilityController
             If _activeAbility.Kind = AbilityType.Automatic Then Return False
             If _activeAbility.Kind = AbilityType.Manual Then Return False
 
-            If Not IsOnScreen(bdy, camera, _target) Then HideAbility()
+            If _target IsNot Nothing AndAlso Not IsOnScreen(bdy, camera, _target) Then HideAbility()
         End If
         ' An empty arr means no Ability was constructed with this config as its owner.
         If target.GetDefinitionData().Abilities.Count = 0 Then Return False
@@ -474,7 +474,7 @@ Partial Friend NotInheritable Class AbilityController
 
         ' HideAbility clears the ability when the target has left rect, so both checks are
         ' repeated after it.
-        If Not IsOnScreen(rect, camera, _target) Then HideAbility()
+        If _target IsNot Nothing AndAlso Not IsOnScreen(rect, camera, _target) Then HideAbility()
         If Not HasActiveAbility() Then Exit Sub
         If Not _callout.IsVisible() Then Exit Sub
         ' Starts with the callout's right edge a quarter of the width into rect and its bottom a
