@@ -291,19 +291,26 @@ Public NotInheritable Class OrientedBox
         End If
 
         'If neither box is scaled, one test is enough.
-        If scale1 = Vector3.One AndAlso scale2 = Vector3.One Then
+        If IsUnitScale(scale1) AndAlso IsUnitScale(scale2) Then
             ' Without scale, xform is rigid, and the rotation part r keeps the half extents at
             ' their true lengths in this box's space.
             Return SeparatingAxisTest(other)
-        ElseIf scale1 <> Vector3.One AndAlso scale2 = Vector3.One Then
+        ElseIf Not IsUnitScale(scale1) AndAlso IsUnitScale(scale2) Then
             Return IntersectsBothWays(other)
-        ElseIf scale2 <> Vector3.One AndAlso scale1 = Vector3.One Then
+        ElseIf Not IsUnitScale(scale2) AndAlso IsUnitScale(scale1) Then
             Return IntersectsBothWays(other)
         End If
 
         'Both boxes are scaled.
         Throw New Exception("Cannot determine intersection when both objects have scaling applied to them.")
 
+    End Function
+
+    ''' <summary>
+    ''' Returns whether a decomposed scale equals one on every axis, allowing for rounding.
+    ''' </summary>
+    Private Shared Function IsUnitScale(ByVal scale As Vector3) As Boolean
+        Return Vector3.DistanceSquared(scale, Vector3.One) < 0.000001F
     End Function
 
     ''' <summary>
@@ -594,8 +601,14 @@ Public NotInheritable Class OrientedBox
         HalfExtents = (LocalBounds.Max - LocalBounds.Min) * 0.5F
 
         'Transform the corners.
-        Dim newMax As Vector3 = Vector3.Transform(LocalBounds.Max, Transform)
-        Dim newMin As Vector3 = Vector3.Transform(LocalBounds.Min, Transform)
+        Dim worldCorners As Vector3() = LocalBounds.GetCorners()
+        Vector3.Transform(worldCorners, Transform, worldCorners)
+        Dim newMax As Vector3 = worldCorners(0)
+        Dim newMin As Vector3 = worldCorners(0)
+        For Each corner As Vector3 In worldCorners
+            newMax = Vector3.Max(newMax, corner)
+            newMin = Vector3.Min(newMin, corner)
+        Next
 
         ' Sort the transformed corners into the new minimum and maximum
         If newMax.X > newMin.X Then

@@ -2,7 +2,7 @@ Imports Microsoft.Xna.Framework
 Imports Xunit
 
 ''' <summary>
-''' The collision primitives that picking and collisions rest on: Triangle and BoundSphereVolume.
+''' The collision primitives that picking and collisions rest on: Triangle, BoundSphereVolume and OrientedBox.
 ''' </summary>
 Public Class GeometryTests
 
@@ -71,6 +71,15 @@ Public Class GeometryTests
         Dim apart As BoundSphereVolume = BoundSphereVolume.FromSphere(New BoundingSphere(New Vector3(7.01F, 0, 0), 4))
         Assert.True(a.Overlaps(touching))
         Assert.False(a.Overlaps(apart))
+    End Sub
+
+    <Fact>
+    Public Sub RotatedBoxWorldBoundsHoldEveryCorner()
+        Dim box As New OrientedBox(New Vector3(-1, -1, -1), New Vector3(1, 1, 1))
+        box.SetTransform(Matrix.CreateRotationY(CSng(Math.PI / 4)))
+        Dim reach As Single = CSng(Math.Sqrt(2))
+        Assert.Equal(reach, box.GetWorldMax().Z, 4)
+        Assert.Equal(-reach, box.GetWorldMin().Z, 4)
     End Sub
 
     <Fact>

@@ -123,6 +123,14 @@ Namespace Microsoft.Xna.Framework
             Return CSng(System.Math.Sqrt(DistanceSquared(value1, value2)))
         End Function
 
+        Public Shared Function Max(value1 As Vector3, value2 As Vector3) As Vector3
+            Return New Vector3(System.Math.Max(value1.X, value2.X), System.Math.Max(value1.Y, value2.Y), System.Math.Max(value1.Z, value2.Z))
+        End Function
+
+        Public Shared Function Min(value1 As Vector3, value2 As Vector3) As Vector3
+            Return New Vector3(System.Math.Min(value1.X, value2.X), System.Math.Min(value1.Y, value2.Y), System.Math.Min(value1.Z, value2.Z))
+        End Function
+
         Public Shared Function Lerp(value1 As Vector3, value2 As Vector3, amount As Single) As Vector3
             Return New Vector3(value1.X + (value2.X - value1.X) * amount,
                                value1.Y + (value2.Y - value1.Y) * amount,
