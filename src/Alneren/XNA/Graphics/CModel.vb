@@ -199,7 +199,7 @@ Namespace Alneren.XNA.Graphics
                     ' Sized for this part alone: a stride of 32 with 100 vertices gives 3200
                     ' bytes.
                     Dim vertexData(vertexStride * numVertices - 1) As Byte
-                    ndx.VertexBuffer.GetData(Of Byte)(vertexData)
+                    ndx.VertexBuffer.GetData(Of Byte)(meshPart.StreamOffset + meshPart.BaseVertex * vertexStride, vertexData, 0, vertexData.Length, 1)
                     Dim vertexIndex As Integer = 0
                     While vertexIndex < vertexData.Length
                         Dim x As Single = BitConverter.ToSingle(vertexData, vertexIndex)
