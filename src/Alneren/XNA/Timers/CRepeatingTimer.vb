@@ -78,7 +78,8 @@ Namespace Alneren.XNA.Timers
             ' Counts every callback, including those that raise nothing. Start and Reset set it
             ' back to 0.
             Me.TickCount += 1UL
-            If elapsedHandlers IsNot Nothing Then
+            Dim handlers As TimerEventHandler = elapsedHandlers
+            If handlers IsNot Nothing Then
                 ' Since sender is this instance, the second branch applies only when this timer is
                 ' a RestartableTimer, and then only on the first tick after a reset.
                 If Me.GetState = TimerState.Running _
@@ -86,7 +87,7 @@ Namespace Alneren.XNA.Timers
                     ' Reports total time on the stopwatch since the last Reset, not time within
                     ' the current period.
                     Dim e As New TimerEventArgs(Me.ElapsedWatch.ElapsedMilliseconds)
-                    elapsedHandlers.Invoke(sender, e)
+                    handlers.Invoke(sender, e)
                 End If
             End If
         End Sub
@@ -144,9 +145,9 @@ Namespace Alneren.XNA.Timers
 
             '' Stop the StopWatch Instance
             ElapsedWatch.Stop()
+            State = TimerState.Stopped
             ' Due time 0 with period -1 queues one immediate callback and no further ones.
             Ticker.Change(0, -1)
-            State = TimerState.Stopped
         End Sub
 
         ''' <summary>
@@ -195,8 +196,11 @@ Namespace Alneren.XNA.Timers
             If Not Me.ElapsedWatch.IsRunning Then
                 Return 0
             End If
-            ' Uses total elapsed time: with Interval 500 and 1200 ms elapsed, this returns -700.
-            Return Interval - ElapsedWatch.ElapsedMilliseconds
+            If Interval <= 0 Then
+                Return 0
+            End If
+            ' Time within the current period: with Interval 500 and 1200 ms elapsed, this returns 300.
+            Return Interval - (ElapsedWatch.ElapsedMilliseconds Mod Interval)
         End Function
 
     #End Region
