@@ -32,6 +32,8 @@ Friend NotInheritable Class ArrayTypeName
                     Return
                 End If
             Next
+            _name = typeName
+            _length = -1
             Return
         End If
         _name = typeName
