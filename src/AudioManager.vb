@@ -19,8 +19,8 @@ Public NotInheritable Class AudioManager
 	Private _initialized As Boolean
 
 	Public Sub New()
-		' Master volume starts at 50 and new categories at 100. SetVolume receives their product,
-		' for example 100 * 50 = 5000.
+		' Master volume starts at 50 and new categories at 100, both as percentages. SetVolume
+		' receives their product scaled to an amplitude, for example 100 * 50 / 10000 = 0.5.
 		Me._masterVolume = 50.0F
 	End Sub
 
@@ -95,7 +95,7 @@ Public NotInheritable Class AudioManager
 			Try
 				' Errors are swallowed per category so one failing SetVolume does not stop the
 				' rest.
-				entry.Value.SetVolume(Me._categoryVolumes(entry.Value) * Me._masterVolume)
+				entry.Value.SetVolume(Me._categoryVolumes(entry.Value) * Me._masterVolume / 10000.0F)
 			Catch
 			End Try
 		Next
@@ -260,7 +260,7 @@ Public NotInheritable Class AudioManager
 		Dim category As AudioCategory = Me.GetCategory(name)
 		' Stored so UpdateVolumes can rescale this category when the master volume changes.
 		Me._categoryVolumes(category) = volume
-		category.SetVolume(volume * Me._masterVolume)
+		category.SetVolume(volume * Me._masterVolume / 10000.0F)
 	End Sub
 
 End Class
