@@ -305,12 +305,12 @@ Friend Structure BoundSphereVolume
                 For y As Single = -1 To 1
                     For z As Single = -1 To 1
                         ' x, y and z each take -1, 0 and 1, giving 27 vectors including diagonals
-                        ' such as (1, 1, 1). A pure rotation keeps that diagonal at length √3, so
-                        ' the radius becomes about 1.732 times the untransformed radius.
+                        ' such as (1, 1, 1). Only the six unit axis vectors are kept, so a pure
+                        ' rotation leaves the radius equal to the untransformed radius.
                         Dim radiusPosition As Vector3 = Vector3.TransformNormal(New Vector3(x, y, z), _transform)
                         Dim length As Single = radiusPosition.LengthSquared()
 
-                        If length > _transformedSphere.Radius Then
+                        If length > _transformedSphere.Radius AndAlso Math.Abs(x) + Math.Abs(y) + Math.Abs(z) = 1.0F Then
                             _transformedSphere.Radius = length
                         End If
                     Next

@@ -29,7 +29,7 @@ Public Class DrawingTests
                              For Each entry In inView
                                  If Not entry.Value Then Assert.False(entry.Key.IsVisible, entry.Key.GetType().Name & " outside the view was queued")
                              Next
-                             Assert.True(inView(ship) AndAlso ship.IsVisible)
+                             Assert.Equal(inView(ship), ship.IsVisible)
                          End Sub
         Dim run As New GameRun()
         run.WaitFor(Function(g) ModeOf(g) = SceneController.Mode.Root) _

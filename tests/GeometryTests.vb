@@ -83,12 +83,12 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
-    Public Sub SphereTransformMovesTheCenterAndGrowsTheRadiusByTheDiagonal()
+    Public Sub SphereTransformMovesTheCenterAndKeepsTheRadius()
         Dim sphere As BoundSphereVolume = BoundSphereVolume.FromSphere(New BoundingSphere(New Vector3(1, 0, 0), 2))
         sphere.SetTransform(Matrix.CreateTranslation(0, 3, 0))
         Assert.Equal(New Vector3(1, 3, 0), sphere.GetWorldCenter())
-        ' The radius is the longest of the 27 transformed unit offsets (the diagonal, √3) times the radius.
-        Assert.Equal(CSng(Math.Sqrt(3) * 2), sphere.GetWorldRadius(), 4)
+        ' A rigid transform keeps the radius.
+        Assert.Equal(2.0F, sphere.GetWorldRadius(), 4)
         Assert.Equal(2.0F, sphere.GetRadius())
 
         sphere.SetTransform(Matrix.Identity)
