@@ -177,11 +177,15 @@ Friend NotInheritable Class Button
 
     Public Overrides Sub Render(ByVal game As DebugDrawGame)
         'Background
-        If _normalTexture Is Nothing Then
+        Dim backgroundTexture As Texture2D = _normalTexture
+        If _pressed AndAlso _pressedTexture IsNot Nothing Then
+            backgroundTexture = _pressedTexture
+        End If
+        If backgroundTexture Is Nothing Then
             game.FillRectangle(GetBounds(), _backgroundColor)
         Else
             game.ShapeBatch.Begin()
-            game.ShapeBatch.Draw(_normalTexture, GetBounds(), Color.White)
+            game.ShapeBatch.Draw(backgroundTexture, GetBounds(), Color.White)
             game.ShapeBatch.End()
         End If
 
