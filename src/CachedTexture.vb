@@ -38,9 +38,9 @@ Friend NotInheritable Class CachedTexture
         ' FadeEdges, because the saved copy was already faded.
         Dim path As String = s.GetFilePath(filename)
         If System.IO.File.Exists(path) Then
-            Dim readStream As System.IO.Stream = s.OpenFile(filename, IO.FileMode.Open)
-            _texture = Texture2D.FromFile(g, readStream)
-            readStream.Close()
+            Using readStream As System.IO.Stream = s.OpenFile(filename, IO.FileMode.Open)
+                _texture = Texture2D.FromFile(g, readStream)
+            End Using
             Return
         End If
         '*
