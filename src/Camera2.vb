@@ -61,7 +61,8 @@ Public MustInherit Class Camera2
     End Function
 
     Public Function ViewportSize() As Vector2
-        Return ViewportHelper.GetSafeCenter(_viewport)
+        Dim safeArea As Rectangle = ViewportHelper.GetSafeArea(_viewport)
+        Return New Vector2(CSng(safeArea.Width), CSng(safeArea.Height))
     End Function
 
     Public Overridable Function Projection() As Matrix
