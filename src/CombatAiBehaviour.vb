@@ -72,6 +72,7 @@ Friend NotInheritable Class CombatAiBehaviour : Inherits LinkedEntity
                 MoveToward(_linkedEntity.GetPosition())
             Else
                 _holdingDistance = True
+                Return
             End If
             Dim facingAngle As Single = VectorMath.AngleBetween(GetForwardVector(), VectorMath.Direction(GetPosition(), _linkedEntity.GetPosition()))
             ' Fires only when the target lies within 1.1 of the forward vector.
