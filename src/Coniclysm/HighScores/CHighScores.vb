@@ -121,7 +121,7 @@ Friend Class CHighScores
 		' While there is room any score qualifies. Otherwise it must beat the last entry strictly,
 		' so a tie is not worth adding.
 		If myScores.Count < myMaximumEntries Then Return True
-		Return score > myScores(myScores.Count - 1).Score
+		Return myScores.Count > 0 AndAlso score > myScores(myScores.Count - 1).Score
 	End Function
 
 	''' <summary>
@@ -178,7 +178,7 @@ Friend Class CHighScores
         ' Prints one table per sort, primary first.
         For index = 0 To myPrintOrder.Count - 1
             result &= HTMLTable(myPrintOrder(index), wonColumn)
-            If index < myPrintOrder.Count Then
+            If index < myPrintOrder.Count - 1 Then
                 result &= "<br>"
             End If
         Next index
@@ -190,7 +190,7 @@ Friend Class CHighScores
 	End Function
 
 	Friend Shared Function HTMLTable(ByVal entries As List(Of CEntryData), ByVal sort As ESort, ByVal wonColumn As Boolean) As String
-		Dim result As String = "<tr><th>#</th><th>Name</th>"
+		Dim result As String = "<table><tr><th>#</th><th>Name</th>"
                               ' Sorts a copy, so the caller's list keeps its order.
                               Dim sortedEntries As New List(Of CEntryData)(entries)
 		Select Case sort
@@ -206,12 +206,12 @@ Friend Class CHighScores
 		End Select
 		result &= "<th>Boss defeated</th>"
 		If wonColumn Then result &= "<th>Won</th>"
-		result &= "<th>Reason For Death</th><tr>"
+		result &= "<th>Reason For Death</th></tr>"
 		For index = 0 To sortedEntries.Count - 1
 			' Ranks are 1-based.
 			result &= sortedEntries(index).HTMLTableRow(index + 1, wonColumn)
 		Next index
-		result &= "</tr>"
+		result &= "</table>"
 		Return result
 	End Function
 
