@@ -369,7 +369,7 @@ Public Class DebugDrawGame
         Me.GraphicsDevice.RenderState.AlphaTestEnable = True
         Me.GraphicsDevice.RenderState.AlphaBlendOperation = BlendFunction.Add
         Me.GraphicsDevice.RenderState.SourceBlend = Blend.SourceAlpha
-        Me.GraphicsDevice.RenderState.DestinationBlend = Blend.Zero
+        Me.GraphicsDevice.RenderState.DestinationBlend = Blend.InverseSourceAlpha
         Me.GraphicsDevice.RenderState.SeparateAlphaBlendEnabled = False
         ' Pixels with alpha 0 fail the test and write neither color nor depth.
         Me.GraphicsDevice.RenderState.AlphaFunction = CompareFunction.Greater
@@ -547,7 +547,7 @@ Public Class DebugDrawGame
     ''' <param name="charSize"></param>
     ''' <remarks></remarks>
     Public Shared Function WrapText(ByVal s As String, ByVal windowBox As Rectangle, ByVal f As SpriteFont, ByVal charSize As Single) As String
-        s.Replace(StringResolver.Lookup(1016160977), System.Convert.ToString(System.Convert.ToChar(10)))
+        s = s.Replace(StringResolver.Lookup(1016160977), System.Convert.ToString(System.Convert.ToChar(10)))
         ' Words are split on single spaces only. Consecutive spaces give empty words, which still
         ' receive a separator.
         Dim words() As String = s.Split(" "c)
@@ -670,7 +670,7 @@ Public Class DebugDrawGame
 
     Public Sub DrawAlignedTextInRect(ByVal s As String, ByVal r As Rectangle, ByVal f As SpriteFont, ByVal charSize As Single, ByVal color As Color, ByVal justify As HorizontalAlign, ByVal vAlign As TextAlignment)
         Dim x As Vector2 = New Vector2(r.Left, r.Top)
-        Dim size As Vector2 = f.MeasureString(s)
+        Dim size As Vector2 = f.MeasureString(s) * FindFontSizeFromTargetCharHeight(f, charSize)
         ' Any vAlign other than Center or Bottom keeps the text at r.Top.
         Select Case vAlign
             Case TextAlignment.Center
@@ -750,7 +750,7 @@ Public Class DebugDrawGame
     End Sub
     Public Sub DrawAlignedOutlinedTextInRect(ByVal s As String, ByVal r As Rectangle, ByVal f As SpriteFont, ByVal charSize As Single, ByVal color As Color, ByVal colorShadow As Color, ByVal justify As HorizontalAlign, ByVal vAlign As TextAlignment)
         Dim x As Vector2 = New Vector2(r.Left, r.Top)
-        Dim size As Vector2 = f.MeasureString(s)
+        Dim size As Vector2 = f.MeasureString(s) * FindFontSizeFromTargetCharHeight(f, charSize)
         Select Case vAlign
             Case TextAlignment.Center
                 x.Y = r.Top + r.Height * 0.5F - size.Y * 0.5F
