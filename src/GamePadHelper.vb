@@ -70,10 +70,9 @@ Friend Module GamePadHelper
     End Function
 
     Public Function GetConnectedPlayers() As PlayerIndex()
-        ' The array is sized from a separate count and filled in player order. It is empty when no
+        ' The array is filled in player order and trimmed to the pads found. It is empty when no
         ' pad is connected.
-        Dim numConnected As Integer = CountConnectedGamePads()
-        Dim connected(numConnected - 1) As PlayerIndex
+        Dim connected(3) As PlayerIndex
         Dim currentConnectedIndex As Integer = 0
         Dim state As GamePadState = GamePad.GetState(PlayerIndex.One)
         If state.IsConnected Then
@@ -95,12 +94,12 @@ Friend Module GamePadHelper
             connected(currentConnectedIndex) = PlayerIndex.Four
             currentConnectedIndex += 1
         End If
+        ReDim Preserve connected(currentConnectedIndex - 1)
         Return connected
     End Function
 
     Public Function GetConnectedStates() As GamePadState()
-        Dim numConnected As Integer = CountConnectedGamePads()
-        Dim connected(numConnected - 1) As GamePadState
+        Dim connected(3) As GamePadState
         Dim currentConnectedIndex As Integer = 0
         Dim state As GamePadState = GamePad.GetState(PlayerIndex.One)
         If state.IsConnected Then
@@ -123,6 +122,7 @@ Friend Module GamePadHelper
             connected(currentConnectedIndex) = GamePad.GetState(PlayerIndex.Four)
             currentConnectedIndex += 1
         End If
+        ReDim Preserve connected(currentConnectedIndex - 1)
         Return connected
     End Function
 
