@@ -28,6 +28,7 @@ Friend NotInheritable Class HighScoreService
 	Private Sub m_Query_FinishedParsingIncoming(answer As PacketBuffer)
 		If Not answer.VerifyChecksum(True) Then
 			Disconnect()
+			Return
 		End If
 
 		Dim procType As RandomNames.MessageType = CType(answer.ReadByteTraced(), RandomNames.MessageType)
