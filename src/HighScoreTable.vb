@@ -29,7 +29,7 @@ Friend NotInheritable Class HighScoreTable
         Return ret
     End Function
     Public Function BuildDocument(ByVal topTitle As String) As String
-        Dim ret As String = "<HTML><HEAD><TITLE>" & topTitle & "</TITLE></HEAD><BODY><FONT SIZE=5><B>" & Me.BuildHtmlReport(topTitle, True) & "</FONT></B></BODY></HTML>"
+        Dim ret As String = Me.BuildHtmlReport(topTitle, True) & "</FONT></B></BODY></HTML>"
         Return ret
     End Function
 End Class
