@@ -112,7 +112,7 @@ Friend NotInheritable Class HostileShip
 			' seeker unit, and a SpawnKind14 summon is fed.
 			If Not Me.GetSummoned() Is Nothing Then
 				If Me.GetSummoned().GetDefinitionData() Is SpawnData.SpawnKind14 = False Then
-					Me.TakeSummoned(SeekerUnit.Create(Me.World, Me.GetPosition(), Me.GetCurrentRegion(), SpawnData.SpawnKind05._maxHealth, 1))
+					Me.TakeSummoned(SeekerUnit.Create(Me.World, Me.GetPosition(), Me.GetCurrentRegion(), SpawnData.SpawnKind14._maxHealth, 1))
 				Else
 					Me.SupplySummoned()
 				End If
