@@ -27,12 +27,13 @@ Friend NotInheritable Class Hunter
     End Function
 
     ''' <summary>
-    ''' Links are always two-way. Only this side's charge time is reset.
+    ''' Links are always two-way. Both sides' charge times are reset.
     ''' </summary>
     Private Sub LinkWith(ByVal other As Hunter)
         _partner = other
         other._partner = Me
         _chargeTime = 0
+        other._chargeTime = 0
     End Sub
 
     ''' <summary>
