@@ -34,6 +34,7 @@ Public NotInheritable Class InputState
     Public Sub Update()
         ' Reset on every update, so ActiveGamePad is an empty tracker when no pad is connected.
         Me.ActiveGamePad = Me._noGamePad
+        Me._connectedPlayer = Nothing
 
         Dim set_main_gamepad As Boolean = False
         For i As Integer = 0 To GamePads.Length - 1
