@@ -19,6 +19,10 @@ Friend NotInheritable Class InstancedModelProcessor
     ''' processor instance.
     ''' </summary>
     Dim materials As New Dictionary(Of MaterialContent, MaterialContent)
+    ''' <summary>
+    ''' Stands in for geometry that has no material assigned.
+    ''' </summary>
+    Dim missingMaterial As New BasicMaterialContent()
 
     Public Overrides Function Process(ByVal input As NodeContent, ByVal context As ContentProcessorContext) As MeshPartCollector
 
@@ -94,8 +98,12 @@ Friend NotInheritable Class InstancedModelProcessor
 
         ' Every converted material uses the same external effect. If the diffuse "Texture" is
         ' missing, the first cached material is reused; if there is none yet, the build fails.
+        If material Is Nothing Then
+            material = missingMaterial
+        End If
         If Not materials.ContainsKey(material) Then
             Dim effectMaterial As New EffectMaterialContent()
+            Dim textureSource As MaterialContent = material
             Console.WriteLine(RootNode.Identity.ToString())
             Console.WriteLine(RootNode.Identity.SourceFilename)
 
@@ -107,7 +115,7 @@ Friend NotInheritable Class InstancedModelProcessor
                 If materials.Count > 0 Then
                     ProcessorContext.Logger.LogWarning(Nothing, RootNode.Identity, "Using texture from another material! You should do this manually to prevent unpredictable results")
                     For Each kvp In materials
-                        material = kvp.Value
+                        textureSource = kvp.Key
                         Exit For
                     Next
 
@@ -118,7 +126,7 @@ Friend NotInheritable Class InstancedModelProcessor
                 End If
             End If
 
-            effectMaterial.Textures.Add("Texture", material.Textures("Texture"))
+            effectMaterial.Textures.Add("Texture", textureSource.Textures("Texture"))
             materials(material) = ProcessorContext.Convert(Of MaterialContent, MaterialContent)(effectMaterial, "EffectProcessor")
 
         End If
