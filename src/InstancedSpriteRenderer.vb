@@ -320,10 +320,10 @@ Friend NotInheritable Class InstancedSpriteRenderer
             InstancedSpriteRenderer._effect.Begin()
             For p As Integer = 0 To InstancedSpriteRenderer._effect.CurrentTechnique.Passes.Count - 1
                 InstancedSpriteRenderer._effect.CurrentTechnique.Passes(p).Begin()
-                ' This tests the array capacity, not the sprite count. The three ranges cover all
-                ' sprites without overlap. Example: 10000 sprites draw 3333 from 0, 3333 from
-                ' 3333, and 3334 from 6666.
-                If _vertices.Length >= 15000 Then
+                ' This tests the array capacity, and at least three sprites so no range is empty.
+                ' The three ranges cover all sprites without overlap. Example: 10000 sprites draw
+                ' 3333 from 0, 3333 from 3333, and 3334 from 6666.
+                If _vertices.Length >= 15000 AndAlso _sprites.Count >= 3 Then
                     _game.GraphicsDevice.DrawUserPrimitives(Of InstanceVertex)(PrimitiveType.PointList, _vertices, 0, _sprites.Count \ 3)
                     _game.GraphicsDevice.DrawUserPrimitives(Of InstanceVertex)(PrimitiveType.PointList, _vertices, _sprites.Count \ 3, _sprites.Count \ 3)
                     _game.GraphicsDevice.DrawUserPrimitives(Of InstanceVertex)(PrimitiveType.PointList, _vertices, 2 * _sprites.Count \ 3, _sprites.Count - 2 * _sprites.Count \ 3)
@@ -395,15 +395,15 @@ Friend NotInheritable Class InstancedSpriteRenderer
         End Function
 
         Public Shared Operator <>(ByVal left As InstanceVertex, ByVal right As InstanceVertex) As Boolean
-            Return Not left.GetHashCode() = right.GetHashCode()
+            Return Not left = right
         End Operator
 
         Public Shared Operator =(ByVal left As InstanceVertex, ByVal right As InstanceVertex) As Boolean
-            Return left.GetHashCode() = right.GetHashCode()
+            Return left.Position = right.Position AndAlso left.Color = right.Color AndAlso left.ScaleData = right.ScaleData
         End Operator
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return Me = DirectCast(obj, InstanceVertex)
+            Return TypeOf obj Is InstanceVertex AndAlso Me = DirectCast(obj, InstanceVertex)
         End Function
 
         Public Overrides Function GetHashCode() As Integer

@@ -22,6 +22,14 @@ Namespace Microsoft.Xna.Framework
             End Get
         End Property
 
+        Public Shared Operator =(value1 As Vector4, value2 As Vector4) As Boolean
+            Return value1.X = value2.X AndAlso value1.Y = value2.Y AndAlso value1.Z = value2.Z AndAlso value1.W = value2.W
+        End Operator
+
+        Public Shared Operator <>(value1 As Vector4, value2 As Vector4) As Boolean
+            Return Not (value1 = value2)
+        End Operator
+
         Public Overrides Function Equals(obj As Object) As Boolean
             If Not TypeOf obj Is Vector4 Then Return False
             Dim other As Vector4 = DirectCast(obj, Vector4)
