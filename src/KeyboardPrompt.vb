@@ -41,8 +41,9 @@ Friend NotInheritable Class KeyboardPrompt
         context = tag
     End Sub
     Private Sub KeyboardInputDone(ByVal result As IAsyncResult)
-        inputDone = True
         buffer = Guide.EndShowKeyboardInput(result)
+        System.Threading.Thread.MemoryBarrier()
+        inputDone = True
     End Sub
     Private Sub WhileTrue()
         ' Waits until the completion callback has run and the Guide has closed.
