@@ -9,6 +9,9 @@ Friend Structure Matrix3x3
 
     Public Sub New(ByVal scale As Single)
         m = New Single(2, 2) {}
+        m(0, 0) = scale
+        m(1, 1) = scale
+        m(2, 2) = scale
     End Sub
 
     Public Sub New(ByVal source As Matrix)
