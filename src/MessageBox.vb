@@ -51,9 +51,9 @@ Friend NotInheritable Class MessageBox
     End Sub
 
     Private Sub OnClosed(ByVal asyncResult As IAsyncResult)
-        _isCompleted = True
         ' Only records the outcome. The callback is delivered later from OnUpdate.
         _result = Guide.EndShowMessageBox(asyncResult)
+        _isCompleted = True
     End Sub
 
     Private Sub OnUpdate()
