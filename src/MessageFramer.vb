@@ -76,13 +76,15 @@ Friend NotInheritable Class MessageFramer
         ' Appends go at the end, wherever HasCompleteMessage left the position.
         Data.SetPosition(Data.GetLength)
 
-        For i As UInteger = 0 To buf.GetUpperBound(0)
+        For i As Integer = 0 To buf.GetUpperBound(0)
             Data.WriteByte(buf(i))
         Next
     End Sub
 
     Sub AppendRange(ByVal buf() As Byte, ByVal bufBegIndex As UInteger, ByVal bufLength As UInteger)
         Data.SetPosition(Data.GetLength)
+
+        If bufLength = 0 Then Return
 
         ' Start 5 and length 3 copy buf(5) through buf(7).
         Dim indexEnd As UInteger = (bufBegIndex + bufLength) - 1
