@@ -335,7 +335,7 @@ Friend NotInheritable Class PacketBuffer
         Dim Length As Integer = ReadInt32()
         ' A length larger than the bytes remaining throws EndOfStreamException before any array is
         ' allocated. A zero length yields an empty array.
-        If Length > GetLength() - GetPosition() Then Throw New System.IO.EndOfStreamException()
+        If Length < 0 OrElse Length > GetLength() - GetPosition() Then Throw New System.IO.EndOfStreamException()
         Dim byt(Length - 1) As Byte
         For i As Integer = 0 To Length - 1
             byt(i) = ReadByte(True)
