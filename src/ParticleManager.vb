@@ -105,7 +105,7 @@ Friend NotInheritable Class ParticleManager
     End Sub
 
     Friend Function GetAvailableCount() As Integer
-        Return _pool.GetCapacity()
+        Return _pool.GetFreeCount()
     End Function
 
     Friend Function GetActiveCount() As Integer
