@@ -133,7 +133,7 @@ Friend NotInheritable Class ParticleSwarm
             If vertBuffer.Length >= 15000 Then
                 graphDev.DrawUserPrimitives(Of PointSpriteBatch.PointVertex)(PrimitiveType.PointList, vertBuffer, 0, vertBuffer.Length \ 3)
                 graphDev.DrawUserPrimitives(Of PointSpriteBatch.PointVertex)(PrimitiveType.PointList, vertBuffer, vertBuffer.Length \ 3, vertBuffer.Length \ 3)
-                graphDev.DrawUserPrimitives(Of PointSpriteBatch.PointVertex)(PrimitiveType.PointList, vertBuffer, 2 * vertBuffer.Length \ 3, vertBuffer.Length \ 3)
+                graphDev.DrawUserPrimitives(Of PointSpriteBatch.PointVertex)(PrimitiveType.PointList, vertBuffer, 2 * (vertBuffer.Length \ 3), vertBuffer.Length - 2 * (vertBuffer.Length \ 3))
             Else
                 graphDev.DrawUserPrimitives(Of PointSpriteBatch.PointVertex)(PrimitiveType.PointList, vertBuffer, 0, vertBuffer.Length)
             End If
