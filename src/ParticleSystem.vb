@@ -402,11 +402,10 @@ Friend NotInheritable Class ParticleSystem
 
             'Calculate new particles
             Dim newParticles As Integer = CInt(Fix(prevFrameSeconds * Rate))
-            If newParticles = 0 AndAlso _
-                _parent._random.NextDouble < (prevFrameSeconds * Rate) Then
+            If _parent._random.NextDouble < (prevFrameSeconds * Rate) - newParticles Then
 
-                'Too slow of a frame rate
-                newParticles = 1
+                'Fractional part emits one more particle by chance
+                newParticles += 1
             End If
 
             'Create new particles
