@@ -5,8 +5,8 @@ Friend NotInheritable Class PixelTexture : Inherits Texture2D
 
     Sub New(ByVal graphicsDevice As GraphicsDevice, ByVal width As Integer,
             ByVal height As Integer)
-        ' A level count of 0 makes XNA build a full mip chain, but SetPixel writes only level 0.
-        MyBase.New(graphicsDevice, width, height, 0, TextureUsage.None,
+        ' A level count of 1 keeps a single level, so SetPixel covers the whole texture.
+        MyBase.New(graphicsDevice, width, height, 1, TextureUsage.None,
                    SurfaceFormat.Color)
     End Sub
     ''' <summary>
