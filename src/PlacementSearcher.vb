@@ -45,7 +45,7 @@ Friend NotInheritable Class PlacementSearcher
     End Sub
     Friend Function GetWorldPosition(ByVal gob As SpaceObject) As Vector3
         ' The indexer throws KeyNotFoundException for an object that holds no slot.
-        Return Vector3.Transform(Me.mSlots(gob), Matrix.CreateTranslation(Me.GetPosition()) * DirectionMath.CreateRotation(_Normal))
+        Return Vector3.Transform(Me.mSlots(gob), DirectionMath.CreateRotation(_Normal) * Matrix.CreateTranslation(Me.GetPosition()))
     End Function
     Private Function NextAvailableOffset() As Vector3
         Dim wave As Integer = 0
@@ -56,18 +56,18 @@ Friend NotInheritable Class PlacementSearcher
                 Dim wave_index As Integer = 0
                 While wave_index < maxWave
                     Dim wavePointSeparationAngle As Single = 6.2831855F / maxWave
-                    Dim member As Vector3
-                    For Each member In Me.mSlots.Values
-                        Throw New Exception("GRR")
-                    Next
-                    r += Me.SlotWidth
-                    maxWave += 5
+                    Dim member As New Vector3(r * CSng(Math.Cos(wave_index * wavePointSeparationAngle)), r * CSng(Math.Sin(wave_index * wavePointSeparationAngle)), 0)
+                    If Not Me.IsOccupied(member) Then
+                        Return member
+                    End If
                     wave_index += 1
                 End While
+                r += Me.SlotWidth
+                maxWave += 5
                 wave += 1
             End While
         End If
-        ' Every mode other than Square puts all members at the centre offset.
+        ' Every mode other than Square and Circular puts all members at the centre offset.
         If Me.Spacing <> PlacementMode.Square Then
             Return Vector3.Zero
         End If
