@@ -136,16 +136,16 @@ Public NotInheritable Class PointSpriteBatch
         For i As Integer = 0 To effect_.CurrentTechnique.Passes.Count - 1
             effect_.CurrentTechnique.Passes(i).Begin()
 
-            ' At 15000 vertices or more, drawing is split into three calls of Length \ 3. Example:
+            ' At 15000 vertices or more, drawing is split into three calls of about Length \ 3. Example:
             ' 15000 gives 5000 each, starting at 0, 5000 and 10000. (2 * Length) \ 3 is evaluated
             ' left to right.
             If (Me.Vertices.Length >= 15000) Then
                 _device.DrawUserPrimitives(Of PointVertex) _
                     (Graphics.PrimitiveType.PointList, Vertices, 0, Vertices.Length \ 3)
                 _device.DrawUserPrimitives(Of PointVertex) _
-                    (Graphics.PrimitiveType.PointList, Vertices, Vertices.Length \ 3, Vertices.Length \ 3)
+                    (Graphics.PrimitiveType.PointList, Vertices, Vertices.Length \ 3, 2 * Vertices.Length \ 3 - Vertices.Length \ 3)
                 _device.DrawUserPrimitives(Of PointVertex) _
-                    (Graphics.PrimitiveType.PointList, Vertices, 2 * Vertices.Length \ 3, Vertices.Length \ 3)
+                    (Graphics.PrimitiveType.PointList, Vertices, 2 * Vertices.Length \ 3, Vertices.Length - 2 * Vertices.Length \ 3)
             Else
                 _device.DrawUserPrimitives(Of PointVertex) _
                     (Graphics.PrimitiveType.PointList, Me.Vertices, 0, Me.Vertices.Length)
@@ -170,9 +170,8 @@ Public NotInheritable Class PointSpriteBatch
     End Sub
 
     ''' <summary>
-    ''' Only Position (offset 0), Tint (offset 12) and Extra (offset 28) are declared to the device.
-    ''' GetStride returns 44, which is 28 plus the 16 bytes of Extra, and must stay in step with
-    ''' these offsets.
+    ''' Only Position (offset 0), Tint (offset 12) and Extra (offset 16) are declared to the device.
+    ''' GetStride returns 44.
     ''' </summary>
     Public Structure PointVertex
         Public Position As Vector3
@@ -197,7 +196,7 @@ Public NotInheritable Class PointSpriteBatch
                 New Graphics.VertexElement(0, 12, Graphics.VertexElementFormat.Color, _
                                            Graphics.VertexElementMethod.Default, _
                                            Graphics.VertexElementUsage.Color, 0), _
-                New Graphics.VertexElement(0, 28, _
+                New Graphics.VertexElement(0, 16, _
                                            Graphics.VertexElementFormat.Vector4, _
                                            Graphics.VertexElementMethod.Default, _
                                            Graphics.VertexElementUsage.TextureCoordinate, 0) _
@@ -221,17 +220,17 @@ Public NotInheritable Class PointSpriteBatch
         End Function
 
         ''' <summary>
-        ''' Equality is decided only by GetHashCode, a bitwise Or of field hashes. Flags and
+        ''' Equality compares Position, Tint and Extra. Flags and
         ''' Direction take no part.
         ''' </summary>
         Public Shared Operator <>(ByVal a As PointVertex, ByVal b As PointVertex) As Boolean
-            Return Not a.GetHashCode = b.GetHashCode()
+            Return Not (a = b)
         End Operator
         Public Shared Operator =(ByVal a As PointVertex, ByVal b As PointVertex) As Boolean
-            Return a.GetHashCode = b.GetHashCode()
+            Return a.Position = b.Position AndAlso a.Tint = b.Tint AndAlso a.Extra = b.Extra
         End Operator
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return Me = DirectCast(obj, PointVertex)
+            Return TypeOf obj Is PointVertex AndAlso Me = DirectCast(obj, PointVertex)
         End Function
         Public Overrides Function GetHashCode() As Integer
             Return Position.GetHashCode Or Tint.GetHashCode Or GetSpriteSize.GetHashCode() Or Extra.GetHashCode
