@@ -5,6 +5,7 @@ Imports Microsoft.Xna.Framework.Graphics
 ''' surface format.
 ''' </summary>
 Friend NotInheritable Class PostProcessor
+    Implements System.IDisposable
     Private gameMain As DebugDrawGame
     Private sprites As SpriteBatch
     Private backbuffer As ResolveTexture2D
@@ -33,14 +34,12 @@ Friend NotInheritable Class PostProcessor
         Next
     End Sub
     ''' <summary>
-    ''' In the shown code, the finalizer is the only caller of ReleaseResources.
+    ''' In the shown code, Dispose is the only caller of ReleaseResources.
     ''' </summary>
-    Protected Overrides Sub Finalize()
-        Try
-            ReleaseResources()
-        Finally
-            MyBase.Finalize()
-        End Try
+    Public Sub Dispose() Implements System.IDisposable.Dispose
+        ReleaseResources()
+        sprites.Dispose()
+        System.GC.SuppressFinalize(Me)
     End Sub
     Protected Sub ReleaseResources()
         backbuffer.Dispose()
