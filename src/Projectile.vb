@@ -54,6 +54,7 @@ Friend NotInheritable Class Projectile
         ' Homing keeps the pairable object with the smallest ccx value, starting from a 0.2
         ' cutoff. Nothing scoring 0.2 or more is chosen, and with no match the shot flies
         ' straight.
+        ret._homingTarget = Nothing
         If (anchorheight_) Then
             Dim checkdist As Single = 0.2F
 
