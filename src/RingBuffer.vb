@@ -92,7 +92,7 @@ Friend NotInheritable Class RingBuffer(Of T)
         Dim removed As Integer = 0
         Dim index As Integer = GetFirstIndex()
         ' The last index is read on each pass because removals can lower it.
-        While index <= GetLastIndex()
+        While removed < maxRemovals AndAlso index <= GetLastIndex()
             ' Matches the same instance only, not equal values.
             If Object.ReferenceEquals(_items(index), item) Then
                 RemoveAt(index)
@@ -150,7 +150,7 @@ Friend NotInheritable Class RingBuffer(Of T)
     End Function
 
     Public Function GetFirst() As T
-        If _firstIndex < 0 Then
+        If _firstIndex < 0 OrElse _firstIndex >= _items.Length Then
             Return Nothing
         End If
         Return _items(_firstIndex)
