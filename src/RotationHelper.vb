@@ -63,9 +63,9 @@ Friend Module RotationHelper
 		Dim y = CDbl( orientation.Y )
 		Dim z = CDbl( orientation.Z )
 		Dim w = CDbl( orientation.W )
-		Dim result = Math.Sin( -2.0# * (x * z - w * y) )
-		' The sine is doubled, so the result lies between -2 and 2.
-		Return CSng( result ) * 2
+		Dim result = -2.0# * (x * z - w * y)
+		' The result lies between -1 and 1.
+		Return CSng( result )
 	End Function
 	Public Function RollTangent( orientation As Quaternion ) As Single
 		Dim x = CDbl( orientation.X )
@@ -113,7 +113,7 @@ Friend Module RotationHelper
 		If beta > increment Then
 			outTheta = beta
 			If beta > Math.Abs( maxApproach ) Then
-				beta = maxApproach * Math.Sign( beta )
+				outTheta = maxApproach * Math.Sign( beta )
 			End If
 
 			' Tries rolling by the positive angle. If the gap grows after that, the roll must go
