@@ -12,9 +12,11 @@ Friend NotInheritable Class RotationState
     End Function
 
     Public Sub SetQuaternion(ByVal rotation As Quaternion)
-        _yaw = RotationHelper.PitchSine(rotation)
-        _pitch = RotationHelper.YawTangent(rotation)
-        _roll = RotationHelper.RollTangent(rotation)
+        With rotation
+            _yaw = CSng(System.Math.Atan2(2.0 * (.W * .Y + .X * .Z), 1.0 - 2.0 * (.X * .X + .Y * .Y)))
+            _pitch = CSng(System.Math.Asin(MathHelper.Clamp(2.0F * (.W * .X - .Y * .Z), -1.0F, 1.0F)))
+            _roll = CSng(System.Math.Atan2(2.0 * (.W * .Z + .X * .Y), 1.0 - 2.0 * (.X * .X + .Z * .Z)))
+        End With
     End Sub
 
     Public Function ToMatrix() As Matrix
