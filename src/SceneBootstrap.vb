@@ -18,8 +18,8 @@ Friend NotInheritable Class SceneBootstrap
 		End If
 
 		GameInstance = New DebugDrawGame
-		GameInstance.AddDrawing( AddressOf InvokeLoadContent )
-		GameInstance.AddContentLoading( AddressOf InvokeUpdateFrame )
+		GameInstance.AddDrawing( AddressOf InvokeUpdateFrame )
+		GameInstance.AddContentLoading( AddressOf InvokeLoadContent )
 	End Sub
 
 	Private Sub InvokeUpdateFrame()
