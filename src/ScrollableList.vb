@@ -87,13 +87,13 @@ Friend NotInheritable Class ScrollableList
             _children.Add(_upButton)
             LayoutUpButton()
             _children.Add(_downButton)
-            LayoutDownButton()
+            visibleCount -= 2
         End If
 
         If visibleCount > 0 Then
             ' The offset plus this count must not exceed Items.Count, or the lookup below goes out
             ' of range.
-            visibleCount = Math.Min(Items.Count, visibleCount)
+            visibleCount = Math.Min(Items.Count - _scrollOffset, visibleCount)
             For index As Integer = 0 To visibleCount - 1
                 _visibleItems.Add(Items(index + _scrollOffset))
                 ' When the buttons are shown, the rows start one row lower, below the up button.
@@ -101,6 +101,9 @@ Friend NotInheritable Class ScrollableList
                 _children.Add(_visibleItems(index))
                 _visibleItems(index).AddClickListener(New Button.ClickHandler(AddressOf OnItemClicked))
             Next
+        End If
+        If showButtons Then
+            LayoutDownButton()
         End If
 
         If GetGroup() IsNot Nothing Then
