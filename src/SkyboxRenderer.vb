@@ -27,12 +27,12 @@ Friend NotInheritable Class SkyboxRenderer
     Private Sub Reset(scale As Single, bottom As Texture2D, front As Texture2D, back As Texture2D, left As Texture2D, right As Texture2D, top As Texture2D)
         ' Vertex group x (vertices x*4 to x*4+3) is drawn with textures(x). This slot order must
         ' match the vertex groups and the cases in DrawSkybox.
-        textures(0) = front
-        textures(1) = bottom
-        textures(2) = top
-        textures(3) = right
-        textures(4) = back
-        textures(5) = left
+        textures(0) = back
+        textures(1) = front
+        textures(2) = bottom
+        textures(3) = top
+        textures(4) = left
+        textures(5) = right
 
         myEffect = Host.Content.Load(Of Microsoft.Xna.Framework.Graphics.Effect)("3D")
 
