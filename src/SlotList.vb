@@ -99,7 +99,7 @@ Friend NotInheritable Class SlotList(Of T0)
 
     Public Sub Remove(ByVal item As T0)
         For i = 0 To indexes.Count - 1
-            If list(indexes(i))._value.Equals(item) Then
+            If Object.Equals(list(indexes(i))._value, item) Then
                 RemoveAt(indexes(i))
                 Return
             End If
@@ -117,7 +117,7 @@ Friend NotInheritable Class SlotList(Of T0)
         For i = 0 To indexes.Count - 1
             ' Returns the position among live indices in ascending order, not the slot index that
             ' Get and RemoveAt take.
-            If list(indexes(i))._value.Equals(item) Then Return i
+            If Object.Equals(list(indexes(i))._value, item) Then Return i
         Next
         Return -1
     End Function
