@@ -120,12 +120,17 @@ Friend NotInheritable Class SocketClient
 
     Public Function SendPacket([Message] As PacketBuffer) As Boolean
         ' Sends a length-prefixed copy, leaving Message itself unchanged. Returns True only when
-        ' one Send call accepted the whole framed buffer.
+        ' the whole framed buffer was accepted. Blocking mode is switched on only around the sends.
         Dim Framed As PacketBuffer = [Message].CopyWithLengthPrefix()
         Dim SendCount As Integer
+        Dim Data As Byte() = Framed.ToByteArray()
 
         Try
-            SendCount = _socket.Send(Framed.ToByteArray(), Framed.GetLength(), SocketFlags.None)
+            _socket.Blocking = True
+            Do While SendCount < Framed.GetLength()
+                SendCount += _socket.Send(Data, SendCount, Framed.GetLength() - SendCount, SocketFlags.None)
+            Loop
+            _socket.Blocking = False
         Catch [Error] As Exception
             Disconnect([Error].Message)
             Return False
