@@ -50,10 +50,10 @@ Friend Class SpatialObject
     '* IsInView
     Friend Function IsInView(f As BoundingFrustum) As Boolean
         '*
-        If f.Intersects(GetNode().GetShape().GetLocalBox()) Then Return True
+        If f.Intersects(New BoundingBox(GetNode().GetShape().GetWorldMin(), GetNode().GetShape().GetWorldMax())) Then Return True
         If f.Intersects(GetNode().GetBounds().ToBoundingSphere()) Then Return True
-        If f.Contains(GetNode().GetShape().GetMin()) <> ContainmentType.Disjoint Then Return True
-        If f.Contains(GetNode().GetShape().GetMax()) <> ContainmentType.Disjoint Then Return True
+        If f.Contains(GetNode().GetShape().GetWorldMin()) <> ContainmentType.Disjoint Then Return True
+        If f.Contains(GetNode().GetShape().GetWorldMax()) <> ContainmentType.Disjoint Then Return True
         If f.Contains(GetPosition()) <> ContainmentType.Disjoint Then Return True
         Return False
     End Function
