@@ -43,7 +43,7 @@ Friend NotInheritable Class StarSystem
         Dim number As Integer = Math.Floor(CSng(maxHitpoints) / CSng(SpawnData.SpawnKind05._maxHealth * 4))
         If number < 0 Then number = 0
         If number > SpawnData.SpawnKind05._maxCount Then number = SpawnData.SpawnKind05._maxCount
-        If number > level + 1 Then number = level - 1
+        If number > level + 1 Then number = level + 1
         For n0 As Integer = 0 To number - 1
             ' The 512 inset keeps spawns away from the edges. If an axis is shorter than 1024 the
             ' bounds swap, but the point still lies between them.
