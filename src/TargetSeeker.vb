@@ -140,9 +140,8 @@ Friend NotInheritable Class TargetSeeker
             If (candidates_(i).GetPathDefinition Is Nothing) Then
                 _target = candidates_(i)
                 If (TypeOf (_target) Is PlayerShip) Then If (DirectCast(_target, PlayerShip).Record.Score <= 0) Then Continue For
+                Return True
             End If
-
-            Return True
         Next
 
         _target = Nothing
