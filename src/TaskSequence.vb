@@ -73,6 +73,8 @@ Friend NotInheritable Class TaskSequence
             Return
         End If
         Tasks.Item(_currentIndex).Draw(b)
+        DetachActive()
+        _currentIndex = -1
     End Sub
 
     ''' <summary>
