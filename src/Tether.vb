@@ -25,9 +25,9 @@ Partial Friend NotInheritable Class Tether
     ''' Radius must also be set before it, since every path step is Radius * 2 long.
     ''' </summary>
     Friend Sub New(ByVal first As StarSystem, ByVal second As StarSystem, ByVal shade As Color, ByVal tetherRadius As Single, ByVal wander As Single)
+        Radius = tetherRadius
         _anchors(0) = New Anchor(Me, first)
         _anchors(1) = New Anchor(Me, second)
-        Radius = tetherRadius
         _shade = shade
         BuildPath(wander)
         SetActive(True)
@@ -161,10 +161,10 @@ Partial Friend NotInheritable Class Tether
                     'steer back towards the far anchor, harder as it gets close
                     pull = 0.5F
                     ' Pull is 0.5 beyond ten Radius from the far anchor. Inside that range it is
-                    ' 0.5 + 0.5 * remaining / (10 * Radius). With Radius 1024, 7680 left gives
-                    ' 0.875 and 3072 left gives 0.65.
+                    ' 0.5 + 0.5 * (1 - remaining / (10 * Radius)). With Radius 1024, 7680 left
+                    ' gives 0.625 and 3072 left gives 0.85.
                     If remaining < Radius * 2.0F * 5.0F Then
-                        pull += 0.5F * (remaining / (Radius * 2.0F * 5.0F))
+                        pull += 0.5F * (1.0F - remaining / (Radius * 2.0F * 5.0F))
                     End If
                     heading = Vector3.Normalize(Vector3.Lerp(heading, VectorMath.Direction(Waypoints.Item(Waypoints.Count - 1).Position, _anchors(1).GetPosition()), pull))
 
