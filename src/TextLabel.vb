@@ -30,7 +30,7 @@ Friend NotInheritable Class TextLabel
     Public Overrides Sub Render(ByVal game As DebugDrawGame)
         MyBase.Render(game)
         ' The fill is drawn before the text so the text sits on top of it.
-        If Me.BorderColor.A <> 255 Then
+        If Me.BorderColor.A <> 0 Then
             game.FillRectangle(Me.GetBounds(), Me.BorderColor)
         End If
         If Me.Font Is Nothing Then
