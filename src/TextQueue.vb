@@ -28,6 +28,7 @@ Friend NotInheritable Class TextQueue
             ' entries waiting it is cut to a third.
             val = str.Length() * 40 \ 20
             If pool.Count > 10 Then val \= 3
+            If val < 1 Then val = 1
         End If
         pool.Add(New TextEntry(str, cl, val))
         If pool.Count = 1 Then timeleft = pool(0).Duration
