@@ -6,12 +6,18 @@ Friend NotInheritable Class TextStateSerializer
     Public Sub ReadState(Of ReadType)(ByRef data As ReadType, ByVal f As IO.Stream)
         Dim dat As Object = data
         ReadFromStream(dat, f)
+        data = DirectCast(dat, ReadType)
     End Sub
 
     Public Sub ReadFromStream(ByRef data As Object, ByVal f As IO.Stream)
-        ' The whole stream is read at once. ASCII decoding turns bytes above 127 into '?'.
+        ' The whole stream is read into one buffer. ASCII decoding turns bytes above 127 into '?'.
         Dim b(f.Length - 1) As Byte
-        f.Read(b, 0, b.Length)
+        Dim off As Integer = 0
+        Do While off < b.Length
+            Dim n As Integer = f.Read(b, off, b.Length - off)
+            If n = 0 Then Exit Do
+            off += n
+        Loop
 
         Dim s As String = System.Text.Encoding.ASCII.GetString(b)
 
