@@ -10,11 +10,13 @@ Friend Module TextureTools
 		Dim deviceTextures = texture.GraphicsDevice.Textures
 		deviceTextures(0) = Nothing
 
-		Dim reBuild( 0 ) As Color
-		reBuild(0) = thisColor
+		Dim reBuild( r.Width * r.Height - 1 ) As Color
+		For i = 0 To reBuild.Length - 1
+			reBuild(i) = thisColor
+		Next
 
 		'I use this technique because this is way WAAAAY faster than texture.SetData(of Color)(Single)
-		texture.SetData(Of Color)( 0, r, reBuild, 0, 1, SetDataOptions.None )
+		texture.SetData(Of Color)( 0, r, reBuild, 0, reBuild.Length, SetDataOptions.None )
 
 	End Sub
 	''' <summary>
@@ -241,10 +243,10 @@ Friend Module TextureTools
 		End Function
 
 		''' <summary>
-		''' For example, (3,2) gives 2 × 21474836 + 3 = 42949675.
+		''' For example, (3,2) gives 2 × 65536 + 3 = 131075.
 		''' </summary>
 		Private Shared Function pointHash( p As Point ) As Integer
-			Return ( p.Y * 21474836 + p.X )
+			Return ( p.Y * 65536 + p.X )
 		End Function
 	End Class
 End Module
