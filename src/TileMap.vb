@@ -58,8 +58,8 @@ Friend NotInheritable Class TileMap
 	End Sub
 
 	Public Sub Resize(ByVal width As Single, ByVal height As Single)
-		' Cell counts divide by GetCellWidth/GetCellHeight, which return 32; width 100 gives
-		' Ceiling(100/32) = 4 columns.
+		' Cell counts divide by GetCellWidth/GetCellHeight, which return the given cell size; with 32,
+		' width 100 gives Ceiling(100/32) = 4 columns.
 		Dim columns As Integer = CInt(Math.Ceiling(width / Me.GetCellWidth()))
 		Dim rows As Integer = CInt(Math.Ceiling(height / Me.GetCellHeight()))
 		Dim layout As GridLayout = New GridLayout(columns, rows)
@@ -137,11 +137,11 @@ Friend NotInheritable Class TileMap
 	End Function
 
 	Public Function GetCellWidth() As Single
-		Return 32.0F
+		Return Me._cellWidth
 	End Function
 
 	Public Function GetCellHeight() As Single
-		Return 32.0F
+		Return Me._cellHeight
 	End Function
 
 	Public Function IsInside(ByVal column As Integer, ByVal row As Integer) As Boolean
