@@ -114,7 +114,7 @@ Friend NotInheritable Class TintableInstancedModelProcessor
             ' dropped.
             newmat.Textures.Add("DIFFUSE", original_material.Textures("DIFFUSE"))
 
-            mesh_dictionary(original_material) = Context.Convert(Of MaterialContent, MaterialContent)(newmat, "ComingSoon.background.png")
+            mesh_dictionary(original_material) = Context.Convert(Of MaterialContent, MaterialContent)(newmat, "MaterialProcessor")
         End If
 
         Return mesh_dictionary(original_material)
