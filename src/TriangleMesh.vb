@@ -10,6 +10,7 @@ Imports Microsoft.Xna.Framework
 ''' </summary>
 Friend NotInheritable Class TriangleMesh
   Private _kdTree As BoundingVolumeTree
+  Private _center As Vector3
   Private _tris() As Vector3
   ''' <summary>
   ''' Starts as a zero scale so that the constructor's ApplyTransform(Identity) differs from it and
@@ -19,6 +20,7 @@ Friend NotInheritable Class TriangleMesh
 
   Public Sub New(ByVal center As Vector3, ByVal tris As IList(Of Vector3))
     _kdTree = New BoundingVolumeTree(center)
+    _center = center
     ' The vertex count must be a multiple of three, because the loops read i + 1 and i + 2 for
     ' each triangle.
     _tris = tris.ToArray()
@@ -38,6 +40,8 @@ Friend NotInheritable Class TriangleMesh
     ' The stored vertices stay untransformed, and each transform starts again from them.
     Dim workTris(_tris.Length - 1) As Vector3
     Vector3.Transform(_tris, transform, workTris)
+
+    _kdTree = New BoundingVolumeTree(_center)
 
     For i As Integer = 0 To workTris.Length - 1 Step 3
       _kdTree.Insert(New TriangleEntry(New Triangle(workTris(i), workTris(i + 1), workTris(i + 2))))
