@@ -145,7 +145,7 @@ Friend NotInheritable Class UdpHost
 
 			Me._lastSentSize = data.Length
 			Me._totalSent += Me._lastSentSize
-			Me._host._lastPacketSize = Me._lastSentSize
+			Me._host._lastSentSize = Me._lastSentSize
 
 			' Connection sends are also added to the host's running total.
 			Me._host._totalSent += Me._lastSentSize
