@@ -84,7 +84,7 @@ Friend NotInheritable Class Vortex
     Friend Function GetAttractionForce(ByVal dis As Single) As Single
         ' dis is passed in squared. With apow 1000 and dis 1,000,000, the result is 700000 / 6000
         ' + 50, about 166.7.
-        Return (((apow * 700) / (dis * 0.006F)) + 50)
+        Return (((apow * 700.0F) / (dis * 0.006F)) + 50)
     End Function
 
     Friend Function GetRadius() As Single
