@@ -339,6 +339,7 @@ Friend NotInheritable Class WaterSurface
 
 
         ' -------- Create the Vertex Array -------- '
+        If vertex_buffer IsNot Nothing Then vertex_buffer.Dispose()
         vertex_buffer = New VertexBuffer(SandboxGame.GraphicsDevice, _
             WaterVertex.VertexStride * mi_width * mi_length, _
             BufferUsage.WriteOnly)
@@ -370,11 +371,13 @@ Friend NotInheritable Class WaterSurface
         Next
 
         ' -------- Create Index Buffer -------- '
+        If index_buffer IsNot Nothing Then index_buffer.Dispose()
         index_buffer = New IndexBuffer(SandboxGame.GraphicsDevice, GetType(Short), (mi_width - 1) * (mi_length - 1) _
                                        * 6, BufferUsage.WriteOnly)
         index_buffer.SetData(indexer)
 
         ' -------- Create Vertex Declaration -------- '
+        If afferent_vector_declaration IsNot Nothing Then afferent_vector_declaration.Dispose()
         afferent_vector_declaration = New VertexDeclaration(SandboxGame.GraphicsDevice, _
                                                        WaterVertex.VertexElements)
 
