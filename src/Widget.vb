@@ -254,9 +254,9 @@ Partial Public MustInherit Class Widget
     Public Overridable Sub HandleMouse(ByVal [mE] As InputEvent)
         '* Check if Contains Cursor.
         If Not GetBounds().Contains([mE].GetMouseState().GetPosition()) Then Return
-        ' Left button raises Hovered and right button raises Pressed. Both can fire in one call.
-        If [mE].GetMouseState().LeftIsPressed() Then RaiseEvent Hovered(Me, [mE].GetMouseState())
-        If [mE].GetMouseState().RightIsPressed() Then RaiseEvent Pressed(Me, [mE].GetMouseState())
+        ' The cursor over the widget raises Hovered and the left button raises Pressed. Both can fire in one call.
+        RaiseEvent Hovered(Me, [mE].GetMouseState())
+        If [mE].GetMouseState().LeftIsPressed() Then RaiseEvent Pressed(Me, [mE].GetMouseState())
     End Sub
 
 #End Region
