@@ -340,12 +340,6 @@ Friend NotInheritable Class XmlConfig
             Throw New ArgumentOutOfRangeException(StringResolver.Lookup(1016152309))
         End If
 
-        ' The upper bound is the count of nodes matching path, while the result indexes the
-        ' children of the first match only.
-        If i > Me.CountNodes(path) Then
-            Throw New ArgumentOutOfRangeException(StringResolver.Lookup(1016152236))
-        End If
-
         ' Select the node.
         Dim node As XmlNode = Nothing
 
@@ -357,6 +351,11 @@ Friend NotInheritable Class XmlConfig
 
         If node Is Nothing Then
             Return Nothing
+        End If
+
+        ' The upper bound is the count of children of the first match.
+        If i > node.ChildNodes.Count Then
+            Throw New ArgumentOutOfRangeException(StringResolver.Lookup(1016152236))
         End If
 
         Return node.ChildNodes(i - 1)
@@ -373,9 +372,8 @@ Friend NotInheritable Class XmlConfig
     End Function
 
     Public Function GetRootName() As String
-        ' Index 1 assumes the declaration sits at index 0, as the root constructor builds it. A
-        ' loaded document without a declaration returns its second node instead.
-        Return Me.xmlDoc.ChildNodes(1).Name
+        ' The root element is read directly, whether or not a declaration precedes it.
+        Return Me.xmlDoc.DocumentElement.Name
     End Function
 
     Public Overrides Function ToString() As String
