@@ -21,7 +21,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
     ''' array, an IList or a type carrying TypeIdAttribute to be handled.
     ''' </summary>
     Protected _primitiveTypes As New List(Of Type) From {GetType(Boolean), GetType(SByte), GetType(Short), GetType(UShort), GetType(Integer), GetType(UInteger),
-                                                        GetType(Long), GetType(ULong), GetType(Single), GetType(Double), GetType(Char), GetType(String)}
+                                                        GetType(Long), GetType(ULong), GetType(Single), GetType(Double), GetType(Char), GetType(String), GetType(Byte)}
 #End Region
 
     ''' <summary>
@@ -105,21 +105,24 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
         _currentValue = filter
         _currentObject = instance
 
-        OnBeginWrite()
-        ' The root context pushed here is removed by ClearSingle below.
-        _contextStack.PushValue(instance)
+        Try
+            OnBeginWrite()
+            ' The root context pushed here is removed by ClearSingle below.
+            _contextStack.PushValue(instance)
 
 
-        ' An unsupported root type writes and reads nothing and logs nothing. OnBeginWrite and
-        ' OnEndWrite still run.
-        If IsSupportedType(instanceType) Then SerializeValue(instanceType, instance)
+            ' An unsupported root type writes and reads nothing and logs nothing. OnBeginWrite and
+            ' OnEndWrite still run.
+            If IsSupportedType(instanceType) Then SerializeValue(instanceType, instance)
 
-        _contextStack.ClearSingle()
-        OnEndWrite()
-
-        ' wipe out the state fields so they don't hurt anything
-        _currentValue = Nothing
-        _currentObject = Nothing
+            _contextStack.ClearSingle()
+        Finally
+            ' wipe out the state fields so they don't hurt anything
+            _contextStack.GetItems().Clear()
+            OnEndWrite()
+            _currentValue = Nothing
+            _currentObject = Nothing
+        End Try
     End Sub
 
     Public Sub Write(ByVal instance As Object, ByVal filter As T0)
@@ -397,6 +400,7 @@ Partial Friend MustInherit Class ObjectSerializer(Of T0)
     Public Sub ReadInto(Of ReadType)(ByRef instance As ReadType, ByVal filter As T0)
         Dim obj As Object = instance
         Read(obj, filter)
+        instance = CType(obj, ReadType)
     End Sub
 
     Protected Function ReadAs(Of ReadType)() As ReadType
@@ -556,7 +560,7 @@ Public NotInheritable Class Cursor
     Private Sub OnMouse(ByVal e As MouseHub)
         If IsEnabled() = False Then Exit Sub
         ' _panel is set only by the UiPanel constructors.
-        If _panel.IsEnabled() = False OrElse _panel.UpdatesEnabled = False Then Exit Sub
+        If _panel IsNot Nothing AndAlso (_panel.IsEnabled() = False OrElse _panel.UpdatesEnabled = False) Then Exit Sub
 
         SetX(e.GetPosition().X)
         SetY(e.GetPosition().Y)
