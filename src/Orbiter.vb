@@ -10,35 +10,35 @@ Friend NotInheritable Class Orbiter
 
     Dim TargetEntity As SpaceObject
     Dim RotationAddition As Single
-    Dim AttackAnimationRagdoll As OrbitRing
+    Dim _ring As OrbitRing
 
-    Private Sub New(ByVal creBall As World, ByVal Pos As Vector3, ByVal Desire As SpawnInfo)
-        Initialize(creBall, Pos, SpawnData.SpawnKind15, Desire)
-        ' Each instance owns one pooled ring; RemoveRagdoll gives it back on death or removal.
-        AttackAnimationRagdoll = PoolableObject.Create(Of OrbitRing)(New Object() {Me})
+    Private Sub New(ByVal world As World, ByVal Pos As Vector3, ByVal spawn As SpawnInfo)
+        Initialize(world, Pos, SpawnData.SpawnKind15, spawn)
+        ' Each instance owns one pooled ring; ReleaseRing gives it back on death or removal.
+        _ring = PoolableObject.Create(Of OrbitRing)(New Object() {Me})
     End Sub
 
-    Friend Shared Function Create(ByVal CreBall As World, ByVal Pos As Vector3, ByVal Desire As SpawnInfo) As Orbiter
+    Friend Shared Function Create(ByVal world As World, ByVal Pos As Vector3, ByVal spawn As SpawnInfo) As Orbiter
         ' Clients never create this unit, so callers must handle a Nothing result.
-        If CreBall.Entities.IsFull() Then Return Nothing
-        Return New Orbiter(CreBall, Pos, Desire)
+        If world.Entities.IsFull() Then Return Nothing
+        Return New Orbiter(world, Pos, spawn)
     End Function
 
     Friend Overrides Sub OnRemoved()
         MyBase.OnRemoved()
-        RemoveRagdoll()
+        ReleaseRing()
     End Sub
 
     ''' <summary>
     ''' Both OnDeath and OnRemoved call this, so it must be able to run twice; the second call finds
     ''' the field already Nothing.
     ''' </summary>
-    Private Sub RemoveRagdoll()
-        If AttackAnimationRagdoll IsNot Nothing Then
-            If AttackAnimationRagdoll.IsInUse() Then
-                AttackAnimationRagdoll.Release()
+    Private Sub ReleaseRing()
+        If _ring IsNot Nothing Then
+            If _ring.IsInUse() Then
+                _ring.Release()
             End If
-            AttackAnimationRagdoll = Nothing
+            _ring = Nothing
         End If
     End Sub
 
@@ -48,8 +48,8 @@ Friend NotInheritable Class Orbiter
     End Function
 
     Protected Overrides Sub OnPostUpdate()
-        If AttackAnimationRagdoll IsNot Nothing Then
-            AttackAnimationRagdoll.Refresh()
+        If _ring IsNot Nothing Then
+            _ring.Refresh()
         End If
     End Sub
 
@@ -160,7 +160,7 @@ Friend NotInheritable Class Orbiter
 
     Protected Overrides Sub OnDeath()
         MyBase.OnDeath()
-        RemoveRagdoll()
+        ReleaseRing()
     End Sub
 
 #Region "Sub-classes"
@@ -175,7 +175,7 @@ Friend NotInheritable Class Orbiter
         ''' Shared, so LoadAssets must run before any ring is initialized.
         ''' </summary>
         Private Shared BeamTexture As Texture2D
-        Private Shared RagdollBeamVectors() As Vector3
+        Private Shared CornerOffsets() As Vector3
 
         Friend _points() As Vector3
         ''' <summary>
@@ -195,7 +195,7 @@ Friend NotInheritable Class Orbiter
             ' Corners lie 256 units below, right, above and left of the owner in local space,
             ' matching the four entries of _points.
             Dim beamVectors() As Vector3 = {New Vector3(0, -256, 0), New Vector3(256, 0, 0), New Vector3(0, 256, 0), New Vector3(-256, 0, 0)}
-            RagdollBeamVectors = beamVectors
+            CornerOffsets = beamVectors
         End Sub
 
         Protected Overrides Sub Initialize(ByRef Forced As Boolean, ByVal args() As Object)
@@ -223,7 +223,7 @@ Friend NotInheritable Class Orbiter
         Private Sub UpdateModelPositions()
             Dim result As Matrix = _owner.GetWorldTransform()
             ' Writes into the existing _points array, so nothing is allocated per frame.
-            Vector3.Transform(RagdollBeamVectors, result, _points)
+            Vector3.Transform(CornerOffsets, result, _points)
         End Sub
 
         Friend Sub Refresh()
@@ -233,22 +233,22 @@ Friend NotInheritable Class Orbiter
         Friend NotInheritable Class Orbiter
             Inherits InstancedSpriteRenderer.BatchedSprite
 
-            Dim MyRagdoll As OrbitRing
+            Dim _ring As OrbitRing
             ''' <summary>
             ''' Index of the corner this beam is heading for, always 0 to 3.
             ''' </summary>
-            Dim RagdollMirrors As Integer
+            Dim _cornerIndex As Integer
 
             Public Sub New()
             End Sub
 
             Public Overrides Sub Configure(ByVal args() As Object)
                 MyBase.Configure(args)
-                MyRagdoll = DirectCast(args(0), OrbitRing)
-                MyRagdoll._orbiters.Add(Me)
+                _ring = DirectCast(args(0), OrbitRing)
+                _ring._orbiters.Add(Me)
 
                 ' Red and green fall between 0.5 and 1, blue between 0 and 0.5, and alpha is 1.
-                SetColor(New Color(New Vector4(CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(MyRagdoll._owner.GetWorld().Random.NextDouble) * 0.5F, 1.0F)))
+                SetColor(New Color(New Vector4(CSng(_ring._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(_ring._owner.GetWorld().Random.NextDouble) * 0.5F + 0.5F, CSng(_ring._owner.GetWorld().Random.NextDouble) * 0.5F, 1.0F)))
 
                 SetScale(128.0F)
             End Sub
@@ -256,35 +256,35 @@ Friend NotInheritable Class Orbiter
             Public Overrides Sub OnRemoving()
                 MyBase.OnRemoving()
                 SetPosition(Vector3.Zero)
-                MyRagdoll._orbiters.Remove(Me)
-                MyRagdoll = Nothing
+                _ring._orbiters.Remove(Me)
+                _ring = Nothing
             End Sub
 
             Public Overrides Sub Tick()
                 MyBase.Tick()
 
-                Dim distanceTo As Single = Vector3.Distance(GetPosition(), MyRagdoll._points(RagdollMirrors))
+                Dim distanceTo As Single = Vector3.Distance(GetPosition(), _ring._points(_cornerIndex))
                 ' Counts as arrived within 10% of the owner's bounding radius. It then snaps to
                 ' the corner and steps to a neighbouring corner, either way with equal chance,
                 ' wrapping at 0 and 3.
-                If distanceTo < MyRagdoll._owner.GetModelInstance().GetBounds().GetRadius() * 0.1F Then
-                    SetPosition(MyRagdoll._points(RagdollMirrors))
-                    If MyRagdoll._owner.GetWorld().Random.NextDouble < 0.5 Then
-                        RagdollMirrors += 1
-                        If RagdollMirrors > 3 Then
-                            RagdollMirrors = 0
+                If distanceTo < _ring._owner.GetModelInstance().GetBounds().GetRadius() * 0.1F Then
+                    SetPosition(_ring._points(_cornerIndex))
+                    If _ring._owner.GetWorld().Random.NextDouble < 0.5 Then
+                        _cornerIndex += 1
+                        If _cornerIndex > 3 Then
+                            _cornerIndex = 0
                         End If
                     Else
-                        If RagdollMirrors = 0 Then
-                            RagdollMirrors = 3
+                        If _cornerIndex = 0 Then
+                            _cornerIndex = 3
                         Else
-                            RagdollMirrors -= 1
+                            _cornerIndex -= 1
                         End If
                     End If
                 Else
                     ' Covers half the remaining gap each tick, for example 100 units becomes 50.
                     ' The owner's forward motion is added so the beams keep pace with it.
-                    SetPosition(Vector3.Lerp(GetPosition(), MyRagdoll._points(RagdollMirrors), 0.5F) + MyRagdoll._owner.GetForwardVector() * MyRagdoll._owner.GetForwardSpeed())
+                    SetPosition(Vector3.Lerp(GetPosition(), _ring._points(_cornerIndex), 0.5F) + _ring._owner.GetForwardVector() * _ring._owner.GetForwardSpeed())
                 End If
             End Sub
 
