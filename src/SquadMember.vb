@@ -5,8 +5,8 @@ Imports Microsoft.Xna.Framework
 ''' so chain queries walk the links.
 ''' </summary>
 Friend NotInheritable Class SquadMember : Inherits LinkedEntity
-    Private intel_above As SquadMember
-    Private intel_below As SquadMember
+    Private _leader As SquadMember
+    Private _follower As SquadMember
 
     Private Sub New(ByVal world As World, ByVal position As Vector3, ByVal info As SpawnInfo)
         Initialize(world, position, SpawnData.SpawnKind04, info)
@@ -80,23 +80,23 @@ Friend NotInheritable Class SquadMember : Inherits LinkedEntity
     ''' A dead leader is dropped on read, so dead ships leave the chain lazily.
     ''' </summary>
     Public Function Leader() As SquadMember
-        If intel_above Is Nothing Then Return Nothing
-        If Not intel_above.IsAlive() Then intel_above = Nothing
-        Return intel_above
+        If _leader Is Nothing Then Return Nothing
+        If Not _leader.IsAlive() Then _leader = Nothing
+        Return _leader
     End Function
 
     Public Sub SetLeader(ByVal member As SquadMember)
-        intel_above = member
+        _leader = member
     End Sub
 
     Public Function Follower() As SquadMember
-        If intel_below Is Nothing Then Return Nothing
-        If Not intel_below.IsAlive() Then intel_below = Nothing
-        Return intel_below
+        If _follower Is Nothing Then Return Nothing
+        If Not _follower.IsAlive() Then _follower = Nothing
+        Return _follower
     End Function
 
     Public Sub SetFollower(ByVal member As SquadMember)
-        intel_below = member
+        _follower = member
     End Sub
 
     ''' <summary>
