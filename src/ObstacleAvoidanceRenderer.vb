@@ -10,13 +10,13 @@ Imports Microsoft.Xna.Framework.Graphics
 Public NotInheritable Class ObstacleAvoidanceRenderer
     Private gd As GraphicsDevice
 
-    Private eeffeO As Effect
-    Private eff0 As EffectParameter
-    Private eff1 As EffectParameter
-    Private eff2 As EffectParameter
-    Private eff3 As EffectParameter
-    Private eff5 As EffectParameter
-    Private effx As EffectParameter
+    Private _effect As Effect
+    Private _worldViewProjectionParam As EffectParameter
+    Private _timeParam As EffectParameter
+    Private _centerParam As EffectParameter
+    Private _angleParam As EffectParameter
+    Private _radiusParam As EffectParameter
+    Private _tintParam As EffectParameter
 
     Private VertexBufferSprite As VertexBuffer
     Private indexBufferSprite As IndexBuffer
@@ -36,19 +36,19 @@ Public NotInheritable Class ObstacleAvoidanceRenderer
 
         Me.gd = graphicsDevice
 
-        Me.eeffeO = contentManager.Load(Of Effect)(StringResolver.Lookup(1016173316))
+        Me._effect = contentManager.Load(Of Effect)(StringResolver.Lookup(1016173316))
 
-        Me.eff0 = Me.eeffeO.Parameters(StringResolver.Lookup(1016173344))
-        Me.eff1 = Me.eeffeO.Parameters(StringResolver.Lookup(1016161934))
-        Me.eff2 = Me.eeffeO.Parameters(StringResolver.Lookup(1016172748))
-        Me.eff3 = Me.eeffeO.Parameters(StringResolver.Lookup(1016172737))
-        Me.eff5 = Me.eeffeO.Parameters(StringResolver.Lookup(1016172752))
-        Me.effx = Me.eeffeO.Parameters(StringResolver.Lookup(1016172773))
+        Me._worldViewProjectionParam = Me._effect.Parameters(StringResolver.Lookup(1016173344))
+        Me._timeParam = Me._effect.Parameters(StringResolver.Lookup(1016161934))
+        Me._centerParam = Me._effect.Parameters(StringResolver.Lookup(1016172748))
+        Me._angleParam = Me._effect.Parameters(StringResolver.Lookup(1016172737))
+        Me._radiusParam = Me._effect.Parameters(StringResolver.Lookup(1016172752))
+        Me._tintParam = Me._effect.Parameters(StringResolver.Lookup(1016172773))
 
-        Me.CInitializeVertexIndexDataBlood()
+        Me.InitializeVertexIndexData()
     End Sub
 
-    Private Sub CInitializeVertexIndexDataBlood()
+    Private Sub InitializeVertexIndexData()
         ' 8 quad vertices plus two fans of 13 center/rim pairs: 8 + 26 + 26 = 60. Faces are 4 + 12
         ' + 12 = 28, giving 84 indices.
         Me._i_NumberOfVertices = 60
@@ -338,19 +338,19 @@ Public NotInheritable Class ObstacleAvoidanceRenderer
         Dim useObstacleTint As Boolean = False
         ' Nothing selects the first technique.
         If techniqueName Is Nothing Then
-            Me.eeffeO.CurrentTechnique = Me.eeffeO.Techniques(0)
+            Me._effect.CurrentTechnique = Me._effect.Techniques(0)
         Else
-            Me.eeffeO.CurrentTechnique = Me.eeffeO.Techniques(techniqueName)
+            Me._effect.CurrentTechnique = Me._effect.Techniques(techniqueName)
         End If
         ' The vertex declaration, vertex source and index buffer are set once for all obstacles.
-        Me.eeffeO.Begin()
-        Dim eff01pass As EffectPass = Me.eeffeO.CurrentTechnique.Passes(0)
+        Me._effect.Begin()
+        Dim pass As EffectPass = Me._effect.CurrentTechnique.Passes(0)
         Me.gd.VertexDeclaration = Me.vertexSpriteDeclaration
         Me.gd.Vertices(0).SetSource(Me.VertexBufferSprite, 0, Me._i_SizeOfVertex)
         Me.gd.Indices = Me.indexBufferSprite
 
-        eff01pass.Begin()
-        Me.eff1.SetValue(time)
+        pass.Begin()
+        Me._timeParam.SetValue(time)
         Dim tt As Vector4
         ' TransparentBlack means each obstacle's own Tint is used, so that color cannot be drawn
         ' as a fixed tint.
@@ -358,11 +358,11 @@ Public NotInheritable Class ObstacleAvoidanceRenderer
             useObstacleTint = True
         Else
             tt = tint.ToVector4()
-            Me.effx.SetValue(tt)
+            Me._tintParam.SetValue(tt)
         End If
         ' A fixedRadius of 0 means the radius is set per obstacle in the loop.
         If fixedRadius <> 0.0F Then
-            Me.eff5.SetValue(fixedRadius)
+            Me._radiusParam.SetValue(fixedRadius)
         End If
 
         For Each obstacle As CircleObstacle In obstacles
@@ -371,27 +371,27 @@ Public NotInheritable Class ObstacleAvoidanceRenderer
             ' row-vector order.
             Dim worldSpriteMatrix As Matrix = obstacle.GetTransform() * world * viewProjection
 
-            Me.eff0.SetValue(worldSpriteMatrix)
-            Me.eff2.SetValue(obstacle.GetCenter())
-            Me.eff3.SetValue(obstacle.GetAngle())
+            Me._worldViewProjectionParam.SetValue(worldSpriteMatrix)
+            Me._centerParam.SetValue(obstacle.GetCenter())
+            Me._angleParam.SetValue(obstacle.GetAngle())
             If fixedRadius = 0.0F Then
-                Me.eff5.SetValue(obstacle.Radius)
+                Me._radiusParam.SetValue(obstacle.Radius)
             End If
             If useObstacleTint Then
                 tt = obstacle.Tint.ToVector4()
-                Me.effx.SetValue(tt)
+                Me._tintParam.SetValue(tt)
             End If
 
             ' Parameters changed inside an active pass take effect only after CommitChanges.
-            Me.eeffeO.CommitChanges()
+            Me._effect.CommitChanges()
             Me.gd.DrawIndexedPrimitives(PrimitiveType.TriangleList, 0, 0, Me._i_NumberOfVertices, 0, Me._i_faceCountSprite)
             ' Counts one per obstacle drawn. It is never reset here.
             _drawCount += 1
         Next
 
-        eff01pass.[End]()
+        pass.[End]()
 
-        Me.eeffeO.[End]()
+        Me._effect.[End]()
     End Sub
 
 End Class
