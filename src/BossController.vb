@@ -82,10 +82,10 @@ Friend NotInheritable Class BossController
                     ' while its squared distance to the player is larger than the squared distance
                     ' between the sector's aty and atz points.
                     If Vector3.DistanceSquared(Me.GetPosition(), World.GetPlayer().GetPosition()) > Vector3.DistanceSquared(World.GetPlayer().GetSector().GetMinCorner(), World.GetPlayer().GetSector().GetMaxCorner()) Then
-                        Me.SetThrustForward(CSng(1.0))
+                        Me.SetThrustForward(1.0F)
                     Else
 
-                        Me.SetThrustForward(CSng(0.0))
+                        Me.SetThrustForward(0.0F)
                         ' The third argument grows with the player's speed: at speed 10 it is 64 +
                         ' 20 = 84.
                         Me.ApplyDamage(1, World.GetPlayer(), 64.0F + World.GetPlayer().GetSpeed() * 2.0F, StringResolver.Lookup(1016147477))
@@ -106,11 +106,11 @@ Friend NotInheritable Class BossController
                     ' Handle running away.  Going to assume this scales with the map size.
                     If distanceSquared > World.Core.GetRadius() * (1.0F / 2) * World.Core.GetRadius() * (1.0F / 2) Then
                         Me.Turn(Vector3.Zero)
-                        Me.SetThrustForward(CSng(1.0))
+                        Me.SetThrustForward(1.0F)
                     Else
 
                         ' Handle stopping.  This is to block minion following.
-                        Me.SetThrustForward(CSng(0.0))
+                        Me.SetThrustForward(0.0F)
 
                         ' Change mode.
                         Me._state = BossState.DestroyMinions
@@ -127,7 +127,7 @@ Friend NotInheritable Class BossController
                 ' Handle running away.  Going to assume this scales with the map size.
                 If distanceSquared > World.Core.GetRadius() * (1.0F / 2) * World.Core.GetRadius() * (1.0F / 2) Then
                     Me.Turn(Vector3.Zero)
-                    Me.SetThrustForward(CSng(1.0))
+                    Me.SetThrustForward(1.0F)
                     Return
                 End If
 
@@ -159,7 +159,7 @@ Friend NotInheritable Class BossController
 
                 ' The boss holds still in this phase, apart from the pull back toward the origin
                 ' above.
-                Me.SetThrustForward(CSng(0.0))
+                Me.SetThrustForward(0.0F)
 
             Case BossState.DestroyGod
 
@@ -187,8 +187,8 @@ Friend NotInheritable Class BossController
                     Dim ina As Single = RotationHelper.AngleBetween(Me.GetOrientation(), RotationHelper.RotationBetween(Me.GetPosition(), Me._linkedEntity.GetPosition()))
 
                     ' Set default move and attack values
-                    Me.SetThrustForward(CSng(0.0))
-                    Me.SetThrustStrafe(CSng(0.0))
+                    Me.SetThrustForward(0.0F)
+                    Me.SetThrustStrafe(0.0F)
 
                     ' The boss attacks only while its health exceeds the target's; otherwise it
                     ' heads for the origin.
@@ -227,7 +227,7 @@ Friend NotInheritable Class BossController
                             End If
 
                         Else
-                            Me.SetThrustForward(CSng(1.0))
+                            Me.SetThrustForward(1.0F)
 
                             If ina < 0.1F AndAlso World.Random.NextDouble() < 0.01F Then
                                 Me.SpawnChaser()
@@ -250,7 +250,7 @@ Friend NotInheritable Class BossController
                     Else
 
                         Me.Turn(Vector3.Zero)
-                        Me.SetThrustForward(CSng(1.0))
+                        Me.SetThrustForward(1.0F)
 
                     End If
 
