@@ -307,10 +307,9 @@ Friend NotInheritable Class BossController
 
         Dim pos As Vector3 = Me.RandomSpawnPosition()
 
-        Dim missile As Projectile = Nothing
         ' Both values are the target's health \ 6 + 1, using integer division, so health 600 gives
         ' 101.
-        missile = Projectile.CreateHoming(World, Me, pos, Me.GetForwardVector(), Me._linkedEntity.GetHealth() \ 6 + 1, Me._linkedEntity.GetHealth() \ 6 + 1, 1024.0F + Me.GetForwardSpeed(), False, 1)
+        Dim missile As Projectile = Projectile.CreateHoming(World, Me, pos, Me.GetForwardVector(), Me._linkedEntity.GetHealth() \ 6 + 1, Me._linkedEntity.GetHealth() \ 6 + 1, 1024.0F + Me.GetForwardSpeed(), False, 1)
 
         If missile IsNot Nothing Then
             ' The cost of 11 applies only when a missile was actually created.
@@ -323,12 +322,11 @@ Friend NotInheritable Class BossController
 
         Dim pos As Vector3 = Me.RandomSpawnPosition()
 
-        Dim assassin As ChaseBehavior = Nothing
         ' TryCreate may return Nothing, and then no cost is applied.
-        assassin = ChaseBehavior.TryCreate(World, pos, Me.GetForwardVector(), Me.GetCurrentRegion(), Me, 4, 200)
+        Dim chaser As ChaseBehavior = ChaseBehavior.TryCreate(World, pos, Me.GetForwardVector(), Me.GetCurrentRegion(), Me, 4, 200)
 
-        If assassin IsNot Nothing Then
-            Me.ApplyDamage(11, assassin, 0, StringResolver.Lookup(1016147868))
+        If chaser IsNot Nothing Then
+            Me.ApplyDamage(11, chaser, 0, StringResolver.Lookup(1016147868))
         End If
 
     End Sub
@@ -343,22 +341,22 @@ Friend NotInheritable Class BossController
     End Function
 
     ''' <summary>
-    ''' The infection keeps half its health, rounded down. The boss loses that remaining amount, and
-    ''' ApplyDamage gets the health the infection lost: max 400 becomes 200, the boss loses 200, and
+    ''' The minion keeps half its health, rounded down. The boss loses that remaining amount, and
+    ''' ApplyDamage gets the health the minion lost: max 400 becomes 200, the boss loses 200, and
     ''' the damage is 200.
     ''' </summary>
-    Private Sub TransferHealth(ByVal infection As SpaceObject)
+    Private Sub TransferHealth(ByVal minion As SpaceObject)
 
-        If infection Is Nothing Then
+        If minion Is Nothing Then
             Return
         End If
 
-        ' Remove half of the infection's health.
-        infection.SetHealth(infection.GetHealth() \ 2, StringResolver.Lookup(1016147778))
+        ' Remove half of the minion's health.
+        minion.SetHealth(minion.GetHealth() \ 2, StringResolver.Lookup(1016147778))
 
-        ' Pay for the infection's health.
-        Me.AdjustHealth(-infection.GetHealth(), StringResolver.Lookup(1016147838))
-        Me.ApplyDamage(infection.GetMaxHealth() - infection.GetHealth(), infection, 0, StringResolver.Lookup(1016147720))
+        ' Pay for the minion's health.
+        Me.AdjustHealth(-minion.GetHealth(), StringResolver.Lookup(1016147838))
+        Me.ApplyDamage(minion.GetMaxHealth() - minion.GetHealth(), minion, 0, StringResolver.Lookup(1016147720))
 
     End Sub
 
