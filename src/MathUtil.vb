@@ -24,19 +24,19 @@ Friend Module MathUtil
 	End Function
 
 	''' <summary>
-	''' Triangle wave that rises from amp1 to amp1 + amp2 over the first half of each period int,
-	''' then falls back. With int 4 and xForm 1, yImp is 0.5.
+	''' Triangle wave that rises from baseValue to baseValue + range over the first half of each period,
+	''' then falls back. With period 4 and time 1, level is 0.5.
 	''' </summary>
-	Public Function PingPongLerp(ByVal amp1 As Single, ByVal amp2 As Single, ByVal xForm As Single, ByVal int As Single) As Single
-		Dim whichInt As Integer = Math.Floor(xForm / int)
-		Dim defineX = xForm - (whichInt * int)
-		Dim xOutOf1 = defineX / int
-		Dim yImp = 0.0F
-		If xOutOf1 <= 0.5F Then
-			yImp = xOutOf1 / 0.5F
+	Public Function PingPongLerp(ByVal baseValue As Single, ByVal range As Single, ByVal time As Single, ByVal period As Single) As Single
+		Dim periodIndex As Integer = Math.Floor(time / period)
+		Dim offset = time - (periodIndex * period)
+		Dim phase = offset / period
+		Dim level = 0.0F
+		If phase <= 0.5F Then
+			level = phase / 0.5F
 		Else
-			yImp = 1 - (((xOutOf1) - 0.5F) / 0.5F)
+			level = 1 - (((phase) - 0.5F) / 0.5F)
 		End If
-		Return amp1 + (amp2 * yImp)
+		Return baseValue + (range * level)
 	End Function
 End Module
