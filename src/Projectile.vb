@@ -16,24 +16,24 @@ Friend NotInheritable Class Projectile
     ''' A plain shot uses the same SpawnKind11.ark value for damage and for penetration, which
     ''' GetMaxHealth returns.
     ''' </summary>
-    Friend Shared Function Create(ByVal chealth_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
-                               ByVal speed_ As Single, ByVal anchorheight_ As Boolean, ByVal chargeratio_ As Single) As Projectile
-        Return CreateHoming(chealth_, shooter_, pos_, dir_, SpawnData.SpawnKind11._maxHealth, SpawnData.SpawnKind11._maxHealth, speed_, anchorheight_, chargeratio_)
+    Friend Shared Function Create(ByVal world_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
+                               ByVal speed_ As Single, ByVal homing_ As Boolean, ByVal chargeratio_ As Single) As Projectile
+        Return CreateHoming(world_, shooter_, pos_, dir_, SpawnData.SpawnKind11._maxHealth, SpawnData.SpawnKind11._maxHealth, speed_, homing_, chargeratio_)
     End Function
 
-    Friend Shared Function CreateHoming(ByVal chealth_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
+    Friend Shared Function CreateHoming(ByVal world_ As World, ByVal shooter_ As SpaceObject, ByVal pos_ As Vector3, ByVal dir_ As Vector3, _
                                ByVal damage_ As Integer, ByVal penetration_ As Integer, ByVal speed_ As Single, _
-                               ByVal anchorheight_ As Boolean, ByVal chargeratio_ As Single) As Projectile
+                               ByVal homing_ As Boolean, ByVal chargeratio_ As Single) As Projectile
 
         ' Returns Nothing while the world's fhs.eut flag is set, so callers must allow for a
         ' missing shot.
-        If (chealth_.Entities.IsFull) Then
+        If (world_.Entities.IsFull) Then
             Return Nothing
         End If
 
         Dim ret As Projectile = _pool.Add
 
-        ret.Initialize(chealth_, pos_, SpawnData.SpawnKind11, shooter_.GetCurrentRegion)
+        ret.Initialize(world_, pos_, SpawnData.SpawnKind11, shooter_.GetCurrentRegion)
         ret._penetration = penetration_
         ret._damage = damage_
         ' Health starts at the damage value and max health is the penetration. A shot counts as
@@ -55,23 +55,23 @@ Friend NotInheritable Class Projectile
         ' cutoff. Nothing scoring 0.2 or more is chosen, and with no match the shot flies
         ' straight.
         ret._homingTarget = Nothing
-        If (anchorheight_) Then
+        If (homing_) Then
             Dim checkdist As Single = 0.2F
 
             Dim templist As IList(Of SpaceObject)
             templist = ret.World.Entities.GetOpponents(ret.GetCurrentRegion)
-            Dim fo_ As SpaceObject
+            Dim candidate_ As SpaceObject
 
             For i As Integer = 0 To templist.Count - 1
-                fo_ = templist(i)
-                If (ret.CanPairWith(fo_)) Then
+                candidate_ = templist(i)
+                If (ret.CanPairWith(candidate_)) Then
                     ' Objects of SpawnKind07 are cast to AnchoredPart and skipped once aligned.
                     ' Every other kind is always considered.
-                    If (fo_.GetDefinitionData IsNot SpawnData.SpawnKind07 OrElse DirectCast(fo_, AnchoredPart).IsAligned = False) Then
-                        Dim dist_ As Single = VectorMath.AngleBetween(ret.GetForwardVector, VectorMath.Direction(ret.GetPosition, fo_.GetPosition))
+                    If (candidate_.GetDefinitionData IsNot SpawnData.SpawnKind07 OrElse DirectCast(candidate_, AnchoredPart).IsAligned = False) Then
+                        Dim dist_ As Single = VectorMath.AngleBetween(ret.GetForwardVector, VectorMath.Direction(ret.GetPosition, candidate_.GetPosition))
                         If (dist_ < checkdist) Then
                             checkdist = dist_
-                            ret._homingTarget = fo_
+                            ret._homingTarget = candidate_
                         End If
                     End If
                 End If
@@ -208,7 +208,7 @@ Friend NotInheritable Class Projectile
         Return True
     End Function
 
-    Friend Sub DrawBeams(ByVal g_ As DebugDrawGame, ByVal map_ As Camera2)
+    Friend Sub DrawBeams(ByVal game_ As DebugDrawGame, ByVal camera_ As Camera2)
         Dim bounds_ As BoundSphereVolume = GetModelInstance.GetBounds
 
         ' One marker every 400 units of diameter, centred on the position. Radius 500 gives 3
@@ -219,12 +219,12 @@ Friend NotInheritable Class Projectile
         For i As Integer = startindex To startindex + numboxes - 1
             Dim pos_ As Vector3 = GetPosition + (GetForwardVector * (i * 200 * 2))
 
-            g_.DrawWorldArrow(pos_, GetForwardVector, 200, 5.0F, Color.Cyan, map_)
-            g_.DrawWorldArrow(pos_, -GetForwardVector, 200, 5.0F, Color.Cyan, map_)
-            g_.DrawWorldArrow(pos_, GetUpVector, 200, 5.0F, Color.Cyan, map_)
-            g_.DrawWorldArrow(pos_, -GetUpVector, 200, 5.0F, Color.Cyan, map_)
-            g_.DrawWorldArrow(pos_, GetRightVector, 200, 5.0F, Color.Cyan, map_)
-            g_.DrawWorldArrow(pos_, -GetRightVector, 200, 5.0F, Color.Cyan, map_)
+            game_.DrawWorldArrow(pos_, GetForwardVector, 200, 5.0F, Color.Cyan, camera_)
+            game_.DrawWorldArrow(pos_, -GetForwardVector, 200, 5.0F, Color.Cyan, camera_)
+            game_.DrawWorldArrow(pos_, GetUpVector, 200, 5.0F, Color.Cyan, camera_)
+            game_.DrawWorldArrow(pos_, -GetUpVector, 200, 5.0F, Color.Cyan, camera_)
+            game_.DrawWorldArrow(pos_, GetRightVector, 200, 5.0F, Color.Cyan, camera_)
+            game_.DrawWorldArrow(pos_, -GetRightVector, 200, 5.0F, Color.Cyan, camera_)
         Next
     End Sub
 
