@@ -2,18 +2,18 @@ Imports Microsoft.Xna.Framework
 
 Friend NotInheritable Class TargetSeeker
     Inherits SpaceObject
-    Private Sub New(ByVal chealth_ As World, ByVal pos_ As Vector3, ByVal selfreference_ As SpawnInfo)
-        Me.Initialize(chealth_, pos_, SpawnData.SpawnKind13, selfreference_)
+    Private Sub New(ByVal world_ As World, ByVal pos_ As Vector3, ByVal spawn_ As SpawnInfo)
+        Me.Initialize(world_, pos_, SpawnData.SpawnKind13, spawn_)
     End Sub
     ''' <summary>
     ''' Constructor is private, so this is the only way in. It returns Nothing while the world's
     ''' fhs.eut flag is set.
     ''' </summary>
-    Friend Shared Function Create(ByVal chealth_ As World, ByVal pos_ As Vector3, ByVal selfreference_ As SpawnInfo) As TargetSeeker
-        If (chealth_.Entities.IsFull) Then
+    Friend Shared Function Create(ByVal world_ As World, ByVal pos_ As Vector3, ByVal spawn_ As SpawnInfo) As TargetSeeker
+        If (world_.Entities.IsFull) Then
             Return Nothing
         End If
-        Return New TargetSeeker(chealth_, pos_, selfreference_)
+        Return New TargetSeeker(world_, pos_, spawn_)
     End Function
 
     Protected Overrides Sub OnDeath()
