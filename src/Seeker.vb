@@ -6,16 +6,16 @@ Friend NotInheritable Class Seeker
     Protected World As World
     Private live As Boolean
     Private acceleration As Microsoft.Xna.Framework.Vector3
-    Private cEntity As StarSystem
-    Private cEntityDisplay As SpaceObject
+    Private sector As StarSystem
+    Private target As SpaceObject
     Private fPSpeed As Single
     Private fPForce As Single
     Private strength As Integer
-    Private cEntityAttacker As EmitterConfig
-    Private cEntityAttackerDisplay As SpaceObject
+    Private attackerKind As EmitterConfig
+    Private attackerShip As SpaceObject
     Private contactImpulseCount As Integer
     Private index As Integer
-    Private vparticleemitter As Microsoft.Xna.Framework.Audio.AudioEmitter = New Microsoft.Xna.Framework.Audio.AudioEmitter
+    Private emitter As Microsoft.Xna.Framework.Audio.AudioEmitter = New Microsoft.Xna.Framework.Audio.AudioEmitter
 
     Public Sub New()
 
@@ -31,11 +31,11 @@ Friend NotInheritable Class Seeker
 
         World = p
         index = pIndex
-        cEntity = Nothing
-        cEntityDisplay = Nothing
-        cEntityAttacker = Nothing
-        cEntityAttackerDisplay = Nothing
-        ' cEntity is cleared before SetPosition because SetPosition passes it to World.fjq.
+        sector = Nothing
+        target = Nothing
+        attackerKind = Nothing
+        attackerShip = Nothing
+        ' sector is cleared before SetPosition because SetPosition passes it to World.fjq.
         SetPosition(vector)
         SetColor(clr)
         acceleration = a
@@ -51,53 +51,53 @@ Friend NotInheritable Class Seeker
 
     End Sub
 
-    Friend Sub Attach(ByVal f As World, ByVal PIndex As Integer, ByVal pvector As Microsoft.Xna.Framework.Vector3, ByVal pAcceleration As Microsoft.Xna.Framework.Vector3, ByVal fVelocity As Single, _
-                                     ByVal chaser As SpaceObject, ByVal ParticlesColor As Microsoft.Xna.Framework.Graphics.Color, ByVal ParticlesLifeRemaining As Integer, ByVal attacker As EmitterConfig)
+    Friend Sub Attach(ByVal ownerWorld As World, ByVal PIndex As Integer, ByVal pvector As Microsoft.Xna.Framework.Vector3, ByVal pAcceleration As Microsoft.Xna.Framework.Vector3, ByVal fVelocity As Single, _
+                                     ByVal newTarget As SpaceObject, ByVal ParticlesColor As Microsoft.Xna.Framework.Graphics.Color, ByVal ParticlesLifeRemaining As Integer, ByVal attacker As EmitterConfig)
 
 
-        Launch(f, PIndex, pvector, pAcceleration, fVelocity, ParticlesColor, ParticlesLifeRemaining)
+        Launch(ownerWorld, PIndex, pvector, pAcceleration, fVelocity, ParticlesColor, ParticlesLifeRemaining)
 
 
-        cEntityDisplay = chaser
-        cEntityAttacker = attacker
-        cEntityAttackerDisplay = Nothing
+        target = newTarget
+        attackerKind = attacker
+        attackerShip = Nothing
 
 
     End Sub
-    Friend Sub AttachToTarget(ByVal f As World, ByVal iParticle As Integer, ByVal v As Microsoft.Xna.Framework.Vector3, ByVal a As Microsoft.Xna.Framework.Vector3, ByVal vf As Single, ByVal chaser As SpaceObject, ByVal ParticlesColor As Microsoft.Xna.Framework.Graphics.Color, _
+    Friend Sub AttachToTarget(ByVal ownerWorld As World, ByVal iParticle As Integer, ByVal v As Microsoft.Xna.Framework.Vector3, ByVal a As Microsoft.Xna.Framework.Vector3, ByVal vf As Single, ByVal newTarget As SpaceObject, ByVal ParticlesColor As Microsoft.Xna.Framework.Graphics.Color, _
                     ByVal ParticlesLifeRemaining As Integer, ByVal attacker As SpaceObject)
 
-        Launch(f, iParticle, v, a, vf, ParticlesColor, ParticlesLifeRemaining)
+        Launch(ownerWorld, iParticle, v, a, vf, ParticlesColor, ParticlesLifeRemaining)
 
-        cEntityDisplay = chaser
+        target = newTarget
         ' attacker must not be Nothing. The live ship is cached so credit can go to it while it
         ' lives.
-        cEntityAttacker = attacker.GetDefinitionData()
-        cEntityAttackerDisplay = attacker 'cache for continued listening to alerts
+        attackerKind = attacker.GetDefinitionData()
+        attackerShip = attacker 'cache for continued listening to alerts
 
 
     End Sub
 
     Private Function GetLiveAttacker() As SpaceObject
-        If cEntityAttackerDisplay Is Nothing Then Return Nothing
+        If attackerShip Is Nothing Then Return Nothing
 
         ' Drops the cached attacker once it dies.
-        If cEntityAttackerDisplay.IsAlive() = False Then _
-              cEntityAttackerDisplay = Nothing
+        If attackerShip.IsAlive() = False Then _
+              attackerShip = Nothing
 
-        Return cEntityAttackerDisplay
+        Return attackerShip
     End Function
 
     Friend Sub Update()
 
-        Dim tested As Boolean = cEntity IsNot Nothing AndAlso cEntity.IsAllSlotsFree()
+        Dim tested As Boolean = sector IsNot Nothing AndAlso sector.IsAllSlotsFree()
 
         ' A dead target is dropped and the search countdown resumes.
-        If cEntityDisplay IsNot Nothing AndAlso cEntityDisplay.IsAlive() = False Then
-            cEntityDisplay = Nothing
+        If target IsNot Nothing AndAlso target.IsAlive() = False Then
+            target = Nothing
         End If
 
-        If cEntityDisplay Is Nothing Then
+        If target Is Nothing Then
 
             If contactImpulseCount > 0 Then _
                    contactImpulseCount -= 1
@@ -108,10 +108,10 @@ Friend NotInheritable Class Seeker
                     Dim d As Single = Single.MaxValue
                     Dim dstnc As Single
 
-                    If cEntity._mapField IsNot Nothing Then _
-                        Microsoft.Xna.Framework.Vector3.DistanceSquared(cEntity._mapField.GetPosition(), GetPosition())
+                    If sector._mapField IsNot Nothing Then _
+                        Microsoft.Xna.Framework.Vector3.DistanceSquared(sector._mapField.GetPosition(), GetPosition())
 
-                    Dim actors As IList(Of SpaceObject) = cEntity._occupants.GetAll()
+                    Dim actors As IList(Of SpaceObject) = sector._occupants.GetAll()
 
                     Dim i As Integer = 0
                     Dim t As Single
@@ -125,7 +125,7 @@ Friend NotInheritable Class Seeker
                         t = actors(i).GetHealthLimit() - actors(i).GetHealth() + 1024.0F
                         t *= t
                         If dstnc < t AndAlso dstnc < d Then
-                            cEntityDisplay = actors(i)
+                            target = actors(i)
                             d = dstnc
                         End If
 
@@ -141,35 +141,35 @@ Friend NotInheritable Class Seeker
             ' The heading eases 10% per update toward VectorMath.ccu from here to the target. The
             ' color drifts 0.1% per update toward the target's tint.
             acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.Direction( _
-                                                     GetPosition(), cEntityDisplay.GetPosition()), _
+                                                     GetPosition(), target.GetPosition()), _
                                                      0.1F)
 
-            If GetColor() <> cEntityDisplay.GetDefinitionData()._tint Then
+            If GetColor() <> target.GetDefinitionData()._tint Then
                 SetColor( _
                 New Microsoft.Xna.Framework.Graphics.Color( _
-                Microsoft.Xna.Framework.Vector3.Lerp(GetColor().ToVector3(), cEntityDisplay.GetDefinitionData()._tint.ToVector3(), 0.001F) _
+                Microsoft.Xna.Framework.Vector3.Lerp(GetColor().ToVector3(), target.GetDefinitionData()._tint.ToVector3(), 0.001F) _
                     ))
             End If
             ' Counts as a hit when the squared distance is within the squared speed, or within the
             ' value from the target's model if that is larger.
-            If Microsoft.Xna.Framework.Vector3.DistanceSquared(GetPosition(), cEntityDisplay.GetPosition()) <= Math.Max(ParticleSpeed() * ParticleSpeed(), cEntityDisplay.GetModelInstance().GetBounds().GetWorldRadius()) Then
+            If Microsoft.Xna.Framework.Vector3.DistanceSquared(GetPosition(), target.GetPosition()) <= Math.Max(ParticleSpeed() * ParticleSpeed(), target.GetModelInstance().GetBounds().GetWorldRadius()) Then
 
-                Dim abrt As String = StringResolver.Lookup(1016161618) & strength & StringResolver.Lookup(1016161635)
-                If cEntityAttacker IsNot Nothing Then
-                    abrt &= StringResolver.Lookup(1016161566) & cEntityAttacker.GetName()
-                ElseIf cEntityAttackerDisplay IsNot Nothing Then
-                    abrt &= StringResolver.Lookup(1016161566) & cEntityAttackerDisplay.GetDefinitionData().GetName()
+                Dim reason As String = StringResolver.Lookup(1016161618) & strength & StringResolver.Lookup(1016161635)
+                If attackerKind IsNot Nothing Then
+                    reason &= StringResolver.Lookup(1016161566) & attackerKind.GetName()
+                ElseIf attackerShip IsNot Nothing Then
+                    reason &= StringResolver.Lookup(1016161566) & attackerShip.GetDefinitionData().GetName()
                 End If
 
-                cEntityDisplay.AdjustHealth(strength, abrt)
+                target.AdjustHealth(strength, reason)
 
-                If TypeOf cEntityDisplay Is PlayerShip Then
+                If TypeOf target Is PlayerShip Then
                     ' Player credit goes to the attacker ship while it lives, otherwise to its
                     ' EmitterConfig, which can be Nothing.
                     If GetLiveAttacker() Is Nothing Then
-                        DirectCast(cEntityDisplay, PlayerShip).AddItemCount(cEntityAttacker, strength)
+                        DirectCast(target, PlayerShip).AddItemCount(attackerKind, strength)
                     Else
-                        DirectCast(cEntityDisplay, PlayerShip).AddEntityCount(cEntityAttackerDisplay, strength)
+                        DirectCast(target, PlayerShip).AddEntityCount(attackerShip, strength)
                     End If
                 End If
                 ' The sound must play before Deactivate, which moves the seeker to the origin.
@@ -182,12 +182,12 @@ Friend NotInheritable Class Seeker
             ' Gives up when adding strength would push health more than 0.1% past the limit, or
             ' when the target has a route. E.g. limit 1000, health 950 and strength 60 give 1010,
             ' which exceeds 1001.
-            If cEntityDisplay.GetHealth() + strength > cEntityDisplay.GetHealthLimit() * 1.001F OrElse cEntityDisplay.GetPathRoute() IsNot Nothing Then
-                cEntityDisplay = Nothing
+            If target.GetHealth() + strength > target.GetHealthLimit() * 1.001F OrElse target.GetPathRoute() IsNot Nothing Then
+                target = Nothing
             End If
         End If
 
-        If cEntityDisplay Is Nothing AndAlso contactImpulseCount <= 0 AndAlso tested = False Then
+        If target Is Nothing AndAlso contactImpulseCount <= 0 AndAlso tested = False Then
             ' A seeker without a target steers toward the origin. It ends once World.fid.egn
             ' returns True for its position.
             acceleration = Microsoft.Xna.Framework.Vector3.Lerp(acceleration, VectorMath.Direction( _
@@ -207,11 +207,11 @@ Friend NotInheritable Class Seeker
         fPSpeed += 3
         If tested Then
             Dim bx As Single = 150 + fPForce
-            If cEntityDisplay IsNot Nothing Then
+            If target IsNot Nothing Then
 
                 ' The cap is the larger of 150 + base speed and the target's range adjusted by a
                 ' tenth of its health difference from maximum.
-                bx = Math.Max(bx, cEntityDisplay.GetDefinitionData()._range + (cEntityDisplay.GetHealth() - cEntityDisplay.GetMaxHealth()) \ 10)
+                bx = Math.Max(bx, target.GetDefinitionData()._range + (target.GetHealth() - target.GetMaxHealth()) \ 10)
 
             End If
             If fPSpeed > bx Then fPSpeed = bx
@@ -233,9 +233,9 @@ Friend NotInheritable Class Seeker
         World.FragmentSprites.Vertices(index).Position = p
 
         ' The audio emitter follows the projectile.
-        vparticleemitter.Position = p
+        emitter.Position = p
 
-        World.LocateSector(cEntity, p)
+        World.LocateSector(sector, p)
 
     End Sub
 
@@ -248,7 +248,7 @@ Friend NotInheritable Class Seeker
 
     End Function
     Friend Function GetTag() As EmitterConfig
-        Return cEntityAttacker
+        Return attackerKind
     End Function
 
     Friend Sub SetStrength(ByVal value As Integer)
