@@ -196,14 +196,14 @@ Friend NotInheritable Class TriangleMesh
     Next
   End Sub
 
-  Public Sub DrawTriangleEdges(ByVal tigon As DebugDrawGame, ByVal color As Camera2)
+  Public Sub DrawTriangleEdges(ByVal game As DebugDrawGame, ByVal camera As Camera2)
     Dim workTris(_tris.Length - 1) As Vector3
     Vector3.Transform(_tris, _transform, workTris)
 
     For i As Integer = 0 To workTris.Length - 1 Step 3
-      Call tigon.DrawWorldArrowBetween(workTris(i), workTris(i + 1), 1, Graphics.Color.Red, color)
-      Call tigon.DrawWorldArrowBetween(workTris(i + 2), workTris(i + 1), 1, Graphics.Color.Red, color)
-      Call tigon.DrawWorldArrowBetween(workTris(i + 2), workTris(i), 1, Graphics.Color.Red, color)
+      Call game.DrawWorldArrowBetween(workTris(i), workTris(i + 1), 1, Graphics.Color.Red, camera)
+      Call game.DrawWorldArrowBetween(workTris(i + 2), workTris(i + 1), 1, Graphics.Color.Red, camera)
+      Call game.DrawWorldArrowBetween(workTris(i + 2), workTris(i), 1, Graphics.Color.Red, camera)
     Next i
   End Sub
 
