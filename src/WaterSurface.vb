@@ -7,10 +7,10 @@ Imports Microsoft.Xna.Framework.Graphics
 ''' </summary>
 Friend NotInheritable Class WaterSurface
 
-    Dim SandboxGame As DebugDrawGame
+    Dim host_game As DebugDrawGame
 
     ' -- Rendering Constructs -- '
-    Dim afferent_vector_declaration As VertexDeclaration
+    Dim vertex_declaration As VertexDeclaration
     Dim vertex_buffer As VertexBuffer
     Dim index_buffer As IndexBuffer
 
@@ -48,7 +48,7 @@ Friend NotInheritable Class WaterSurface
     Dim mi_length As Integer = 128
 
     ' World's Information.
-    Dim av3_vertics() As WaterVertex
+    Dim vertices() As WaterVertex
     Dim av3_translation As Vector3
     Dim av3_size As Vector3
     Dim av3_rotation As Quaternion
@@ -85,7 +85,7 @@ Friend NotInheritable Class WaterSurface
     ' ------------- Constructor / Destructor --------- '
     ' ------------------------------------------------ '
     Public Sub New(ByVal game As DebugDrawGame, ByVal filename As String)
-        SandboxGame = game
+        host_game = game
 
         mi_width = MAX_WIDTH
         mi_length = MAX_LENGTH
@@ -275,16 +275,16 @@ Friend NotInheritable Class WaterSurface
     ' ------------------------------------------------ ' 
     Private Sub InitializeEffect()
         ' Initial Load of the effect file.
-        effect_cables = SandboxGame.Content.Load(Of Effect)("Cables")
+        effect_cables = host_game.Content.Load(Of Effect)("Cables")
         ' Load the cables and set the basic texture
-        effect_cables.Parameters("DiffuseMap").SetValue(SandboxGame.Content.Load(Of Texture2D)("Vec Cables"))
+        effect_cables.Parameters("DiffuseMap").SetValue(host_game.Content.Load(Of Texture2D)("Vec Cables"))
     End Sub
 
     ' -------- Generate World -------- '
     Public Sub BuildMesh()
         ' One vertex per grid point, indexed x + y * width. For example, width 4 with x = 1 and y
         ' = 2 gives index 9.
-        ReDim av3_vertics(mi_width * mi_length - 1)
+        ReDim vertices(mi_width * mi_length - 1)
 
         Dim cursor_x, cursor_y As Integer ' Loop through x to width, then y to length
         For cursor_x = 0 To mi_width - 1
@@ -295,12 +295,12 @@ Friend NotInheritable Class WaterSurface
             For cursor_y = 0 To mi_length - 1
 
                 ' This starts at the back point and sets a plane
-                av3_vertics(cursor_x + cursor_y * mi_width)._position = New Vector3(cursor_y, 0, cursor_x)
+                vertices(cursor_x + cursor_y * mi_width)._position = New Vector3(cursor_y, 0, cursor_x)
                 ' Straight down is normal.
-                av3_vertics(cursor_x + cursor_y * mi_width)._normal = New Vector3(0.0F, -1.0F, 0.0F)
+                vertices(cursor_x + cursor_y * mi_width)._normal = New Vector3(0.0F, -1.0F, 0.0F)
                 ' Set the default map settings.
-                av3_vertics(cursor_x + cursor_y * mi_width)._textureCoordinate.X = CSng(cursor_x) / CSng(mi_width)
-                av3_vertics(cursor_x + cursor_y * mi_width)._textureCoordinate.Y = CSng(cursor_y) / CSng(mi_length)
+                vertices(cursor_x + cursor_y * mi_width)._textureCoordinate.X = CSng(cursor_x) / CSng(mi_width)
+                vertices(cursor_x + cursor_y * mi_width)._textureCoordinate.Y = CSng(cursor_y) / CSng(mi_length)
             Next
         Next
         ' This generates the tangents. Here instead of in brackets above because of location.
@@ -312,26 +312,26 @@ Friend NotInheritable Class WaterSurface
         For i = 0 To mi_width - 1
             For j = 0 To mi_length - 1
                 If i <> 0 AndAlso i < mi_width - 1 Then
-                    av3_vertics(i + j * mi_width)._tangent = av3_vertics(i - 1 + j * mi_width)._position - av3_vertics( _
+                    vertices(i + j * mi_width)._tangent = vertices(i - 1 + j * mi_width)._position - vertices( _
                     i + 1 + j * mi_width)._position
                 ElseIf i = 0 Then
-                    av3_vertics(i + j * mi_width)._tangent = av3_vertics(i + j * mi_width)._position - av3_vertics(i _
+                    vertices(i + j * mi_width)._tangent = vertices(i + j * mi_width)._position - vertices(i _
                                                         + 1 + j * mi_width)._position
                 Else
-                    av3_vertics(i + j * mi_width)._tangent = av3_vertics(i - 1 + j * mi_width)._position - av3_vertics(i _
+                    vertices(i + j * mi_width)._tangent = vertices(i - 1 + j * mi_width)._position - vertices(i _
                                                                     + j * mi_width)._position
                 End If
 
                 ' Same scheme along j, which moves world X: interior binormals are (-2, 0, 0),
                 ' edge ones (-1, 0, 0).
                 If j <> 0 AndAlso j < mi_length - 1 Then
-                    av3_vertics(i + j * mi_width)._binormal = av3_vertics(i + (j - 1) * mi_width)._position - _
-                    av3_vertics(i + (j + 1) * mi_width)._position
+                    vertices(i + j * mi_width)._binormal = vertices(i + (j - 1) * mi_width)._position - _
+                    vertices(i + (j + 1) * mi_width)._position
                 ElseIf j = 0 Then
-                    av3_vertics(i + j * mi_width)._binormal = av3_vertics(i + j * mi_width)._position - av3_vertics(i + (j + 1) * mi_width)._position
+                    vertices(i + j * mi_width)._binormal = vertices(i + j * mi_width)._position - vertices(i + (j + 1) * mi_width)._position
                 Else
-                    av3_vertics(i + j * mi_width)._binormal = av3_vertics(i + (j - 1) * mi_width)._position - _
-                                                                    av3_vertics(i + j * mi_width)._position
+                    vertices(i + j * mi_width)._binormal = vertices(i + (j - 1) * mi_width)._position - _
+                                                                    vertices(i + j * mi_width)._position
                 End If
             Next j
         Next i
@@ -340,12 +340,12 @@ Friend NotInheritable Class WaterSurface
 
         ' -------- Create the Vertex Array -------- '
         If vertex_buffer IsNot Nothing Then vertex_buffer.Dispose()
-        vertex_buffer = New VertexBuffer(SandboxGame.GraphicsDevice, _
+        vertex_buffer = New VertexBuffer(host_game.GraphicsDevice, _
             WaterVertex.VertexStride * mi_width * mi_length, _
             BufferUsage.WriteOnly)
         ' The buffer above is sized in bytes, 56 per vertex: a 128 × 128 grid takes 56 × 16384 =
         ' 917504 bytes.
-        vertex_buffer.SetData(av3_vertics)
+        vertex_buffer.SetData(vertices)
 
         ' -------- Create the association of indices for the triangle list -------- '
         Dim indexer((mi_width - 1) * (mi_length - 1) * 6 - 1) As Short
@@ -372,13 +372,13 @@ Friend NotInheritable Class WaterSurface
 
         ' -------- Create Index Buffer -------- '
         If index_buffer IsNot Nothing Then index_buffer.Dispose()
-        index_buffer = New IndexBuffer(SandboxGame.GraphicsDevice, GetType(Short), (mi_width - 1) * (mi_length - 1) _
+        index_buffer = New IndexBuffer(host_game.GraphicsDevice, GetType(Short), (mi_width - 1) * (mi_length - 1) _
                                        * 6, BufferUsage.WriteOnly)
         index_buffer.SetData(indexer)
 
         ' -------- Create Vertex Declaration -------- '
-        If afferent_vector_declaration IsNot Nothing Then afferent_vector_declaration.Dispose()
-        afferent_vector_declaration = New VertexDeclaration(SandboxGame.GraphicsDevice, _
+        If vertex_declaration IsNot Nothing Then vertex_declaration.Dispose()
+        vertex_declaration = New VertexDeclaration(host_game.GraphicsDevice, _
                                                        WaterVertex.VertexElements)
 
     End Sub
@@ -389,7 +389,7 @@ Friend NotInheritable Class WaterSurface
     ' ------------------------------------------------ ' 
 
     ' Renders the terrain effect.
-    Public Sub Draw(ByVal gt As GameTime, ByVal ch As Camera2)
+    Public Sub Draw(ByVal gt As GameTime, ByVal camera As Camera2)
 
         ' Sets the effect's time.
         UpdateTime(gt)
@@ -401,10 +401,10 @@ Friend NotInheritable Class WaterSurface
 
         ' XNA multiplies row vectors, so these products apply left to right: scale, rotation,
         ' translation, then view, then projection.
-        Dim model_view_projection_matrix As Matrix = world_matrix * ch.View() * ch.Projection()
-        Dim world_view_matrix As Matrix = world_matrix * ch.View()
+        Dim model_view_projection_matrix As Matrix = world_matrix * camera.View() * camera.Projection()
+        Dim world_view_matrix As Matrix = world_matrix * camera.View()
         ' The inverse of the view is the camera's own world transform.
-        Dim inverse_view_matrix As Matrix = Matrix.Invert(ch.View())
+        Dim inverse_view_matrix As Matrix = Matrix.Invert(camera.View())
 
         ' These parameters set the shader constants so the color per vertex.
         effect_cables.Parameters("ModelViewProjectionMatrix").SetValue(model_view_projection_matrix)
@@ -429,11 +429,11 @@ Friend NotInheritable Class WaterSurface
         effect_cables.Parameters("HeightFactorLow").SetValue(mf_factor_low)
 
         ' Set device changes.
-        SandboxGame.GraphicsDevice.VertexDeclaration = afferent_vector_declaration
+        host_game.GraphicsDevice.VertexDeclaration = vertex_declaration
         ' This stride must agree with the declaration's 56-byte layout.
-        SandboxGame.GraphicsDevice.Vertices(0).SetSource(vertex_buffer, 0, _
+        host_game.GraphicsDevice.Vertices(0).SetSource(vertex_buffer, 0, _
                                          WaterVertex.VertexStride)
-        SandboxGame.GraphicsDevice.Indices = index_buffer
+        host_game.GraphicsDevice.Indices = index_buffer
 
         ' Iterates through the technique passes.
         effect_cables.Begin(SaveStateMode.SaveState)
@@ -446,7 +446,7 @@ Friend NotInheritable Class WaterSurface
             effect_cables.CurrentTechnique.Passes(cursor_pass).Begin()
 
             ' Draws the effect. 
-            SandboxGame.GraphicsDevice.DrawIndexedPrimitives(PrimitiveType.TriangleList, 0, 0, mi_width * mi_length, _
+            host_game.GraphicsDevice.DrawIndexedPrimitives(PrimitiveType.TriangleList, 0, 0, mi_width * mi_length, _
                                                              0, (mi_width - 1) * (mi_length - 1) * 2)
 
             effect_cables.CurrentTechnique.Passes(cursor_pass).End()
