@@ -16,7 +16,7 @@ Friend NotInheritable Class SkyboxRenderer
     Private VertexDeclaration As VertexDeclaration
 
     ' Camera target and position, and the matrices
-    Private camdirector, cameraPosition As Vector3
+    Private cameraDirection, cameraPosition As Vector3
     Private myViewMatrix, myProjMatrix, myWorldMatrix As Matrix
 
     Public Sub New(g As DebugDrawGame, size As Single, bottom As Texture2D, front As Texture2D, back As Texture2D, left As Texture2D, right As Texture2D, top As Texture2D)
@@ -36,15 +36,15 @@ Friend NotInheritable Class SkyboxRenderer
 
         myEffect = Host.Content.Load(Of Microsoft.Xna.Framework.Graphics.Effect)("3D")
 
-        Dim factory As IGraphicsDeviceService = CType(Host.Services.GetService(GetType(Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)), Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)
+        Dim graphicsService As IGraphicsDeviceService = CType(Host.Services.GetService(GetType(Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)), Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)
         ' Position is 12 bytes at offset 0 and the texture coordinate follows at offset 12, which
         ' gives the 20-byte VertexPositionTexture layout.
-        VertexDeclaration = New VertexDeclaration(factory.GraphicsDevice, New Microsoft.Xna.Framework.Graphics.VertexElement() {
+        VertexDeclaration = New VertexDeclaration(graphicsService.GraphicsDevice, New Microsoft.Xna.Framework.Graphics.VertexElement() {
             New Microsoft.Xna.Framework.Graphics.VertexElement(0, 0, Microsoft.Xna.Framework.Graphics.VertexElementFormat.Vector3, Microsoft.Xna.Framework.Graphics.VertexElementMethod.[Default], Microsoft.Xna.Framework.Graphics.VertexElementUsage.Position, 0),
             New Microsoft.Xna.Framework.Graphics.VertexElement(0, 12, Microsoft.Xna.Framework.Graphics.VertexElementFormat.Vector2, Microsoft.Xna.Framework.Graphics.VertexElementMethod.[Default], Microsoft.Xna.Framework.Graphics.VertexElementUsage.TextureCoordinate, 0)})
 
         ' Each face has its own four vertices so it can carry its own texture coordinates.
-        myVertexBuffer = New VertexBuffer(factory.GraphicsDevice, GetType(Microsoft.Xna.Framework.Graphics.VertexPositionTexture), 24, Microsoft.Xna.Framework.Graphics.BufferUsage.WriteOnly)
+        myVertexBuffer = New VertexBuffer(graphicsService.GraphicsDevice, GetType(Microsoft.Xna.Framework.Graphics.VertexPositionTexture), 24, Microsoft.Xna.Framework.Graphics.BufferUsage.WriteOnly)
 
         Dim vertices(23) As Microsoft.Xna.Framework.Graphics.VertexPositionTexture
         ' scale is half the edge length. With scale 50 the cube spans -50 to 50, an edge of 100.
@@ -137,7 +137,7 @@ Friend NotInheritable Class SkyboxRenderer
         myVertexBuffer.SetData(vertices)
 
         ' Six indices per face make two triangles.
-        myindexBuffer = New IndexBuffer(factory.GraphicsDevice, GetType(Int16), 36, Microsoft.Xna.Framework.Graphics.BufferUsage.WriteOnly)
+        myindexBuffer = New IndexBuffer(graphicsService.GraphicsDevice, GetType(Int16), 36, Microsoft.Xna.Framework.Graphics.BufferUsage.WriteOnly)
         Dim indices(35) As Int16
         For i = 0 To 5
             ' Indices are written out of order to set the winding. Face 1 gives triangles (4,6,5)
@@ -158,7 +158,7 @@ Friend NotInheritable Class SkyboxRenderer
         If myVertexBuffer Is Nothing Then Return
 
         cameraPosition = gameCam.Forward()
-        camdirector = gameCam.Target()
+        cameraDirection = gameCam.Target()
         myViewMatrix = gameCam.View()
         myProjMatrix = gameCam.Projection()
         ' Translating the cube to the camera point keeps it centred on the viewer.
@@ -180,30 +180,30 @@ Friend NotInheritable Class SkyboxRenderer
                     ' A face is drawn only when the camera direction has no positive part along
                     ' its axis. Zero counts as drawn. For direction (0,0,1), face 0 is skipped and
                     ' the other five are drawn.
-                    dot = Vector3.Dot(camdirector, New Vector3(0, 0, 1))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(0, 0, 1))
                     Exit Select
                 Case 1
-                    dot = Vector3.Dot(camdirector, New Vector3(0, 0, -1))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(0, 0, -1))
                     Exit Select
                 Case 2
-                    dot = Vector3.Dot(camdirector, New Vector3(0, 1, 0))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(0, 1, 0))
                     Exit Select
                 Case 3
-                    dot = Vector3.Dot(camdirector, New Vector3(0, -1, 0))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(0, -1, 0))
                     Exit Select
                 Case 4
-                    dot = Vector3.Dot(camdirector, New Vector3(1, 0, 0))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(1, 0, 0))
                     Exit Select
                 Case 5
-                    dot = Vector3.Dot(camdirector, New Vector3(-1, 0, 0))
+                    dot = Vector3.Dot(cameraDirection, New Vector3(-1, 0, 0))
                     Exit Select
             End Select
 
             If (dot <= 0) Then
 
                 ' Pass the texture to be drawn
-                Dim factory As IGraphicsDeviceService = CType(Host.Services.GetService(GetType(Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)), Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)
-                Dim ourDevice As Microsoft.Xna.Framework.Graphics.GraphicsDevice = factory.GraphicsDevice
+                Dim graphicsService As IGraphicsDeviceService = CType(Host.Services.GetService(GetType(Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)), Microsoft.Xna.Framework.Graphics.IGraphicsDeviceService)
+                Dim ourDevice As Microsoft.Xna.Framework.Graphics.GraphicsDevice = graphicsService.GraphicsDevice
 
                 ourDevice.VertexDeclaration = VertexDeclaration
                 ' The stride comes from the declaration: 20 bytes.
