@@ -24,7 +24,7 @@ Public NotInheritable Class DistortionRenderer
     ''' <summary>
     ''' Distorted image.
     ''' </summary>
-    Private BlurredXBox As Texture2D
+    Private DistortedTexture As Texture2D
 
     ''' <summary>
     ''' The ripples to apply.
@@ -130,10 +130,10 @@ Public NotInheritable Class DistortionRenderer
 
         Try
 
-            If Me.BlurredXBox IsNot Nothing Then
+            If Me.DistortedTexture IsNot Nothing Then
 
-                Me.BlurredXBox.Dispose()
-                Me.BlurredXBox = Nothing
+                Me.DistortedTexture.Dispose()
+                Me.DistortedTexture = Nothing
 
             End If
 
@@ -197,7 +197,7 @@ Public NotInheritable Class DistortionRenderer
             Return
         End If
 
-        ' BeginBlur leaves the back buffer as the render target and BlurredXBox holding the output
+        ' BeginBlur leaves the back buffer as the render target and DistortedTexture holding the output
         ' of the last ripple.
         Me.BeginBlur()
 
@@ -207,7 +207,7 @@ Public NotInheritable Class DistortionRenderer
         Me.Effect.CurrentTechnique = Me.Effect.Techniques(StringResolver.Lookup(1016151496))
         ' The accumulated ripple texture goes to the effect as a parameter, while the scene
         ' texture is drawn as the sprite.
-        Me.Effect.Parameters(StringResolver.Lookup(1016151513)).SetValue(Me.BlurredXBox)
+        Me.Effect.Parameters(StringResolver.Lookup(1016151513)).SetValue(Me.DistortedTexture)
         Dim effectPass As EffectPass = Me.Effect.CurrentTechnique.Passes(0)
         Me.Effect.Begin()
         Me.Batch.Begin(SpriteBlendMode.None, SpriteSortMode.Deferred, SaveStateMode.None)
@@ -236,7 +236,7 @@ Public NotInheritable Class DistortionRenderer
         Me.Owner.GraphicsDevice.SetRenderTarget(0, Nothing)
 
         ' Return the render target contents from the graphics card.
-        Me.BlurredXBox = Me.RenderTarget.GetTexture()
+        Me.DistortedTexture = Me.RenderTarget.GetTexture()
 
         ' On a new frame, iterate over each ripple to apply.
         For Each ripple As Ripple In Me.RippleStack
@@ -251,7 +251,7 @@ Public NotInheritable Class DistortionRenderer
             Me.Effect.Parameters(StringResolver.Lookup(1016151544)).SetValue(ripple.Distortion)
             Me.Effect.Parameters(StringResolver.Lookup(1016151437)).SetValue(ripple.Life)
             Me.Effect.Parameters(StringResolver.Lookup(1016151427)).SetValue(ripple.Center)
-            Me.Effect.Parameters(StringResolver.Lookup(1016151513)).SetValue(Me.BlurredXBox)
+            Me.Effect.Parameters(StringResolver.Lookup(1016151513)).SetValue(Me.DistortedTexture)
 
             ' Get the pass.
             Dim effectPass As EffectPass = Me.Effect.CurrentTechnique.Passes(0)
@@ -266,7 +266,7 @@ Public NotInheritable Class DistortionRenderer
             effectPass.Begin()
 
             ' Draw the texture.
-            Me.Batch.Draw(Me.BlurredXBox, Vector2.Zero, Color.White)
+            Me.Batch.Draw(Me.DistortedTexture, Vector2.Zero, Color.White)
 
             ' End the pass.
             effectPass.[End]()
@@ -281,7 +281,7 @@ Public NotInheritable Class DistortionRenderer
             Me.Owner.GraphicsDevice.SetRenderTarget(0, Nothing)
             ' The target is unset before GetTexture so the texture the next ripple reads holds
             ' this pass's result.
-            Me.BlurredXBox = Me.RenderTarget.GetTexture()
+            Me.DistortedTexture = Me.RenderTarget.GetTexture()
 
         Next
 
