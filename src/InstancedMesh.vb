@@ -25,14 +25,14 @@ Friend NotInheritable Class InstancedMesh
 
     Private gd As Graphics.GraphicsDevice
 
-    Private sstack As Integer
+    Private instancesPerBatch As Integer
     Private instanceDataBuffer As Graphics.DynamicVertexBuffer
     Private originalVertexElements As Graphics.VertexElement()
 
-    Private linstancing As Boolean
+    Private buffersExtended As Boolean
 
-    Private mshaderbonewtx(39) As Matrix
-    Private mshaderbonelit(39) As Vector4
+    Private transformBatch(39) As Matrix
+    Private hueBatch(39) As Vector4
 
     Friend Sub New(ByVal input As Content.ContentReader, ByVal d As Graphics.GraphicsDevice)
 
@@ -56,7 +56,7 @@ Friend NotInheritable Class InstancedMesh
         ' give 40. A mesh with zero vertices throws DivideByZeroException here.
         Dim m As Integer = 65535 \ meshPartCount
 
-        sstack = Math.Min(m, 40)
+        instancesPerBatch = Math.Min(m, 40)
 
         ' Kept so each mode switch appends to the loaded layout rather than to an earlier
         ' override.
@@ -87,13 +87,13 @@ Friend NotInheritable Class InstancedMesh
         'store the current instance index (System.Single) as an additional parameter in each vertex
         'use the instance index to retrieve the instance transform from shader constants without CPU involvement
 
-        If linstancing = False Then
+        If buffersExtended = False Then
             ' The buffers are extended only once. A second pass would add another 4 bytes per
             ' vertex and multiply the copies again.
             ExtendVertexBuffer()
             ExtendIndexBuffer()
 
-            linstancing = True
+            buffersExtended = True
         End If
 
         ' After extension the stride includes the appended float, so stride - 4 addresses the copy
@@ -149,7 +149,7 @@ Friend NotInheritable Class InstancedMesh
 
     Private Sub ExtendVertexBuffer()
 
-        ' Builds sstack copies of all vertices, each vertex followed by its copy number as a
+        ' Builds instancesPerBatch copies of all vertices, each vertex followed by its copy number as a
         ' Single. E.g. stride 32, 100 vertices and 40 copies give 36 * 100 * 40 = 144000 bytes.
         Dim sourceData As Byte() = New Byte(meshPartCount * meshPartStride - 1) {}
         meshVertexBuffer.GetData(Of Byte)(sourceData)
@@ -159,11 +159,11 @@ Friend NotInheritable Class InstancedMesh
         Dim oldStride As Integer = meshPartStride
         ' The stride is updated here, before the declaration offset is computed from it.
         meshPartStride += 4
-        Dim extendedData As Byte() = New Byte(meshPartCount * meshPartStride * sstack - 1) {}
+        Dim extendedData As Byte() = New Byte(meshPartCount * meshPartStride * instancesPerBatch - 1) {}
         Dim outPos As Integer = 0
         Dim instance As Integer = 0
 
-        While instance < sstack
+        While instance < instancesPerBatch
             'iterate by the number of copies of the base instance data
             Dim inPos As Integer = 0
             Dim instanceIndex As Byte() = BitConverter.GetBytes(CSng(instance))
@@ -195,13 +195,13 @@ Friend NotInheritable Class InstancedMesh
         meshIndexBuffer.GetData(Of UShort)(sourceIndices)
         meshIndexBuffer.Dispose()
 
-        Dim extendedIndices As UShort() = New UShort(meshPartSize * sstack - 1) {}
+        Dim extendedIndices As UShort() = New UShort(meshPartSize * instancesPerBatch - 1) {}
         Dim outPos As Integer = 0
         Dim instance As Integer = 0
 
-        While instance < sstack
+        While instance < instancesPerBatch
             ' Copy k reuses the source indices shifted by k * vertex count. The result stays below
-            ' 65536 because of the sstack bound.
+            ' 65536 because of the instancesPerBatch bound.
             Dim vertexOffset As Integer = instance * meshPartCount
             Dim n As Integer = 0
 
@@ -236,16 +236,13 @@ Friend NotInheritable Class InstancedMesh
             Exit Sub
         End If
 
-        Dim sxfx As Graphics.Effect
-        sxfx = iEffect
-
         ApplyRenderState(p, view, projection, ta)
 
-        sxfx.Begin()
+        iEffect.Begin()
         Dim i As Integer = 0
-        While i < sxfx.CurrentTechnique.Passes.Count
+        While i < iEffect.CurrentTechnique.Passes.Count
 
-            sxfx.CurrentTechnique.Passes(i).Begin()
+            iEffect.CurrentTechnique.Passes(i).Begin()
             Select Case p
                 Case InstancingMode.ShaderInstancing
                     DrawUsingShaderInstancing(instanceTransforms, instanceHues)
@@ -254,11 +251,11 @@ Friend NotInheritable Class InstancedMesh
                 Case InstancingMode.NoInstancing
                     DrawUsingNoInstancing(instanceTransforms.ToArray)
             End Select
-            sxfx.CurrentTechnique.Passes(i).End()
+            iEffect.CurrentTechnique.Passes(i).End()
             i += 1
         End While
 
-        sxfx.End()
+        iEffect.End()
 
     End Sub
 
@@ -291,17 +288,17 @@ Friend NotInheritable Class InstancedMesh
 
             'each shader pass has a hardcoded amount of maximum instances that it can render properly
             Dim c As Integer = instanceTransforms.Count - r
-            ' Batches hold at most sstack instances; e.g. 100 instances with sstack 40 draw 40, 40
+            ' Batches hold at most instancesPerBatch instances; e.g. 100 instances with instancesPerBatch 40 draw 40, 40
             ' and 20.
-            If c > sstack Then c = sstack
+            If c > instancesPerBatch Then c = instancesPerBatch
 
             ' The full 40-entry arrays are uploaded. Slots past c hold older values, but no drawn
             ' copy reads them.
-            instanceTransforms.CopyTo(r, mshaderbonewtx, 0, c)
-            instanceHues.CopyTo(r, mshaderbonelit, 0, c)
+            instanceTransforms.CopyTo(r, transformBatch, 0, c)
+            instanceHues.CopyTo(r, hueBatch, 0, c)
 
-            iEffect.Parameters(StringResolver.Lookup(1016161779)).SetValue(mshaderbonewtx)
-            iEffect.Parameters(StringResolver.Lookup(1016161688)).SetValue(mshaderbonelit)
+            iEffect.Parameters(StringResolver.Lookup(1016161779)).SetValue(transformBatch)
+            iEffect.Parameters(StringResolver.Lookup(1016161688)).SetValue(hueBatch)
 
 
             'must apply effect changes to the video device prior to drawing
@@ -309,7 +306,7 @@ Friend NotInheritable Class InstancedMesh
             iEffect.CommitChanges()
             gd.DrawIndexedPrimitives(Graphics.PrimitiveType.TriangleList, 0, 0, c * meshPartCount, 0, c * meshPartSize \ 3)
 
-            r += sstack
+            r += instancesPerBatch
 
         End While
 
