@@ -10,7 +10,7 @@ Imports Alneren.XNA.Graphics ' So we use the CModel class
 Public Class DebugDrawGame
     Inherits Microsoft.Xna.Framework.Game
     Public ShapeBatch As SpriteBatch
-    Dim tameTextSpriteBatch As SpriteBatch
+    Dim textSpriteBatch As SpriteBatch
     Public DefaultFont As SpriteFont
     ''' <summary>
     ''' Set only in Draw after loading, and read by every shape and world-label helper.
@@ -144,7 +144,7 @@ Public Class DebugDrawGame
         Lines.LoadContent(gd, Me.Content)
         rectangleDrawer.LoadContent(gd, Me.Content)
         billboardDrawer.Initialize(gd, Me.Content)
-        Me.tameTextSpriteBatch = New SpriteBatch(gd)
+        Me.textSpriteBatch = New SpriteBatch(gd)
         ' The font and models are loaded before the hooks, so derived loading code can already use
         ' them.
         Me.DefaultFont = Me.Content.Load(Of SpriteFont)(StringResolver.Lookup(1016173548))
@@ -630,7 +630,7 @@ Public Class DebugDrawGame
         Dim lastMipMapLevelOfDetailBias As Single = Me.Graphics.GraphicsDevice.SamplerStates(0).MipMapLevelOfDetailBias
         Dim lastMaxMipLevel As Integer = Me.Graphics.GraphicsDevice.SamplerStates(0).MaxMipLevel
         ' END SpriteBatch DrawString
-        Me.tameTextSpriteBatch.Begin()
+        Me.textSpriteBatch.Begin()
         Dim fontScale As Single = FindFontSizeFromTargetCharHeight(f, charSize)
         Dim distanceFromPos As Vector2 = New Vector2(0, 0)
         Dim sSize As Vector2 = f.MeasureString(s)
@@ -645,8 +645,8 @@ Public Class DebugDrawGame
         distanceFromPos *= fontScale
         ' Begin() uses deferred sorting, so the 0.5 layer depth does not affect order and sprites
         ' draw in call order.
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos, color, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.End()
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos, color, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.End()
         ' BEGIN SpriteBatch DrawString - Repair from SpriteBatch.Begin()
         Me.Graphics.GraphicsDevice.RenderState.CullMode = lastCull
         Me.Graphics.GraphicsDevice.RenderState.DepthBufferEnable = lastDepthBufferEnable
@@ -709,7 +709,7 @@ Public Class DebugDrawGame
         Dim lastMipMapLevelOfDetailBias As Single = Me.Graphics.GraphicsDevice.SamplerStates(0).MipMapLevelOfDetailBias
         Dim lastMaxMipLevel As Integer = Me.Graphics.GraphicsDevice.SamplerStates(0).MaxMipLevel
         ' END SpriteBatch DrawString
-        Me.tameTextSpriteBatch.Begin()
+        Me.textSpriteBatch.Begin()
         Dim fontScale As Single = FindFontSizeFromTargetCharHeight(f, charSize)
         Dim distanceFromPos As Vector2 = New Vector2(0, 0)
         Dim sSize As Vector2 = f.MeasureString(s)
@@ -722,12 +722,12 @@ Public Class DebugDrawGame
         distanceFromPos *= fontScale
         ' The four shadow copies are offset by one pixel after scaling, so the outline stays one
         ' pixel wide at any charSize. They are drawn before the main string so it lands on top.
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(-1, 0), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(1, 0), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(0, -1), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(0, 1), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.DrawString(f, s, pos + distanceFromPos, color, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
-        Me.tameTextSpriteBatch.End()
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(-1, 0), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(1, 0), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(0, -1), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos + New Vector2(0, 1), colorShadow, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.DrawString(f, s, pos + distanceFromPos, color, 0.0F, New Vector2(0, 0), fontScale, SpriteEffects.None, 0.5F)
+        Me.textSpriteBatch.End()
         ' BEGIN SpriteBatch DrawString - Repair from SpriteBatch.Begin()
         Me.Graphics.GraphicsDevice.RenderState.CullMode = lastCull
         Me.Graphics.GraphicsDevice.RenderState.DepthBufferEnable = lastDepthBufferEnable
@@ -844,21 +844,21 @@ Public Class DebugDrawGame
     End Sub
     Public Sub DrawModelWithEffect(ByVal model As Model, ByVal basicEffect As Effect)
         ' Get all basic effects for the parts of a mesh
-        Dim bEFX As List(Of Effect) = New List(Of Effect)()
+        Dim savedEffects As List(Of Effect) = New List(Of Effect)()
         ' Each part's effect is recorded and swapped for the given one, then restored after that
-        ' mesh draws, so the model keeps its own effects for other callers. bEFX is cleared per
+        ' mesh draws, so the model keeps its own effects for other callers. savedEffects is cleared per
         ' mesh, so index i always matches part i.
         For Each m As ModelMesh In model.Meshes
             For i As Integer = 0 To m.MeshParts.Count - 1
-                bEFX.Add(m.MeshParts(i).Effect)
+                savedEffects.Add(m.MeshParts(i).Effect)
                 m.MeshParts(i).Effect = basicEffect
             Next
             m.Draw()
             ' Attach the effects back to the model mesh
             For i As Integer = 0 To m.MeshParts.Count - 1
-                m.MeshParts(i).Effect = bEFX(i)
+                m.MeshParts(i).Effect = savedEffects(i)
             Next
-            bEFX.Clear()
+            savedEffects.Clear()
         Next
     End Sub
     ''' <summary>
