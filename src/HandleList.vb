@@ -4,26 +4,26 @@
 <Reflection.DefaultMember("Item")>
 Friend NotInheritable Class HandleList
 
-    Public _level As DebugDrawGame
+    Public _host As DebugDrawGame
 
-    Private MyHash As New List(Of UiPanel)
+    Private _panels As New List(Of UiPanel)
 
-    Public Sub New(ByVal Map As DebugDrawGame)
-        _level = Map
+    Public Sub New(ByVal host As DebugDrawGame)
+        _host = host
     End Sub
 
     Public Function Create() As UiPanel
-        Dim newItem As New UiPanel(_level)
-        MyHash.Add(newItem)
+        Dim newItem As New UiPanel(_host)
+        _panels.Add(newItem)
 
         Return newItem
     End Function
 
     Public Function Add(ByVal Old As UiPanel) As UiPanel
         ' Panels from another game are rejected. The same panel can still be added twice.
-        If Old.GetHost() IsNot _level Then Throw New Exception(StringResolver.Lookup(1016173194))
+        If Old.GetHost() IsNot _host Then Throw New Exception(StringResolver.Lookup(1016173194))
 
-        MyHash.Add(Old)
+        _panels.Add(Old)
         Return Old
     End Function
 
@@ -32,8 +32,8 @@ Friend NotInheritable Class HandleList
     ''' </summary>
     Public Function TakeAt(ByVal Index As Integer) As UiPanel
         '// Remove the item and return it
-        Dim oldItem As UiPanel = MyHash.Item(Index)
-        MyHash.RemoveAt(Index)
+        Dim oldItem As UiPanel = _panels.Item(Index)
+        _panels.RemoveAt(Index)
         Return oldItem
     End Function
 
@@ -42,25 +42,25 @@ Friend NotInheritable Class HandleList
     ''' </summary>
     Public Function Remove(ByVal Old As UiPanel) As Boolean
         '// Remove the specified item
-        Return MyHash.Remove(Old)
+        Return _panels.Remove(Old)
     End Function
 
     Public Sub Clear()
-        MyHash.Clear()
+        _panels.Clear()
     End Sub
 
     Public Function [Get](ByVal Index As Integer) As UiPanel
-        Return MyHash.Item(Index)
+        Return _panels.Item(Index)
     End Function
 
     Public Sub [Set](ByVal Index As Integer, ByVal value As UiPanel)
         ' Same host rule as Add; Index must already exist.
-        If value.GetHost() IsNot _level Then Throw New Exception(StringResolver.Lookup(1016173194))
-        MyHash(Index) = value
+        If value.GetHost() IsNot _host Then Throw New Exception(StringResolver.Lookup(1016173194))
+        _panels(Index) = value
     End Sub
 
     Public Function GetLevel() As DebugDrawGame
-        Return _level
+        Return _host
     End Function
 
 End Class
