@@ -31,7 +31,7 @@ Friend NotInheritable Class FrustumCuller
     Private opaqueCommands As New List(Of PendingDraw)
     Private translucentCommands As New List(Of PendingDraw)
 
-    Private renderDevice As New InstanceQueue
+    Private instanceQueue As New InstanceQueue
 
     Public Sub New()
     End Sub
@@ -106,7 +106,7 @@ Friend NotInheritable Class FrustumCuller
             Else
                 ' Without preserveOrder, opaque draws go straight to the instance queue and are
                 ' drawn by the DrawQueued call in FlushNearQueue.
-                renderDevice.Enqueue(batch, world, tint)
+                instanceQueue.Enqueue(batch, world, tint)
             End If
         End If
 
@@ -119,7 +119,7 @@ Friend NotInheritable Class FrustumCuller
     Friend Sub FlushNearQueue()
         If preserveOrder Then
             For i = 0 To opaqueCommands.Count - 1
-                renderDevice.Enqueue(opaqueCommands(i).Instances, opaqueCommands(i).World, opaqueCommands(i).Tint)
+                instanceQueue.Enqueue(opaqueCommands(i).Instances, opaqueCommands(i).World, opaqueCommands(i).Tint)
                 ' Release runs only after this record's fields have been handed to Render.
                 opaqueCommands(i).Release()
             Next i
@@ -127,7 +127,7 @@ Friend NotInheritable Class FrustumCuller
         End If
 
         ' All opaque draws are drawn together as layer 1.
-        renderDevice.DrawQueued(cam, 1)
+        instanceQueue.DrawQueued(cam, 1)
 
         ' cam stays set while translucent commands wait for FlushDistanceQueue. Once it is
         ' cleared, QueueItem throws until the next BeginFrame.
@@ -140,21 +140,21 @@ Friend NotInheritable Class FrustumCuller
     Friend Sub FlushDistanceQueue()
         ' Starting from an empty instance queue means each DrawQueued below draws only the run of
         ' commands that precedes it.
-        renderDevice.Clear()
+        instanceQueue.Clear()
         translucentCommands.Sort()
 
         For i = 0 To translucentCommands.Count - 1
-            renderDevice.Enqueue(translucentCommands(i).Instances, translucentCommands(i).World, translucentCommands(i).Tint)
+            instanceQueue.Enqueue(translucentCommands(i).Instances, translucentCommands(i).World, translucentCommands(i).Tint)
             ' A run of consecutive commands with the same layer is drawn in one call. For sorted
             ' layers 0.25, 0.25, 1.0 this makes two DrawQueued calls.
             If i = translucentCommands.Count - 1 OrElse translucentCommands(i).Layer <> translucentCommands(i + 1).Layer Then
-                renderDevice.DrawQueued(cam, translucentCommands(i).Layer)
+                instanceQueue.DrawQueued(cam, translucentCommands(i).Layer)
             End If
             translucentCommands(i).Release()
         Next i
         translucentCommands.Clear()
 
-        renderDevice.Clear()
+        instanceQueue.Clear()
 
         If opaqueCommands.Count = 0 AndAlso translucentCommands.Count = 0 Then cam = Nothing
     End Sub
