@@ -69,13 +69,13 @@ Friend NotInheritable Class HomingProjectile
 
     End Sub
 
-    Protected Overrides Sub DrawSegment( subObj As Integer, worldView As FrustumCuller )
+    Protected Overrides Sub DrawSegment( subObj As Integer, culler As FrustumCuller )
 		If subObj = 0 Then
-			MyBase.DrawSegment( subObj, worldView )
+			MyBase.DrawSegment( subObj, culler )
         Else
             ' Every segment except 0 gets an extra spin on all three axes, applied before the draw
             ' transform.
-            MyBase.DrawPart( subObj, Matrix.CreateFromYawPitchRoll( spin, spin, spin ) * GetDrawTransform(), worldView )
+            MyBase.DrawPart( subObj, Matrix.CreateFromYawPitchRoll( spin, spin, spin ) * GetDrawTransform(), culler )
         End If
 	End Sub
 End Class
