@@ -69,7 +69,7 @@ Public NotInheritable Class AudioManager
 			' A group counts as finished when its first cue stops. Groups are only created with at
 			' least one listener, so index 0 exists.
 			If group._cues(0).IsStopped Then
-				group.Dispose2()
+				group.Dispose()
 				' Finished groups are queued for reuse; PlayCueAt refills them with new cues and a
 				' new emitter.
 				Me._freeGroups.Enqueue(group)
@@ -115,7 +115,7 @@ Public NotInheritable Class AudioManager
 		Next
 
 		For index = 0 To Me._cueGroups.Count - 1
-			Me._cueGroups(index).Pause2()
+			Me._cueGroups(index).Pause()
 		Next
 	End Sub
 
@@ -125,7 +125,7 @@ Public NotInheritable Class AudioManager
 		Next
 
 		For index = 0 To Me._cueGroups.Count - 1
-			Me._cueGroups(index).Resume2()
+			Me._cueGroups(index).Resume()
 		Next
 	End Sub
 
@@ -135,7 +135,7 @@ Public NotInheritable Class AudioManager
 		Next
 
 		For index = 0 To Me._cueGroups.Count - 1
-			Me._cueGroups(index).Stop2(options)
+			Me._cueGroups(index).[Stop](options)
 		Next
 	End Sub
 
@@ -217,9 +217,9 @@ Public NotInheritable Class AudioManager
 			group = New CueGroup(groupCues, emitter)
 		End If
 
-		' 3D settings are applied before Play2 so the cues start at the emitter's position.
+		' 3D settings are applied before Play so the cues start at the emitter's position.
 		Me.ApplyListeners(group)
-		group.Play2()
+		group.Play()
 		Me._cueGroups.Add(group)
 		Return New SoundHandle(group)
 	End Function

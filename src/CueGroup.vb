@@ -28,7 +28,7 @@ Public NotInheritable Class CueGroup
     ''' <summary>
     ''' Play the sound.
     ''' </summary>
-    Public Sub Play2()
+    Public Sub Play()
         For x As Integer = 0 To _cues.Count - 1
             _cues(x).Play()
         Next
@@ -37,7 +37,7 @@ Public NotInheritable Class CueGroup
     ''' <summary>
     ''' Pauses the sound.
     ''' </summary>
-    Public Sub Pause2()
+    Public Sub Pause()
         For x As Integer = 0 To _cues.Count - 1
             _cues(x).Pause()
         Next
@@ -46,7 +46,7 @@ Public NotInheritable Class CueGroup
     ''' <summary>
     ''' Resumes a paused sound.
     ''' </summary>
-    Public Sub Resume2()
+    Public Sub [Resume]()
         For x As Integer = 0 To _cues.Count - 1
             _cues(x).Resume()
         Next
@@ -55,7 +55,7 @@ Public NotInheritable Class CueGroup
     ''' <summary>
     ''' Stops playback of every cue that is not already stopping or stopped.
     ''' </summary>
-    Public Sub Stop2(ByVal options As AudioStopOptions)
+    Public Sub [Stop](ByVal options As AudioStopOptions)
         For x As Integer = 0 To _cues.Count - 1
             ' Cues already stopping or stopped are skipped.
             If _cues(x).IsStopping = False AndAlso _cues(x).IsStopped = False Then
@@ -67,7 +67,7 @@ Public NotInheritable Class CueGroup
     ''' <summary>
     ''' Frees resources associated with the cues.
     ''' </summary>
-    Public Sub Dispose2()
+    Public Sub Dispose()
         For x As Integer = 0 To _cues.Count - 1
             _cues(x).Dispose()
         Next

@@ -37,7 +37,7 @@ Public NotInheritable Class SoundHandle
             m_xnaHandle.Stop( howto )
         End If
         If m_consoleHandle IsNot Nothing Then
-            m_consoleHandle.Stop2( howto )
+            m_consoleHandle.Stop( howto )
         End If
     End Sub
     ''' <summary>
