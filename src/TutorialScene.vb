@@ -19,11 +19,11 @@ Friend NotInheritable Class TutorialScene
         Me.SetState(New IntroStep())
     End Sub
 
-    Protected Function GetWorld2() As PlayerShip
+    Protected Function GetPlayerShip() As PlayerShip
         Return _playerShip
     End Function
 
-    Protected Sub SetWorld(ship As PlayerShip)
+    Protected Sub SetPlayerShip(ship As PlayerShip)
         _playerShip = ship
     End Sub
 
@@ -36,14 +36,14 @@ Friend NotInheritable Class TutorialScene
     ''' </summary>
     Friend Function IsAtStep(name As String) As Boolean
         If Me.HasEntity(name) Then
-            Return If(Me.GetWorld2().GetSector() Is Me.GetEntity(name), True, False)
+            Return If(Me.GetPlayerShip().GetSector() Is Me.GetEntity(name), True, False)
         Else
             Return False
         End If
     End Function
 
     Friend Function IsFocused(candidate As StarSystem) As Boolean
-        Return If(Me.GetWorld2().GetSector() Is candidate, True, False)
+        Return If(Me.GetPlayerShip().GetSector() Is candidate, True, False)
     End Function
 
     Private Function AddLinkedSystem(index As Integer) As StarSystem
@@ -114,7 +114,7 @@ Friend NotInheritable Class TutorialScene
             Do Until firstSystem.IsAllSlotsFree()
                 Me.GetScene().GetWorld().Advance()
             Loop
-            Me.GetScene().SetWorld(Me.GetScene().GetWorld().SpawnPlayer(firstSystem.GetRandomPositionWithin(2000), Me.GetScene().GetWorld().PlayerSpawn))
+            Me.GetScene().SetPlayerShip(Me.GetScene().GetWorld().SpawnPlayer(firstSystem.GetRandomPositionWithin(2000), Me.GetScene().GetWorld().PlayerSpawn))
             If Not Me.GetScene()._isRepeat Then
                 ' On the first run the player starts at max\21 health (integer division, so max
                 ' 2100 gives 100). This is just under the max\20 threshold the wait below uses.
@@ -211,11 +211,11 @@ Friend NotInheritable Class TutorialScene
         End Sub
 
         Friend Overrides Sub OnUpdate()
-            If Me.GetScene().GetWorld2() Is Nothing Then Exit Sub
+            If Me.GetScene().GetPlayerShip() Is Nothing Then Exit Sub
 
             ' On the first run, while health is above half, these two hints are queued on every
             ' update that meets the condition.
-            If Not Me.GetScene()._isRepeat AndAlso Me.GetScene().GetWorld2().GetHealth() > (Me.GetScene().GetWorld2().GetMaxHealth() \ 2) Then
+            If Not Me.GetScene()._isRepeat AndAlso Me.GetScene().GetPlayerShip().GetHealth() > (Me.GetScene().GetPlayerShip().GetMaxHealth() \ 2) Then
                 SpawnData.Catalog.QueueAbility(AbilityController.HintId.SpendEnergy)
                 SpawnData.Catalog.QueueAbility(AbilityController.HintId.CaptureSystem)
             End If
@@ -251,7 +251,7 @@ Friend NotInheritable Class TutorialScene
         Friend Overrides Sub OnEnter()
             MyBase.OnEnter()
 
-            If Not Me.GetScene().GetWorld2().IsAlive() Then
+            If Not Me.GetScene().GetPlayerShip().IsAlive() Then
                 Me.GetScene().SetState(New DefenseCheckStep())
                 Exit Sub
             End If
@@ -261,7 +261,7 @@ Friend NotInheritable Class TutorialScene
 
             Select Case _wave
                 Case 2
-                    Me.GetScene().GetWorld2().Upgrade()
+                    Me.GetScene().GetPlayerShip().Upgrade()
 
                     If HighScoreManager._gameOptions.tutorials Then
                         SpawnData.Catalog.QueueAbility(AbilityController.HintId.HealAcrossTethers)
@@ -269,7 +269,7 @@ Friend NotInheritable Class TutorialScene
                     End If
                 Case 3, 4
                     If HighScoreManager._gameOptions.tutorials Then
-                        If Me.GetScene().GetWorld2().GetItemTotal(SpawnData.SpawnKind05) < 1 Then
+                        If Me.GetScene().GetPlayerShip().GetItemTotal(SpawnData.SpawnKind05) < 1 Then
                             SpawnData.Catalog.QueueAbility(AbilityController.HintId.BuyFirstUnit)
                         Else
                             SpawnData.Catalog.QueueAbility(AbilityController.HintId.UnitsReady)
@@ -295,10 +295,10 @@ Friend NotInheritable Class TutorialScene
                 Case 10
                     ' Each anchor's tether is removed before the anchor list is cleared, so the
                     ' tethers themselves go, not only this sector's list of them.
-                    For Each tetherAnchor As Tether.Anchor In Me.GetScene().GetWorld2().GetSector()._components
+                    For Each tetherAnchor As Tether.Anchor In Me.GetScene().GetPlayerShip().GetSector()._components
                         tetherAnchor.GetTether().Remove()
                     Next
-                    Me.GetScene().GetWorld2().GetSector()._components.Clear()
+                    Me.GetScene().GetPlayerShip().GetSector()._components.Clear()
 
                     If HighScoreManager._gameOptions.tutorials Then
                         If Not Me.SuggestUnit(SpawnData.SpawnKind13) Then SpawnData.Catalog.QueueAbility(AbilityController.HintId.DestroyNest)
@@ -319,10 +319,10 @@ Friend NotInheritable Class TutorialScene
         ''' </summary>
         Private Function SuggestUnit(kind As EmitterConfig) As Boolean
             If HighScoreManager._gameOptions.tutorials Then
-                If Not Me.GetScene().GetWorld2().HasAssignedHeal() Then
+                If Not Me.GetScene().GetPlayerShip().HasAssignedHeal() Then
                     SpawnData.Catalog.QueueUnitCommand(kind, AbilityController.AbilityKind.shootAtCloseRange)
                     Return True
-                ElseIf Me.GetScene().GetWorld2().GetItemTotal(kind) < 2 Then
+                ElseIf Me.GetScene().GetPlayerShip().GetItemTotal(kind) < 2 Then
                     SpawnData.Catalog.QueueUnitCommand(kind, AbilityController.AbilityKind.stealEnergy)
                     Return True
                 End If
@@ -343,20 +343,20 @@ Friend NotInheritable Class TutorialScene
             ' The step goes on only while the player lives and the next system exists. The player
             ' must also be in a sector or on a path, except on wave 10, where neither is needed.
             ' If any of this fails, the tutorial moves to DefenseCheckStep.
-            If Me.GetScene().GetWorld2().IsAlive() AndAlso Me.GetScene().HasEntity((_wave + 1).ToString()) AndAlso _
-             (Not Me.GetScene().GetWorld2().GetSector() Is Nothing OrElse Me.GetScene().GetWorld2().HasPath() OrElse _wave = 10) Then
+            If Me.GetScene().GetPlayerShip().IsAlive() AndAlso Me.GetScene().HasEntity((_wave + 1).ToString()) AndAlso _
+             (Not Me.GetScene().GetPlayerShip().GetSector() Is Nothing OrElse Me.GetScene().GetPlayerShip().HasPath() OrElse _wave = 10) Then
                 If Me.GetScene().HasEntity(_wave.ToString()) Then
                     Select Case _wave
                         Case 3, 4
                             ' For each wave, once the player meets its goal (task, heal, shields
                             ' above 4, gates), the commands are cleared and the next guidance is
                             ' queued again.
-                            If Me.GetScene().GetWorld2().HasAssignedTask() Then
+                            If Me.GetScene().GetPlayerShip().HasAssignedTask() Then
                                 SpawnData.Catalog.ClearUnitCommands()
                                 If HighScoreManager._gameOptions.tutorials Then SpawnData.Catalog.QueueUnitCommand(SpawnData.SpawnKind05, AbilityController.AbilityKind.destroy)
                             End If
                         Case 5, 6
-                            If Me.GetScene().GetWorld2().HasAssignedHeal() Then
+                            If Me.GetScene().GetPlayerShip().HasAssignedHeal() Then
                                 SpawnData.Catalog.ClearUnitCommands()
 
                                 If HighScoreManager._gameOptions.tutorials Then
@@ -365,7 +365,7 @@ Friend NotInheritable Class TutorialScene
                                 End If
                             End If
                         Case 7, 8
-                            If Me.GetScene().GetWorld2().GetShields() > 4 Then
+                            If Me.GetScene().GetPlayerShip().GetShields() > 4 Then
                                 SpawnData.Catalog.ClearUnitCommands()
 
                                 If HighScoreManager._gameOptions.tutorials Then
@@ -374,7 +374,7 @@ Friend NotInheritable Class TutorialScene
                                 End If
                             End If
                         Case 9, 10
-                            If Me.GetScene().GetWorld2().HasAssignedGates() Then
+                            If Me.GetScene().GetPlayerShip().HasAssignedGates() Then
                                 SpawnData.Catalog.ClearUnitCommands()
 
                                 If HighScoreManager._gameOptions.tutorials Then
@@ -385,8 +385,8 @@ Friend NotInheritable Class TutorialScene
                             ' On wave 10, once the sector holds no SpawnKind05 and no SpawnKind13
                             ' occupants, the SpawnKind13 item effects are applied if no gates were
                             ' assigned, and the last hint is queued.
-                            If _wave = 10 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetWorld2().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind13).Count = 0 Then
-                                If Me.GetScene().GetWorld2().HasAssignedGates() = False Then Me.GetScene().GetWorld2().ApplyItemEffects(SpawnData.SpawnKind13)
+                            If _wave = 10 AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind13).Count = 0 Then
+                                If Me.GetScene().GetPlayerShip().HasAssignedGates() = False Then Me.GetScene().GetPlayerShip().ApplyItemEffects(SpawnData.SpawnKind13)
                                 SpawnData.Catalog.ClearUnitCommands()
                                 If HighScoreManager._gameOptions.tutorials Then SpawnData.Catalog.QueueAbility(AbilityController.HintId.LastRival)
                             End If
