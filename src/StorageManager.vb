@@ -158,16 +158,16 @@ Friend NotInheritable Class StorageManager
 
     '* OpenDefaultContainer
     Public Sub OpenDefaultContainer()
-        OpenContainer3(GetCurrentAssemblyName())
+        OpenContainer(GetCurrentAssemblyName())
     End Sub
 
-    '* OpenContainer3
-    Public Sub OpenContainer3(ASM As String)
+    '* OpenContainer
+    Public Sub OpenContainer(assemblyName As String)
         '* If container is open, return.
         If Not container Is Nothing Then Return
         '* Open the container, creating it if it isn't there.
         Try
-            container = GetDevice().OpenContainer(ASM)
+            container = GetDevice().OpenContainer(assemblyName)
         Catch ex As Exception
             Throw ex
         End Try
@@ -189,7 +189,7 @@ Friend NotInheritable Class StorageManager
     Private Function OpenFileRead(ByVal a As String, ByVal s As String, ByVal mode As IO.FileMode) As IO.FileStream
         '* Check Device is Real.
         If Not GetDevice() Is Nothing AndAlso Not CanUpdateGUI() Then
-            If GetContainer() Is Nothing Then OpenContainer3(a)
+            If GetContainer() Is Nothing Then OpenContainer(a)
             '* Open File
             Dim fstr As IO.FileStream = Nothing
             OpenFileStr(a, s)
@@ -214,7 +214,7 @@ Friend NotInheritable Class StorageManager
         '* Check Device is Real.
         If GetDevice() Is Nothing Then Throw New Exception(StringResolver.Lookup(1016162232))
         '* If container not open, open it.
-        If GetContainer() Is Nothing Then OpenContainer3(a)
+        If GetContainer() Is Nothing Then OpenContainer(a)
         '* 
         Return System.IO.Path.Combine(GetContainer().Path, s)
     End Function
