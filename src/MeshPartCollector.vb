@@ -31,7 +31,7 @@ Friend NotInheritable Class MeshPartCollector
     ''' match. Materials go through WriteSharedResource, so parts holding the same material instance
     ''' share one serialized copy.
     ''' </summary>
-    Public Sub Write2(ByVal output As ContentWriter)
+    Public Sub WriteTo(ByVal output As ContentWriter)
 
         output.Write(_subObjects.Count)
         For Each subObj As MeshPart In _subObjects

@@ -8,7 +8,7 @@ Imports Microsoft.Xna.Framework.Content.Pipeline.Serialization.Compiler
 <ContentTypeWriter()> _
 Friend NotInheritable Class ModelContentWriter : Inherits ContentTypeWriter(Of MeshPartCollector)
     Protected Overrides Sub Write(ByVal output As ContentWriter, ByVal value As MeshPartCollector)
-        value.Write2(output)
+        value.WriteTo(output)
     End Sub
 
     Public Overrides Function GetRuntimeType(ByVal targetPlatform As TargetPlatform) As String

@@ -3,7 +3,7 @@ Imports Microsoft.Xna.Framework.Content
 Imports Microsoft.Xna.Framework.Graphics
 
 ''' <summary>
-''' One part of an InstancedModel3: a mesh read from one MeshPartCollector.Write2 record and drawn
+''' One part of an InstancedModel3: a mesh read from one MeshPartCollector.WriteTo record and drawn
 ''' for many instances with lighting. For shader instancing the buffers are replaced once by copies
 ''' that repeat the mesh for every slot in a batch.
 ''' </summary>

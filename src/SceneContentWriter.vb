@@ -11,7 +11,7 @@ Friend NotInheritable Class SceneContentWriter
     Protected Overrides Sub Write(ByVal output As ContentWriter, ByVal value As MeshPartCollector)
         ' Serialization is handed to the model itself; what it writes must be what the reader
         ' named in GetRuntimeReader expects.
-        value.Write2(output)
+        value.WriteTo(output)
     End Sub
 
     ''' <summary>

@@ -45,7 +45,7 @@ Friend NotInheritable Class CSuperInstancedModelTagContentWriter
             ' Base tag data is written before the instanced data, and the runtime reader must read
             ' them in the same order.
             CSuperModelTagContentWriter.WriteModelTagContent(output, value)
-            value.InstancedModelAsset.Write2(output)
+            value.InstancedModelAsset.WriteTo(output)
       End Sub
 
       Protected Overrides Sub Write(ByVal output As ContentWriter, ByVal value As CSuperInstancedModelTagContent)

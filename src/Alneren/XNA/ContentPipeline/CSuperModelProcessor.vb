@@ -137,7 +137,7 @@ Namespace Alneren.XNA.ContentPipeline
             ByVal value As CSuperTintableInstancedModelTagContent)
 
             CSuperModelTagContentWriter.WriteModelTagContent(output, value)
-            value.TintEffect.Write2(output)
+            value.TintEffect.WriteTo(output)
         End Sub
         
         Protected Overloads Overrides Sub Write( _
