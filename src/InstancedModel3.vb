@@ -9,7 +9,7 @@ Imports Microsoft.Xna.Framework.Graphics
 Friend NotInheritable Class InstancedModel3
     Private device As GraphicsDevice
     Private _bounds As BoundingBox
-    Private mathod As InstancingPolicy
+    Private _policy As InstancingPolicy
     Private subsets As New List(Of Part)
 
     ''' <summary>
@@ -52,11 +52,11 @@ Friend NotInheritable Class InstancedModel3
     End Function
 
     Public Function Mode() As InstancingPolicy
-        Return mathod
+        Return _policy
     End Function
 
     Public Sub SetMode(ByVal policy As InstancingPolicy)
-        mathod = policy
+        _policy = policy
         For Each subset In subsets
             subset.SetInstancingMode(policy)
         Next
@@ -71,7 +71,7 @@ Friend NotInheritable Class InstancedModel3
         If instances.Count = 0 Then Return
 
         For i = 0 To subsets.Count - 1
-            subsets(i).Draw(mathod, instances, view, projection, lightIntensity, lightDirection, ambient, diffuse)
+            subsets(i).Draw(_policy, instances, view, projection, lightIntensity, lightDirection, ambient, diffuse)
         Next
     End Sub
 
