@@ -4,14 +4,14 @@
 Friend NotInheritable Class IndexedToken
     Inherits TreeNode
 
-    Private modeidnex As Integer
+    Private _index As Integer
     Public Sub New(ByVal theIndex As Integer)
-        Me.modeidnex = theIndex
+        Me._index = theIndex
     End Sub
     Public Function GetValue() As Integer
-        Return Me.modeidnex
+        Return Me._index
     End Function
     Public Overrides Function DescribeNode() As String
-        Return "Score[Mode:" & Me.modeidnex.ToString()
+        Return "Score[Mode:" & Me._index.ToString()
     End Function
 End Class
