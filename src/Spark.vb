@@ -5,7 +5,7 @@
 Friend NotInheritable Class Spark
 	'this class can probably be made more efficient by stripping out a lot of infrequently used funcitonality
 
-	Friend Shared SharedContext As InstancedModel2
+	Friend Shared SparkModel As InstancedModel2
 
 	Protected World As World
 
@@ -231,10 +231,10 @@ Friend NotInheritable Class Spark
 	End Function
 
 	''' <summary>
-	''' SharedContext must be assigned before any spark is drawn.
+	''' SparkModel must be assigned before any spark is drawn.
 	''' </summary>
 	Friend Sub Draw(ByVal d As FrustumCuller)
-		d.QueuePoint(GetPosition(), SharedContext.InstancingEffect, CreateWorldMatrix(), GetColor(), False, False)
+		d.QueuePoint(GetPosition(), SparkModel.InstancingEffect, CreateWorldMatrix(), GetColor(), False, False)
 
 	End Sub
 

@@ -5,7 +5,7 @@
 Friend NotInheritable Class StarSystem
     Inherits SpatialObject
 
-    Friend Shared SharedState As InstancedModel2
+    Friend Shared StarSystemModel As InstancedModel2
     Private _world As World
     Private _registrationId As Integer
     Private _level As Integer

@@ -94,11 +94,11 @@ Friend NotInheritable Class World
         SpaceObject.ShieldModel = New InstancedModel2(game.Content, "Models/Shield")
         SpaceObject.ShieldGlowModel = New InstancedModel2(game.Content, "Models/ShieldGlow")
         SpaceObject.SelectionModel = New InstancedModel2(game.Content, "Models/Selection")
-        StarSystem.SharedState = New InstancedModel2(game.Content, "Models/StarSystem")
+        StarSystem.StarSystemModel = New InstancedModel2(game.Content, "Models/StarSystem")
         Ship.LoadContent(game)
         Tether.Anchor.AnchorRenderer = New InstancedModel2(game.Content, "Models/TetherAnchor")
         Tether.Courier.CourierRenderer = New InstancedModel2(game.Content, "Models/Courier")
-        Spark.SharedContext = New InstancedModel2(game.Content, "Models/Spark")
+        Spark.SparkModel = New InstancedModel2(game.Content, "Models/Spark")
         SparkEmitter.Texture = game.Content.Load(Of Texture2D)("Textures/Spark")
         Orbiter.OrbitRing.LoadAssets(game, game.Content.Load(Of Texture2D)("Textures/OrbiterBeam"))
 
