@@ -24,14 +24,14 @@ Friend NotInheritable Class StarSystem
     Friend _attachments As New List(Of PlacementSearcher)
 
 
-    Private Sub New(ByVal planet As World, _
+    Private Sub New(ByVal world As World, _
                     ByVal fromSphere As SpatialObject, _
                     ByVal maxHitpoints As Integer, _
                     ByVal elementType As SpawnInfo, _
                     ByVal starter As Boolean, _
                     ByVal level As Integer)
         MyBase.New(fromSphere.GetPosition, fromSphere.GetSize)
-        _world = planet
+        _world = world
         ' The registration id is also the destroyed marker. Unregister sets it to -1, which is
         ' what IsDestroyed tests.
         _registrationId = _world.StarSystems.Add(Me)
@@ -48,10 +48,10 @@ Friend NotInheritable Class StarSystem
             ' The 512 inset keeps spawns away from the edges. If an axis is shorter than 1024 the
             ' bounds swap, but the point still lies between them.
             Dim p As Microsoft.Xna.Framework.Vector3 = GetRandomPositionWithin(512)
-            Dim newLight As SpaceObject = HostileShip.TrySpawn(_world, p, elementType, SpawnData.SpawnKind05._maxHealth)
+            Dim newUnit As SpaceObject = HostileShip.TrySpawn(_world, p, elementType, SpawnData.SpawnKind05._maxHealth)
             ' Every unit's health comes out of the budget, so whatever remains after all spawning
             ' becomes the shield's hitpoints.
-            maxHitpoints -= newLight.GetHealth
+            maxHitpoints -= newUnit.GetHealth
         Next
 
         '--Add cannon drones
@@ -60,8 +60,8 @@ Friend NotInheritable Class StarSystem
             ' level.
             For n As Integer = 0 To 5
                 Dim p As Microsoft.Xna.Framework.Vector3 = GetRandomPositionWithin(512)
-                Dim newLight As SpaceObject = AnchoredPart.CreateAt(Me, p, elementType)
-                maxHitpoints -= newLight.GetHealth
+                Dim newUnit As SpaceObject = AnchoredPart.CreateAt(Me, p, elementType)
+                maxHitpoints -= newUnit.GetHealth
             Next
         Else
             Dim number2 As Integer = 6
@@ -70,26 +70,26 @@ Friend NotInheritable Class StarSystem
                 number2 += 2
             End If
             For n As Integer = 0 To number2 - 1
-                Dim newLight As SpaceObject = AnchoredPart.CreateOnFace(Me, elementType)
-                maxHitpoints -= newLight.GetHealth
+                Dim newUnit As SpaceObject = AnchoredPart.CreateOnFace(Me, elementType)
+                maxHitpoints -= newUnit.GetHealth
             Next
             ' The three extra units are tried only when the remaining budget covers all of their
             ' max healths plus 100. Each one is still gated by its own CanSpawn.
             If maxHitpoints > 100 + SpawnData.SpawnKind10._maxHealth + SpawnData.SpawnKind13._maxHealth + SpawnData.SpawnKind15._maxHealth Then
                 If SpawnData.SpawnKind10.CanSpawn(Me, elementType) Then
                     Dim p As Microsoft.Xna.Framework.Vector3 = GetRandomPositionWithin(512)
-                    Dim newMothership As SpaceObject = Hunter.TryCreate(_world, p, elementType)
-                    maxHitpoints -= newMothership.GetHealth
+                    Dim newHunter As SpaceObject = Hunter.TryCreate(_world, p, elementType)
+                    maxHitpoints -= newHunter.GetHealth
                 End If
                 If SpawnData.SpawnKind13.CanSpawn(Me, elementType) Then
                     Dim p As Microsoft.Xna.Framework.Vector3 = GetRandomPositionWithin(512)
-                    Dim newFlakBox As SpaceObject = TargetSeeker.Create(_world, p, elementType)
-                    maxHitpoints -= newFlakBox.GetHealth
+                    Dim newSeeker As SpaceObject = TargetSeeker.Create(_world, p, elementType)
+                    maxHitpoints -= newSeeker.GetHealth
                 End If
                 If SpawnData.SpawnKind15.CanSpawn(Me, elementType) Then
                     Dim p As Microsoft.Xna.Framework.Vector3 = GetRandomPositionWithin(512)
-                    Dim newAirCannon As SpaceObject = Orbiter.Create(_world, p, elementType)
-                    maxHitpoints -= newAirCannon.GetHealth
+                    Dim newOrbiter As SpaceObject = Orbiter.Create(_world, p, elementType)
+                    maxHitpoints -= newOrbiter.GetHealth
                 End If
             End If
         End If
@@ -119,7 +119,7 @@ Friend NotInheritable Class StarSystem
         End If
     End Sub
 
-    Friend Shared Function Create(ByVal planet As World, _
+    Friend Shared Function Create(ByVal world As World, _
                                ByVal fromSphere As SpatialObject, _
                                ByVal maxHitpoints As Integer, _
                                ByVal elementType As SpawnInfo, _
@@ -127,11 +127,11 @@ Friend NotInheritable Class StarSystem
                                ByVal level As Integer) As StarSystem
         ' Returns Nothing when the registry is full or the budget is too small, so callers must
         ' check the result.
-        If planet.StarSystems.IsFull Then Return Nothing
+        If world.StarSystems.IsFull Then Return Nothing
         ' The minimum budget must exceed one SpawnKind05, six SpawnKind07 and 1000. The 6 matches
         ' the six anchored parts placed for non-starters.
         If maxHitpoints <= SpawnData.SpawnKind05._maxHealth + 6 * SpawnData.SpawnKind07._maxHealth + 1000 Then Return Nothing
-        Return New StarSystem(planet, fromSphere, maxHitpoints, elementType, starter, level)
+        Return New StarSystem(world, fromSphere, maxHitpoints, elementType, starter, level)
     End Function
 
     Friend Function GetLevel() As Integer
