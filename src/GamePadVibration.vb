@@ -55,7 +55,7 @@ Friend NotInheritable Class GamePadVibration
         If Me._timer Is Nothing Then
             Return False
         End If
-        Return Me._timer.GetState() = CType(2, CRepeatingTimer.TimerState)
+        Return Me._timer.GetState() = CRepeatingTimer.TimerState.Running
     End Function
 
 End Class
