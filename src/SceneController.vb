@@ -209,7 +209,7 @@ Friend NotInheritable Class SceneController
                 Next
                 ' With no matching objects, nearest stays Nothing and Nothing is passed to
                 ' SetTarget.
-                m_player.SetTarget(DirectCast(CObj(nearest), MarkerEntity))
+                m_player.SetTarget(DirectCast(nearest, MarkerEntity))
                 SetMode(Mode.Closed)
                 Return
             End If
