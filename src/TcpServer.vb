@@ -22,7 +22,7 @@ Friend NotInheritable Class TcpServer
         Dim i As Integer
         ' Returns the first IPv4 address. Otherwise it falls back to the last address listed, or
         ' Nothing if the list is empty.
-        For i = 0 To CType(Dns.GetHostEntry(strHostName).AddressList.Length - 1, Integer)
+        For i = 0 To Dns.GetHostEntry(strHostName).AddressList.Length - 1
             ip = Dns.GetHostEntry(strHostName).AddressList(i)
             If ip.AddressFamily = AddressFamily.InterNetwork Then
                 Return ip
@@ -41,9 +41,9 @@ Friend NotInheritable Class TcpServer
     Public Sub StartListening(ByVal address As IPAddress, ByVal localPORT As Integer, ByVal maxConnections As Integer)
         ' maxConnections sets both the slot capacity and the listen backlog.
         clients = New SparseList(Of ClientConnection)(maxConnections)
-        Dim tep As IPEndPoint = New IPEndPoint(address, localPORT)
+        Dim endPoint As IPEndPoint = New IPEndPoint(address, localPORT)
         myTCPSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        myTCPSocket.Bind(tep)
+        myTCPSocket.Bind(endPoint)
         myTCPSocket.Listen(maxConnections)
         ' Switched to non-blocking after Listen, so Accept is only called once Poll reports a
         ' pending connection.
