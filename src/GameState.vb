@@ -176,7 +176,7 @@ Friend MustInherit Class GameState
 
     Friend Function AddEntity(ByVal s As String, ByVal size As Integer, ByVal center As Vector3, ByVal duration As Integer, ByVal type As SpawnInfo, ByVal [loop] As Boolean, ByVal vol As Integer) As StarSystem
         ' An integer size becomes a cube of equal sides.
-        Return AddEntity(s, New Vector3(CType(size, Single), CType(size, Single), CType(size, Single)), center, duration, type, [loop], vol)
+        Return AddEntity(s, New Vector3(size, size, size), center, duration, type, [loop], vol)
     End Function
 
     Friend Function AddEntity(ByVal s As String, ByVal size As Vector3, ByVal center As Vector3, ByVal duration As Integer, ByVal type As SpawnInfo, ByVal [loop] As Boolean, ByVal vol As Integer) As StarSystem

@@ -25,7 +25,7 @@ Friend Class SpatialObject
 
     '* New
     Friend Sub New(ByVal v As Vector3, ByVal p As Integer)
-        Me.New(v, New Vector3(CType(p, Single), CType(p, Single), CType(p, Single)))
+        Me.New(v, New Vector3(p, p, p))
     End Sub
 
 #End Region
