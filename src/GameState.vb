@@ -192,8 +192,8 @@ Friend MustInherit Class GameState
         entity.Unregister()
     End Sub
 
-    Friend Function CreateLink(ByVal first As StarSystem, ByVal second As StarSystem, ByVal c As Color, ByVal thick As Single, ByVal furtherance As Single) As Tether
-        Dim nL As Tether = New Tether(first, second, c, thick, furtherance)
+    Friend Function CreateLink(ByVal first As StarSystem, ByVal second As StarSystem, ByVal shade As Color, ByVal tetherRadius As Single, ByVal wander As Single) As Tether
+        Dim nL As Tether = New Tether(first, second, shade, tetherRadius, wander)
         Return nL
     End Function
 
