@@ -193,8 +193,7 @@ Friend MustInherit Class GameState
     End Sub
 
     Friend Function CreateLink(ByVal first As StarSystem, ByVal second As StarSystem, ByVal shade As Color, ByVal tetherRadius As Single, ByVal wander As Single) As Tether
-        Dim nL As Tether = New Tether(first, second, shade, tetherRadius, wander)
-        Return nL
+        Return New Tether(first, second, shade, tetherRadius, wander)
     End Function
 
     Private Function InterpolateSingle(ByVal o As Single, ByVal t As Single, ByVal percent As Single) As Single
