@@ -34,6 +34,15 @@ Public Class ScoreRulesTests
     End Sub
 
     <Fact>
+    Public Sub ACarriedShieldScoresByTheMultiplierEachTime()
+        Dim entry As New CEntryData("Ann", "Boss", 40)
+        entry.AddMultiplier(1)
+        entry.AddUseCarryingAsShield()
+        entry.AddUseCarryingAsShield()
+        Assert.Equal(200, entry.Score)
+    End Sub
+
+    <Fact>
     Public Sub StatisticsWrittenAsTextAndReadBackByTheTextSerializerKeepTheirFields()
         Dim stats As New CacheStatistics(3)
         stats.RecordHit()

@@ -410,7 +410,7 @@ Namespace Coniclysm.HighScores
 
                               Public Sub AddUseCarryingAsShield()
                                              myUseCarryingAsShield += 1
-                                             myScore += 50 * myUseCarryingAsShield
+                                             myScore += 50 * myMultiplier
                                              UpdateAchievements()
                               End Sub
 
