@@ -66,7 +66,7 @@ Friend NotInheritable Class Turret2
         Dim speed As Single = GetForwardSpeed() + 1536.0F
         Dim damage As Single = 12.0F
         Dim direction As Vector3 = GetAimDirection()
-        Projectile.Create(World, Me, direction + GetAimDirection() * (speed + GetModelInstance().GetBounds().GetRadius() * 2.0F), direction, speed, False, damage)
+        Projectile.Create(World, Me, GetPosition() + GetAimDirection() * (speed + GetModelInstance().GetBounds().GetRadius() * 2.0F), direction, speed, False, damage)
         ' Each shot costs health equal to the SpawnKind11 cost.
         AdjustHealth(-SpawnData.SpawnKind11._maxHealth, StringResolver.Lookup(1016150838))
         _fireCooldown = 10

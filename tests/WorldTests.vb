@@ -69,6 +69,23 @@ Public Class WorldTests
     End Sub
 
     <Fact>
+    Public Sub ARivalTurretShootsFromWhereItStands()
+        OnAStartedGame(
+            Sub(world)
+                Dim player As PlayerShip = world.GetPlayer()
+                Dim turret As Turret2 = Turret2.Create(world, Vector3.Lerp(player.GetPosition(), player.GetSector().GetMinCorner(), 0.5F), world.HostSpawn)
+                turret.SetLinkedEntity(player)
+                ' One update of the turret, as World.Advance gives it, before the shot's own first update moves it.
+                turret.Update()
+                Dim shot As Projectile = world.Entities.GetByKind(Of Projectile)(SpawnData.SpawnKind11).First(Function(p) p.GetShooter() Is turret)
+                ' Out from the turret along its aim, by the muzzle distance and the stretched shot's own radius.
+                Dim offset As Vector3 = shot.GetPosition() - turret.GetPosition()
+                Assert.True(Vector3.Dot(Vector3.Normalize(offset), Vector3.Normalize(player.GetPosition() - turret.GetPosition())) > 0.99F)
+                Assert.InRange(offset.Length(), 1536, 1600 + shot.GetModelInstance().GetBounds().GetWorldRadius())
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub TheGameEndsWhenThePlayerDies()
         OnAStartedGame(
             Sub(world)
