@@ -116,6 +116,11 @@ Public Class MenuJobsTests
                     Assert.Equal(g.GetResolution(0), New Point(g.Graphics.PreferredBackBufferWidth, g.Graphics.PreferredBackBufferHeight))
                     Assert.Equal(8.0F, Player(g).GetFieldOfView())
                     Assert.True(Player(g).GetAutosave())
+                    Assert.False(g.Graphics.IsFullScreen)
+                    HighScoreManager._gameOptions.DisplayModeIndex = -1
+                    HighScoreManager._gameOptions.ApplyDisplayModeIndex()
+                    HighScoreManager._gameOptions.ApplyDisplayModeIndex()
+                    Assert.True(g.Graphics.IsFullScreen)
                     g.Scene.Map.StartGame(True)
                     Assert.False(SpawnData.Catalog.HasUnitCommand(SpawnData.SpawnKind05), "no hint with tutorials off")
                     g.Exit()

@@ -34,15 +34,15 @@ Friend Class COptions
 
 #Region "Internal Shared"
   ''' <summary>
-  ''' ToggleFullScreen flips the current state rather than setting it. A value of -1 only gives full
-  ''' screen if the window was not already full screen.
+  ''' ToggleFullScreen flips the current state rather than setting it, so it runs only when the
+  ''' current state differs from the option: -1 is full screen, any other value a window.
   ''' </summary>
   Friend Sub ApplyDisplayModeIndex()
     Dim resolution As Microsoft.Xna.Framework.Point = ExceptionReporter.Game.GetResolution(myResolutionIndex)
     ExceptionReporter.Game.Graphics.PreferredBackBufferWidth = resolution.X
     ExceptionReporter.Game.Graphics.PreferredBackBufferHeight = resolution.Y
     ExceptionReporter.Game.Graphics.ApplyChanges()
-    If myResolutionIndex = -1 Then
+    If (myResolutionIndex = -1) <> ExceptionReporter.Game.Graphics.IsFullScreen Then
       ExceptionReporter.Game.Graphics.ToggleFullScreen()
     End If
   End Sub

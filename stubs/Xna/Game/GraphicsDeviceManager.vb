@@ -37,6 +37,12 @@ Namespace Microsoft.Xna.Framework
             _game.Window.SetClientSize(PreferredBackBufferWidth, PreferredBackBufferHeight)
         End Sub
 
+        Public ReadOnly Property IsFullScreen As Boolean
+            Get
+                Return _isFullScreen
+            End Get
+        End Property
+
         ''' <summary>Flips the full-screen flag; the open window then covers the screen, or is a bordered window again.</summary>
         Public Sub ToggleFullScreen()
             _isFullScreen = Not _isFullScreen
