@@ -35,6 +35,9 @@ Friend Module RandomNames
         Return rand_list
     End Function
 
+    ' Shared by every call: Randoms made within one clock tick can share their seed, and so their names.
+    Private ReadOnly nameGenerator As New Random
+
     Public Function GenerateName() As String
 
         Dim fullname As String = String.Empty
@@ -43,7 +46,7 @@ Friend Module RandomNames
         Dim chain_length, i As Integer
 
         ' Unseeded, so names differ between runs but cannot be reproduced.
-        Dim gen As New Random
+        Dim gen As Random = nameGenerator
         ' 2 to 6 syllables, starting with a consonant group. For example, 3 gives "str" + "oo" +
         ' "kym", which becomes "Strookym".
         chain_length = 2 + gen.Next(5)
