@@ -385,7 +385,7 @@ Friend NotInheritable Class TutorialScene
                             ' On wave 10, once the sector holds no SpawnKind05 and no SpawnKind13
                             ' occupants, the SpawnKind13 item effects are applied if no gates were
                             ' assigned, and the last hint is queued.
-                            If _wave = 10 AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind13).Count = 0 Then
+                            If _wave = 10 AndAlso Me.GetScene().GetPlayerShip().GetSector() IsNot Nothing AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind05).Count = 0 AndAlso Me.GetScene().GetPlayerShip().GetSector()._occupants.GetOfKind(SpawnData.SpawnKind13).Count = 0 Then
                                 If Me.GetScene().GetPlayerShip().HasAssignedGates() = False Then Me.GetScene().GetPlayerShip().ApplyItemEffects(SpawnData.SpawnKind13)
                                 SpawnData.Catalog.ClearUnitCommands()
                                 If HighScoreManager._gameOptions.tutorials Then SpawnData.Catalog.QueueAbility(AbilityController.HintId.LastRival)
