@@ -194,15 +194,16 @@ Friend NotInheritable Class TileMap
 		End Sub
 
 		Public Function RandomX(ByVal first As Integer, ByVal second As Integer) As Single
-			' The seed is the product of both arguments, so (2,3), (3,2) and (1,6) give the same
-			' value, and any zero argument gives seed 0. A product beyond the Integer range throws
-			' OverflowException. RandomY with the same arguments draws the same fraction.
-			Dim generator As New Random(first * second)
+			' The seed holds first in its high 16 bits and second in its low ones, so arguments
+			' below 65536 give each point its own value. RandomY takes the next draw of the same
+			' generator, so a point's two fractions differ.
+			Dim generator As New Random((first << 16) Xor second)
 			Return CSng(generator.NextDouble()) * (Me.MaxX - Me.MinX) + Me.MinX
 		End Function
 
 		Public Function RandomY(ByVal first As Integer, ByVal second As Integer) As Single
-			Dim generator As New Random(first * second)
+			Dim generator As New Random((first << 16) Xor second)
+			generator.NextDouble()
 			Return CSng(generator.NextDouble()) * (Me.MaxY - Me.MinY) + Me.MinY
 		End Function
 	End Structure
