@@ -306,7 +306,7 @@ Namespace Coniclysm.HighScores
 
                               Public Sub AddEnergyGiven(ByVal amount As Integer)
                                              myEnergyGiven += amount
-                                             myScore += myEnergyGiven / 1000.0F
+                                             myScore += amount / 1000.0F
                                              UpdateAchievements()
                               End Sub
 
@@ -318,7 +318,7 @@ Namespace Coniclysm.HighScores
 
                               Public Sub AddEnergyStolen(ByVal amount As Integer)
                                              myEnergyStolen += amount
-                                             myScore += myEnergyStolen / 1000.0F
+                                             myScore += amount / 1000.0F
                                              UpdateAchievements()
                               End Sub
 
